@@ -525,7 +525,7 @@ block3030:
 			tdi(currentMonth) = System.Math.Round(currentdF, 1)
 
 			NCOUNT = NStatDFlag
-			rhi(currentMonth) = math.rhcalc(tdi(currentMonth), tti(currentMonth))
+			rhi(currentMonth) = mathfunc.rhcalc(tdi(currentMonth), tti(currentMonth))
 			tdi(12) = tdi(12) + tdi(currentMonth)
 			currentMonth = currentMonth + 1
 			' Steps through months 0 to 11 by jumping back. The weights Wtot are rebuilt each
@@ -533,7 +533,7 @@ block3030:
 			If currentMonth <= 11 Then GoTo block3030
 
 			tdi(12) = tdi(12) / 12
-			rhi(12) = math.rhcalc(tdi(12), tti(12))
+			rhi(12) = mathfunc.rhcalc(tdi(12), tti(12))
 			' Number of stations used, at most 6.
 			NStatTdFlag = NStatDFlag
 			Exit Sub
@@ -552,10 +552,10 @@ block_choose:
 				End If
 				tdi(currentMonth) = System.Math.Round(TdSip, 1)
 				tdi(12) = tdi(12) + tdi(currentMonth)
-				rhi(currentMonth) = math.rhcalc(tdi(currentMonth), tti(currentMonth))
+				rhi(currentMonth) = mathfunc.rhcalc(tdi(currentMonth), tti(currentMonth))
 			Next currentMonth
 			tdi(12) = tdi(12) / 12
-			rhi(12) = math.rhcalc(tdi(12), tti(12))
+			rhi(12) = mathfunc.rhcalc(tdi(12), tti(12))
 			' 99 marks that one station closer than 1 km supplied all values.
 			NStatTdFlag = 99
 		Catch err As Exception

@@ -1,4 +1,4 @@
-Module math
+Module mathfunc
 
 
     Public Function AltitudeX(ByRef latitude As Single, ByRef longitude As Single) As Short
@@ -190,8 +190,7 @@ Module math
 
         If (i >= 0 And i <= 44) Then
             bf_ref = FreeFile()
-            ' This changes the process-wide current drive and directory as a side effect.
-            ChDrive(datadir)
+            ' This changes the process-wide current directory as a side effect.
             ChDir(datadir)
 
             Try
