@@ -1,5 +1,3 @@
-Imports System.Math
-
 ''' <summary>
 ''' Humidity and wind helpers, and the generators that Calculate calls to turn the interpolated
 ''' monthly values into one year of hours.
