@@ -95,6 +95,7 @@ Module Chain_algorithms
                     ReadSta(1, 8) 'Read Relh
                     For i As Int16 = 0 To 12
                         tdi(i) = Tdi2(i, 1)
+                        rhi(i) = mathfunc.rhcalc(tdi(i), tti(i))
                     Next
                 Else
                     TdInterPolGeo()

@@ -321,7 +321,7 @@ kundi:
                 End While
             End If
             ' No usable station: retry with the next wider radius. At 3000 the search gives up and
-            ' every output becomes -999.
+            ' takes the zonal mean.
             If kkf = 0 Then
                 Select Case rad1
                     Case 200 To 300
@@ -562,6 +562,7 @@ noeee:
             globaldefinitions.sdi(vdj) = -999
         Next
         globaldefinitions.NStatSDFlag = 0
+        zonalmean_sd()
 
     End Sub
 

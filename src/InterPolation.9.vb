@@ -586,5 +586,9 @@ block1999:
 		zonalmean_td()
 
 final2:
+		' rhi follows from tdi and tti on every path, the zonal fallbacks included.
+		For currentMonth = 0 To 12
+			rhi(currentMonth) = mathfunc.rhcalc(tdi(currentMonth), tti(currentMonth))
+		Next currentMonth
 	End Sub
 End Module
