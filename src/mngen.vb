@@ -134,7 +134,7 @@ Module mngen
     ''' </summary>
     Public Sub KTdGenCs()
         Dim m, k0, j0, it As Short
-        Dim kbar, cpos, wk, pos, wj, kt, x As Double
+        Dim kbar, cpos, wk, pos, wj, kt, x, f As Double
         Dim tgt(11) As Single
         Dim fertig As Boolean
         If NotPossFlag Then Exit Sub
@@ -173,10 +173,10 @@ Module mngen
         For it = 1 To 40
             For m = 0 To 11
                 If GhdmMean(m) > 0 Then
-                    kt = tgt(m) / GhdmMean(m)
+                    f = tgt(m) / GhdmMean(m)
                     For dofm = 0 To DaysPerMonth(m) - 1
                         dofy = dofm + tnr(m + 1, sy(m + 1))
-                        ghdm(dofy) = ghdm(dofy) * kt
+                        ghdm(dofy) = ghdm(dofy) * f
                     Next dofm
                 End If
             Next m
