@@ -129,40 +129,547 @@ Module mngen
     ' Temperature, wind, precipitation, humidity, pressure and long-wave radiation
     ' ---------------------------------------------------------------------------------------
 
+    ' Month (0 to 11) of each day of the year, filled by DayTable.
+    Private dmon(365) As Short
+    ' Per day, filled by SunDays: the day's length in hours, TimeOffSet (solar time minus clock
+    ' time, hours) and the daily extraterrestrial irradiation relative to the year's highest.
+    Private dlen(365), doff(365), h0rel(365) As Single
+
+    ''' <summary>
+    ''' Fills dmon for the days as reset_params walks them, dofy = tnr(m + 1, sy(m + 1)) + dofm, and
+    ''' returns their number (365, or 366 in a leap year).
+    ''' </summary>
+    Private Function DayTable() As Short
+        Dim m, dm, n As Short
+        n = 0
+        For m = 0 To 11
+            For dm = 0 To DaysPerMonth(m) - 1
+                dmon(dm + tnr(m + 1, sy(m + 1))) = m
+                n += 1
+            Next dm
+        Next m
+        DayTable = n
+    End Function
+
+    Private Sub SunDays(ByVal nd As Short)
+        Dim i As Short
+        Dim w, qmax As Single
+        qmax = 0
+        For i = 0 To nd - 1
+            Sonne.SetDay(i)
+            w = Sonne.Wss()
+            dlen(i) = 24 * w / pi
+            doff(i) = TimeOffSet
+            ' Daily extraterrestrial irradiation on the horizontal, up to a constant factor.
+            h0rel(i) = w * sinphi * sindec + cosphi * cosdec * Sin(w)
+            If h0rel(i) > qmax Then qmax = h0rel(i)
+        Next i
+        For i = 0 To nd - 1
+            If qmax > 0 Then h0rel(i) = h0rel(i) / qmax Else h0rel(i) = 0
+        Next i
+    End Sub
+
+    ''' <summary>
+    ''' A daily curve whose mean over each month equals v(m): straight lines between nodes in the
+    ''' middle of the months (December and January joined across the new year), the nodes
+    ''' corrected until every month keeps its mean within 0.001.
+    ''' </summary>
+    Private Function MonthCurve(ByVal v() As Single, ByVal nd As Short) As Single()
+        Dim c(365), nod(11), pos(11), er As Single
+        Dim s(11) As Double
+        Dim m, i, it As Short
+        Dim p0, p1, v0, v1 As Single
+        For m = 0 To 11
+            nod(m) = v(m)
+            pos(m) = tnr(m + 1, sy(m + 1)) + (DaysPerMonth(m) - 1) / 2
+        Next m
+        For it = 1 To 60
+            For i = 0 To nd - 1
+                If i < pos(0) Then
+                    p0 = pos(11) - nd : v0 = nod(11) : p1 = pos(0) : v1 = nod(0)
+                ElseIf i >= pos(11) Then
+                    p0 = pos(11) : v0 = nod(11) : p1 = pos(0) + nd : v1 = nod(0)
+                Else
+                    m = dmon(i)
+                    If i < pos(m) Then m -= 1
+                    p0 = pos(m) : v0 = nod(m) : p1 = pos(m + 1) : v1 = nod(m + 1)
+                End If
+                c(i) = v0 + (v1 - v0) * (i - p0) / (p1 - p0)
+            Next i
+            For m = 0 To 11 : s(m) = 0 : Next m
+            For i = 0 To nd - 1 : s(dmon(i)) += c(i) : Next i
+            er = 0
+            For m = 0 To 11
+                s(m) = v(m) - s(m) / DaysPerMonth(m)
+                nod(m) += s(m)
+                er = Max(er, Abs(s(m)))
+            Next m
+            If er < 0.001 Then Exit For
+        Next it
+        MonthCurve = c
+    End Function
+
+    ''' <summary>
+    ''' Daily means for TaGenDay2 (tie False) and TaGenDay3 (tie True): the curve through the
+    ''' monthly tti plus a first-order autoregressive anomaly (lag-one correlation 0.7, spread
+    ''' 0.8 + 3·|sin latitude| K). With tie, half the spread stays random and the rest follows the
+    ''' day's clearness against its month (ktdy standardised), with the sign of 2·h0rel − 1: clear
+    ''' days warmer while the sun is strong, colder while it is weak. The months are then brought
+    ''' back to tti. Each day's range tamaxday − taminday follows Bristow & Campbell (1984),
+    ''' Tt/A = 1 − exp(−B·ΔT^C) with B = 0.004, C = 2.4, solved for ΔT with the day's ktdy over the
+    ''' year's highest as Tt/A (0.5 without clearness, at most 0.95), times 0.4 + 0.6·h0rel so that
+    ''' weak sun gives smaller ranges; at least 1 K.
+    ''' </summary>
+    Private Sub TaDays(ByVal tie As Boolean)
+        Const phi As Single = 0.7
+        Dim nd, i, m As Short
+        Dim sig, a, z, kmax, rel, rng As Single
+        Dim km(11), ks(11), r(11) As Single
+        Dim base(), corr() As Single
+        nd = DayTable()
+        For m = 0 To 11
+            If tti(m) < -90 Then NotPossFlag = -1 : Exit Sub
+        Next m
+        Rnd(-1)
+        Randomize(RandomSeed)
+        SunDays(nd)
+        sig = 0.8 + 3 * Abs(Sin(latrad))
+        kmax = 0
+        For m = 0 To 11 : km(m) = 0 : ks(m) = 0 : r(m) = 0 : Next m
+        For i = 0 To nd - 1
+            km(dmon(i)) += Max(ktdy(i), 0) / DaysPerMonth(dmon(i))
+            If ktdy(i) > kmax Then kmax = ktdy(i)
+        Next i
+        For i = 0 To nd - 1
+            ks(dmon(i)) += (Max(ktdy(i), 0) - km(dmon(i))) ^ 2 / DaysPerMonth(dmon(i))
+        Next i
+        base = MonthCurve(tti, nd)
+        a = sig * Gauss()
+        If tie Then a = a / 2
+        For i = 0 To nd - 1
+            m = dmon(i)
+            If tie Then
+                a = phi * a + 0.5 * sig * Sqrt(1 - phi * phi) * Gauss()
+                If ks(m) > 0.000001 Then z = (Max(ktdy(i), 0) - km(m)) / Sqrt(ks(m)) Else z = 0
+                taday(i) = base(i) + a + 0.8 * sig * (2 * h0rel(i) - 1) * z
+            Else
+                a = phi * a + sig * Sqrt(1 - phi * phi) * Gauss()
+                taday(i) = base(i) + a
+            End If
+            r(m) += taday(i) / DaysPerMonth(m)
+        Next i
+        For m = 0 To 11 : r(m) = tti(m) - r(m) : Next m
+        corr = MonthCurve(r, nd)
+        For i = 0 To nd - 1
+            taday(i) += corr(i)
+            If kmax > 0 Then rel = Min(Max(ktdy(i), 0) / kmax, 0.95) Else rel = 0.5
+            rng = (-Log(1 - rel) / 0.004) ^ (1 / 2.4) * (0.4 + 0.6 * h0rel(i))
+            If rng < 1 Then rng = 1
+            taminday(i) = taday(i) - rng / 2
+            tamaxday(i) = taday(i) + rng / 2
+        Next i
+    End Sub
+
+    ''' <summary>
+    ''' Daily mean, minimum and maximum temperature with a random day-to-day anomaly (see TaDays).
+    ''' </summary>
     Public Sub TaGenDay2()
-        ' to be written: generator issue
+        TaDays(False)
     End Sub
 
+    ''' <summary>
+    ''' As TaGenDay2, but the anomaly is tied to the day's clearness ktdy (see TaDays).
+    ''' </summary>
     Public Sub TaGenDay3()
-        ' to be written: generator issue
+        TaDays(True)
     End Sub
 
+    ''' <summary>
+    ''' Temperature at solar time t (hours from the start of day i) after Parton & Logan (1981):
+    ''' from the minimum, c = −0.17 h after sunrise, a sine up to the maximum a = 1.86 h after
+    ''' solar noon and on to sunset; at night an exponential decay (b = 2.2) to the next day's
+    ''' minimum. The year is closed into a ring. dl is the day length, kept within 4 to 20 h.
+    ''' </summary>
+    Private Function PLTemp(ByVal i As Short, ByVal t As Single, ByVal nd As Short, ByVal tn() As Single, ByVal tx() As Single, ByVal dl() As Single) As Single
+        Const a As Single = 1.86, b As Single = 2.2, c As Single = -0.17
+        Dim j As Short
+        Dim tsn, z As Single
+        If t < 12 - dl(i) / 2 + c Then
+            If i = 0 Then i = nd - 1 Else i -= 1
+            t += 24
+        End If
+        If i = nd - 1 Then j = 0 Else j = i + 1
+        If t > 36 - dl(j) / 2 + c Then
+            i = j
+            t -= 24
+            If i = nd - 1 Then j = 0 Else j = i + 1
+        End If
+        If t <= 12 + dl(i) / 2 Then
+            PLTemp = tn(i) + (tx(i) - tn(i)) * Sin(pi * (t - 12 + dl(i) / 2 - c) / (dl(i) + 2 * a))
+        Else
+            tsn = tn(i) + (tx(i) - tn(i)) * Sin(pi * (dl(i) - c) / (dl(i) + 2 * a))
+            z = 24 - dl(j) / 2 - dl(i) / 2 + c
+            PLTemp = (tn(j) - tsn * Exp(-b) + (tsn - tn(j)) * Exp(-b * (t - 12 - dl(i) / 2) / z)) / (1 - Exp(-b))
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Hourly ta from taday, taminday and tamaxday along the Parton & Logan curve (PLTemp), the
+    ''' hour hi taken at solar time hi + 1 + TimeOffSet as Sonne.SetHour does. Each day's minimum
+    ''' and maximum are moved together until the day's mean is taday within 0.005 K. Then taday,
+    ''' taminday and tamaxday from the hours, and per month as ReadDry3: tamindm and tamaxdm
+    ''' (means of the daily minima and maxima), minti and maxti (the month's extremes).
+    ''' </summary>
     Public Sub TaGenHour2()
-        ' to be written: generator issue
+        Dim nd, i, h, m, it, dm As Short
+        Dim tn(365), tx(365), dl(365) As Single
+        Dim s, er As Single
+        nd = DayTable()
+        For i = 0 To nd - 1
+            If taday(i) < -90 Or tamaxday(i) < taminday(i) Then NotPossFlag = -1 : Exit Sub
+        Next i
+        SunDays(nd)
+        For i = 0 To nd - 1
+            dl(i) = Min(Max(dlen(i), 4), 20)
+            tn(i) = taminday(i)
+            tx(i) = tamaxday(i)
+        Next i
+        For it = 1 To 100
+            er = 0
+            For i = 0 To nd - 1
+                s = 0
+                For h = 0 To 23
+                    ta(i, h) = PLTemp(i, h + 1 + doff(i), nd, tn, tx, dl)
+                    s += ta(i, h) / 24
+                Next h
+                s = taday(i) - s
+                tn(i) += s
+                tx(i) += s
+                er = Max(er, Abs(s))
+            Next i
+            If er < 0.005 Then Exit For
+        Next it
+        For i = 0 To nd - 1
+            taday(i) = 0
+            taminday(i) = ta(i, 0)
+            tamaxday(i) = ta(i, 0)
+            For h = 0 To 23
+                taday(i) += ta(i, h) / 24
+                If ta(i, h) < taminday(i) Then taminday(i) = ta(i, h)
+                If ta(i, h) > tamaxday(i) Then tamaxday(i) = ta(i, h)
+            Next h
+        Next i
+        For m = 0 To 11
+            tamindm(m) = 0
+            tamaxdm(m) = 0
+            minti(m) = 50
+            maxti(m) = -50
+            For dm = 0 To DaysPerMonth(m) - 1
+                i = dm + tnr(m + 1, sy(m + 1))
+                If taminday(i) < minti(m) Then minti(m) = taminday(i)
+                If tamaxday(i) > maxti(m) Then maxti(m) = tamaxday(i)
+                tamindm(m) += taminday(i)
+                tamaxdm(m) += tamaxday(i)
+            Next dm
+            tamindm(m) = tamindm(m) / DaysPerMonth(m)
+            tamaxdm(m) = tamaxdm(m) / DaysPerMonth(m)
+        Next m
     End Sub
 
+    ''' <summary>
+    ''' Hourly wind speed ff from a Weibull distribution: shape k = 0.94·√ffi(m) after Justus et
+    ''' al. (1978), kept within 1.2 to 3, scale ffi(m)·gamma_k(k). Two normal components with
+    ''' lag-one correlation 0.9 from hour to hour give E = (x² + y²)/2, exponential with mean 1,
+    ''' so that scale·E^(1/k) is Weibull. A diurnal factor 1 + 0.25·cos puts the maximum at 15 h
+    ''' solar time. Hours below 0.5 m/s (or a quarter of ffi) are calm, 0. Each month is scaled
+    ''' to its mean ffi(m).
+    ''' </summary>
     Public Sub WindGen()
-        ' to be written: generator issue
+        Const phi As Single = 0.9
+        Dim nd, i, h, m As Short
+        Dim x, y, k, c As Single
+        Dim s(11) As Double
+        nd = DayTable()
+        For m = 0 To 11
+            If ffi(m) < 0 Then NotPossFlag = -1 : Exit Sub
+            s(m) = 0
+        Next m
+        Rnd(-1)
+        Randomize(RandomSeed + 1)
+        SunDays(nd)
+        x = Gauss()
+        y = Gauss()
+        For i = 0 To nd - 1
+            m = dmon(i)
+            k = Min(Max(0.94 * Sqrt(ffi(m)), 1.2), 3)
+            c = ffi(m) * gamma_k(k)
+            For h = 0 To 23
+                x = phi * x + Sqrt(1 - phi * phi) * Gauss()
+                y = phi * y + Sqrt(1 - phi * phi) * Gauss()
+                ff(i, h) = c * ((x * x + y * y) / 2) ^ (1 / k) * (1 + 0.25 * Cos(pi * (h + 1 + doff(i) - 15) / 12))
+                If ff(i, h) < Min(0.5, 0.25 * ffi(m)) Then ff(i, h) = 0
+                s(m) += ff(i, h)
+            Next h
+        Next i
+        For i = 0 To nd - 1
+            m = dmon(i)
+            For h = 0 To 23
+                If s(m) > 0 Then ff(i, h) = ff(i, h) * ffi(m) * DaysPerMonth(m) * 24 / s(m)
+            Next h
+        Next i
     End Sub
 
+    ''' <summary>
+    ''' Hourly wind direction dd in whole degrees 1 to 360: ddi(m) plus a first-order
+    ''' autoregressive deviation (lag-one correlation 0.95 from hour to hour, spread 60°). Where
+    ''' ddi(m) is negative (-999, no station) a random walk of 20° per hour, so no direction
+    ''' prevails. Calm hours (ff = 0) get 0.
+    ''' </summary>
     Public Sub WindDir()
-        ' to be written: generator issue
+        Const phi As Single = 0.95
+        Dim nd, i, h, m As Short
+        Dim x, w, ang As Single
+        nd = DayTable()
+        Rnd(-1)
+        Randomize(RandomSeed + 2)
+        x = 60 * Gauss()
+        w = 360 * Rnd()
+        For i = 0 To nd - 1
+            m = dmon(i)
+            For h = 0 To 23
+                x = phi * x + 60 * Sqrt(1 - phi * phi) * Gauss()
+                w = w + 20 * Gauss()
+                If ff(i, h) <= 0 Then
+                    dd(i, h) = 0
+                Else
+                    If ddi(m) >= 0 Then ang = ddi(m) + x Else ang = w
+                    dd(i, h) = ((CInt(ang) Mod 360) + 360) Mod 360
+                    If dd(i, h) = 0 Then dd(i, h) = 360
+                End If
+            Next h
+        Next i
     End Sub
 
+    ''' <summary>
+    ''' Hourly precipitation ppt in mm. Each month gets n = rdi(m) wet days (at most the month's
+    ''' days, at least one if rri(m) > 0, fewer if rri(m) cannot give each 1.05 mm): the days of
+    ''' lowest ktdy, with some scatter. Each wet day gets 1.05 mm plus a share of the rest drawn
+    ''' from an exponential distribution, so the month's total is rri(m); it falls in consecutive
+    ''' hours at 0.5 to 3 mm/h from a random start. Daily totals rr_dy.
+    ''' </summary>
     Public Sub rainmaker()
-        ' to be written: generator issue
+        Dim nd, i, h, m, j, n, dpm1, d0, dur, st As Short
+        Dim rr, amt, es, km, ks, ws1 As Single
+        Dim score(30), e(30), wt(23) As Single
+        Dim idx(30) As Short
+        nd = DayTable()
+        For m = 0 To 11
+            If rri(m) < 0 Or rdi(m) < 0 Then NotPossFlag = -1 : Exit Sub
+        Next m
+        Rnd(-1)
+        Randomize(RandomSeed + 3)
+        For i = 0 To 365
+            rr_dy(i) = 0
+            For h = 0 To 23
+                ppt(i, h) = 0
+            Next h
+        Next i
+        For m = 0 To 11
+            dpm1 = DaysPerMonth(m)
+            d0 = tnr(m + 1, sy(m + 1))
+            rr = rri(m)
+            n = Min(rdi(m), dpm1)
+            If rr < 1.05 * n Then n = Int(rr / 1.05)
+            If rr > 0 And n = 0 Then n = 1
+            If n = 0 Then Continue For
+            km = 0 : ks = 0
+            For j = 0 To dpm1 - 1 : km += Max(ktdy(d0 + j), 0) / dpm1 : Next j
+            For j = 0 To dpm1 - 1 : ks += (Max(ktdy(d0 + j), 0) - km) ^ 2 / dpm1 : Next j
+            For j = 0 To dpm1 - 1
+                idx(j) = j
+                score(j) = Max(ktdy(d0 + j), 0) + 0.5 * Sqrt(ks) * Gauss() + 0.001 * Rnd()
+            Next j
+            Array.Sort(score, idx, 0, dpm1)
+            es = 0
+            For j = 0 To n - 1
+                e(j) = -Log(1 - Rnd())
+                es += e(j)
+            Next j
+            For j = 0 To n - 1
+                i = d0 + idx(j)
+                If rr >= 1.05 * n And es > 0 Then amt = 1.05 + (rr - 1.05 * n) * e(j) / es Else amt = rr / n
+                dur = Min(24, Max(1, Ceiling(amt / (0.5 + 2.5 * Rnd()))))
+                st = Int(Rnd() * (25 - dur))
+                If st > 24 - dur Then st = 24 - dur
+                ws1 = 0
+                For h = st To st + dur - 1
+                    wt(h) = 1 + Rnd()
+                    ws1 += wt(h)
+                Next h
+                For h = st To st + dur - 1
+                    ppt(i, h) = amt * wt(h) / ws1
+                    rr_dy(i) += ppt(i, h)
+                Next h
+            Next j
+        Next m
     End Sub
 
+    ''' <summary>
+    ''' wet = 1 in hours with precipitation, else 0; wet hours are overcast, bew at least 7
+    ''' octas; bgi(m) the monthly means of bew again, bgi(12) their mean.
+    ''' </summary>
     Public Sub wetdry()
-        ' to be written: generator issue
+        Dim nd, i, h, m As Short
+        Dim s(11) As Double
+        nd = DayTable()
+        For i = 0 To nd - 1
+            For h = 0 To 23
+                If ppt(i, h) > 0 Then
+                    wet(i, h) = 1
+                    If bew(i, h) < 7 Then bew(i, h) = 7
+                Else
+                    wet(i, h) = 0
+                End If
+                s(dmon(i)) += bew(i, h)
+            Next h
+        Next i
+        bgi(12) = 0
+        For m = 0 To 11
+            bgi(m) = s(m) / (DaysPerMonth(m) * 24)
+            bgi(12) += bgi(m) / 12
+        Next m
     End Sub
 
+    ''' <summary>
+    ''' Dew point of hour h of day i: tdh moved by sh, in wet hours (wrh > 0) the dew point of
+    ''' relative humidity wrh; never above ta.
+    ''' </summary>
+    Private Function HourTd(ByVal i As Short, ByVal h As Short, ByVal sh As Single, ByVal tdh(,) As Single, ByVal wrh(,) As Single) As Single
+        If wrh(i, h) > 0 Then HourTd = TdfRH(ta(i, h), wrh(i, h)) Else HourTd = tdh(i, h) + sh
+        If HourTd > ta(i, h) Then HourTd = ta(i, h)
+    End Function
+
+    ''' <summary>
+    ''' Hourly dew point tatp, relative humidity rh and pressure prs. The day's dew point is the
+    ''' curve through tdi(m) plus 0.6 times the day's temperature anomaly plus a first-order
+    ''' autoregressive part (lag-one correlation 0.7, spread 1.5 K), straight from noon to noon,
+    ''' so rh = 100·ep(tatp)/ep(ta) runs opposite to ta; wet hours get rh 93 to 99. The dew point
+    ''' is then moved, smoothly over the year, until each month's mean rh is rhi(m). prs is the
+    ''' ICAO standard atmosphere at the altitude, 1013.25·(1 − 0.0065·z/288.15)^5.255 hPa;
+    ''' ppi(m) its monthly means and ppi(12) their mean.
+    ''' </summary>
     Public Sub HumidGen()
-        ' to be written: generator issue
+        Dim nd, i, h, m, j, pass, it As Short
+        Dim tdd(365), corr(365), e(11) As Single
+        Dim tdh(365, 23), wrh(365, 23) As Single
+        Dim baseT(), baseD(), cc() As Single
+        Dim a, lo, up, s, p, er As Single
+        nd = DayTable()
+        For m = 0 To 11
+            If tdi(m) < -90 Or rhi(m) <= 0 Then NotPossFlag = -1 : Exit Sub
+        Next m
+        For i = 0 To nd - 1
+            For h = 0 To 23
+                If ta(i, h) < -90 Then NotPossFlag = -1 : Exit Sub
+            Next h
+        Next i
+        Rnd(-1)
+        Randomize(RandomSeed + 4)
+        baseT = MonthCurve(tti, nd)
+        baseD = MonthCurve(tdi, nd)
+        a = 1.5 * Gauss()
+        For i = 0 To nd - 1
+            a = 0.7 * a + 1.5 * Sqrt(0.51) * Gauss()
+            tdd(i) = baseD(i) + 0.6 * (taday(i) - baseT(i)) + a
+            corr(i) = 0
+        Next i
+        For i = 0 To nd - 1
+            For h = 0 To 23
+                If h < 12 Then
+                    If i = 0 Then j = nd - 1 Else j = i - 1
+                    tdh(i, h) = tdd(j) + (tdd(i) - tdd(j)) * (h + 12) / 24
+                Else
+                    If i = nd - 1 Then j = 0 Else j = i + 1
+                    tdh(i, h) = tdd(i) + (tdd(j) - tdd(i)) * (h - 12) / 24
+                End If
+                If wet(i, h) = 1 Then wrh(i, h) = 93 + 6 * Rnd() Else wrh(i, h) = 0
+            Next h
+        Next i
+        For pass = 1 To 6
+            er = 0
+            For m = 0 To 11
+                lo = -40
+                up = 40
+                For it = 1 To 30
+                    e(m) = (lo + up) / 2
+                    s = 0
+                    For j = 0 To DaysPerMonth(m) - 1
+                        i = j + tnr(m + 1, sy(m + 1))
+                        For h = 0 To 23
+                            s += 100 * ep(HourTd(i, h, corr(i) + e(m), tdh, wrh)) / ep(ta(i, h))
+                        Next h
+                    Next j
+                    If s / (DaysPerMonth(m) * 24) > rhi(m) Then up = e(m) Else lo = e(m)
+                Next it
+                er = Max(er, Abs(e(m)))
+            Next m
+            If pass = 6 Or er < 0.05 Then
+                For i = 0 To nd - 1 : corr(i) += e(dmon(i)) : Next i
+                Exit For
+            End If
+            cc = MonthCurve(e, nd)
+            For i = 0 To nd - 1 : corr(i) += cc(i) : Next i
+        Next pass
+        p = 1013.25 * (1 - 0.0065 * altitude / 288.15) ^ 5.255
+        For m = 0 To 12 : ppi(m) = 0 : Next m
+        For i = 0 To nd - 1
+            For h = 0 To 23
+                tatp(i, h) = HourTd(i, h, corr(i), tdh, wrh)
+                rh(i, h) = 100 * ep(tatp(i, h)) / ep(ta(i, h))
+                prs(i, h) = p
+                ppi(dmon(i)) += p / (DaysPerMonth(dmon(i)) * 24)
+            Next h
+        Next i
+        For m = 0 To 11 : ppi(12) += ppi(m) / 12 : Next m
     End Sub
 
+    ''' <summary>
+    ''' Long-wave radiation. From the sky, ird = ε·σ·T⁴ with the clear-sky emissivity of Brutsaert
+    ''' (1975), 1.24·(e/T)^(1/7) (e vapour pressure in hPa, T air temperature in K), and the
+    ''' cloud correction of Crawford & Duchon (1999), ε = c + (1 − c)·ε_clear, with the cloud
+    ''' fraction c = bew/8. From the ground, taken at air temperature with emissivity 0.97, the
+    ''' emission plus the reflected part of ird, stored negative in iru. Monthly means irdmon and
+    ''' irumon, index 12 their mean.
+    ''' </summary>
     Public Sub LWaveGen()
-        ' to be written: generator issue
+        Const sb As Single = 0.0000000567
+        Dim nd, i, h, m As Short
+        Dim tk, c As Single
+        nd = DayTable()
+        For i = 0 To nd - 1
+            For h = 0 To 23
+                If ta(i, h) < -90 Or tatp(i, h) < -90 Then NotPossFlag = -1 : Exit Sub
+            Next h
+        Next i
+        For m = 0 To 12
+            irdmon(m) = 0
+            irumon(m) = 0
+        Next m
+        For i = 0 To nd - 1
+            m = dmon(i)
+            For h = 0 To 23
+                tk = ta(i, h) + 273.15
+                c = Min(Max(bew(i, h) / 8, 0), 1)
+                ird(i, h) = (c + (1 - c) * 1.24 * (ep(tatp(i, h)) / tk) ^ (1 / 7)) * sb * tk ^ 4
+                iru(i, h) = -(0.97 * sb * tk ^ 4 + 0.03 * ird(i, h))
+                irdmon(m) += ird(i, h) / (DaysPerMonth(m) * 24)
+                irumon(m) += iru(i, h) / (DaysPerMonth(m) * 24)
+            Next h
+        Next i
+        For m = 0 To 11
+            irdmon(12) += irdmon(m) / 12
+            irumon(12) += irumon(m) / 12
+        Next m
     End Sub
 
 End Module
