@@ -634,9 +634,9 @@ Module mngen
     End Sub
 
     ''' <summary>
-    ''' Long-wave radiation. From the sky, ird = ε·σ·T⁴ with the clear-sky emissivity of Brutsaert
-    ''' (1975), 1.24·(e/T)^(1/7) (e vapour pressure in hPa, T air temperature in K), and the
-    ''' cloud correction of Crawford & Duchon (1999), ε = c + (1 − c)·ε_clear, with the cloud
+    ''' Long-wave radiation. From the sky, ird = ε·σ·T⁴ with the clear-sky emissivity of Prata
+    ''' (1996), 1 − (1 + w)·exp(−√(1.2 + 3w)), w = 46.5·e/T (e vapour pressure in hPa, T air
+    ''' temperature in K), and the cloud correction of Crawford & Duchon (1999), ε = c + (1 − c)·ε_clear, with the cloud
     ''' fraction c = bew/8. From the ground, taken at air temperature with emissivity 0.97, the
     ''' emission plus the reflected part of ird, stored negative in iru. Monthly means irdmon and
     ''' irumon, index 12 their mean.
@@ -644,7 +644,7 @@ Module mngen
     Public Sub LWaveGen()
         Const sb As Single = 0.0000000567
         Dim nd, i, h, m As Short
-        Dim tk, c As Single
+        Dim tk, c, w As Single
         nd = DayTable()
         For i = 0 To nd - 1
             For h = 0 To 23
@@ -660,7 +660,8 @@ Module mngen
             For h = 0 To 23
                 tk = ta(i, h) + 273.15
                 c = Min(Max(bew(i, h) / 8, 0), 1)
-                ird(i, h) = (c + (1 - c) * 1.24 * (ep(tatp(i, h)) / tk) ^ (1 / 7)) * sb * tk ^ 4
+                w = 46.5 * ep(tatp(i, h)) / tk
+                ird(i, h) = (c + (1 - c) * (1 - (1 + w) * Exp(-Sqrt(1.2 + 3 * w)))) * sb * tk ^ 4
                 iru(i, h) = -(0.97 * sb * tk ^ 4 + 0.03 * ird(i, h))
                 irdmon(m) += ird(i, h) / (DaysPerMonth(m) * 24)
                 irumon(m) += iru(i, h) / (DaysPerMonth(m) * 24)
