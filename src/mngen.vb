@@ -625,7 +625,7 @@ Module mngen
         For i = 0 To nd - 1
             For h = 0 To 23
                 tatp(i, h) = HourTd(i, h, corr(i), tdh, wrh)
-                rh(i, h) = 100 * ep(tatp(i, h)) / ep(ta(i, h))
+                rh(i, h) = Min(100 * ep(tatp(i, h)) / ep(ta(i, h)), 100)
                 prs(i, h) = p
                 ppi(dmon(i)) += p / (DaysPerMonth(dmon(i)) * 24)
             Next h
@@ -636,10 +636,10 @@ Module mngen
     ''' <summary>
     ''' Long-wave radiation. From the sky, ird = ε·σ·T⁴ with the clear-sky emissivity of Prata
     ''' (1996), 1 − (1 + w)·exp(−√(1.2 + 3w)), w = 46.5·e/T (e vapour pressure in hPa, T air
-    ''' temperature in K), and the cloud correction of Crawford & Duchon (1999), ε = c + (1 − c)·ε_clear, with the cloud
-    ''' fraction c = bew/8. From the ground, taken at air temperature with emissivity 0.97, the
-    ''' emission plus the reflected part of ird, stored negative in iru. Monthly means irdmon and
-    ''' irumon, index 12 their mean.
+    ''' temperature in K), and the cloud correction of Konzelmann et al. (1994),
+    ''' ε = ε_clear·(1 − n⁴) + 0.952·n⁴ with the cloud fraction n = bew/8. From the ground, taken
+    ''' at air temperature with emissivity 0.97, the emission plus the reflected part of ird,
+    ''' stored negative in iru. Monthly means irdmon and irumon, index 12 their mean.
     ''' </summary>
     Public Sub LWaveGen()
         Const sb As Single = 0.0000000567
@@ -659,9 +659,9 @@ Module mngen
             m = dmon(i)
             For h = 0 To 23
                 tk = ta(i, h) + 273.15
-                c = Min(Max(bew(i, h) / 8, 0), 1)
+                c = Min(Max(bew(i, h) / 8, 0), 1) ^ 4
                 w = 46.5 * ep(tatp(i, h)) / tk
-                ird(i, h) = (c + (1 - c) * (1 - (1 + w) * Exp(-Sqrt(1.2 + 3 * w)))) * sb * tk ^ 4
+                ird(i, h) = ((1 - c) * (1 - (1 + w) * Exp(-Sqrt(1.2 + 3 * w))) + 0.952 * c) * sb * tk ^ 4
                 iru(i, h) = -(0.97 * sb * tk ^ 4 + 0.03 * ird(i, h))
                 irdmon(m) += ird(i, h) / (DaysPerMonth(m) * 24)
                 irumon(m) += iru(i, h) / (DaysPerMonth(m) * 24)
