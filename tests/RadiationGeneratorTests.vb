@@ -2,14 +2,6 @@
 ' of mngen (README, "Solar radiation generators") leave in the module globals.
 Public Class RadiationGeneratorTests
 
-    Private Shared Function DataDir() As String
-        Dim d As New IO.DirectoryInfo(AppContext.BaseDirectory)
-        Do Until IO.File.Exists(IO.Path.Combine(d.FullName, "data", "dat2005pwv.mdb"))
-            d = d.Parent
-        Loop
-        Return IO.Path.Combine(d.FullName, "data") & "/"
-    End Function
-
     ''' <summary>
     ''' The Swiss (46.9 N 8.1 E) or the US site (40.3 N 99.6 W) through get_meteo_m, from STyp 0.
     ''' </summary>

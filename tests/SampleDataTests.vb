@@ -3,18 +3,6 @@
 Public Class SampleDataTests
 
     ''' <summary>
-    ''' The repo's data/ directory as an absolute path ending with "/", found upwards from the test
-    ''' assembly.
-    ''' </summary>
-    Private Shared Function DataDir() As String
-        Dim d As New IO.DirectoryInfo(AppContext.BaseDirectory)
-        Do Until IO.File.Exists(IO.Path.Combine(d.FullName, "data", "dat2005pwv.mdb"))
-            d = d.Parent
-        Loop
-        Return IO.Path.Combine(d.FullName, "data") & "/"
-    End Function
-
-    ''' <summary>
     ''' get_meteo_m starts from the station type the previous call left in STyp, so each site
     ''' starts from 0 (an interpolated site).
     ''' </summary>

@@ -2,19 +2,11 @@ Public Class WeatherGeneratorTests
 
     Private Shared ReadOnly Jan0 As Short() = {0, 31, 59, 90, 120, 151, 181, 212, 243, 273, 304, 334, 365}
 
-    Private Shared Function DataPath() As String
-        Dim d As New System.IO.DirectoryInfo(AppContext.BaseDirectory)
-        While Not System.IO.File.Exists(System.IO.Path.Combine(d.FullName, "data", "dat2005pwv.mdb"))
-            d = d.Parent
-        End While
-        Return System.IO.Path.Combine(d.FullName, "data") & "/"
-    End Function
-
     ''' <summary>get_meteo_ll at an interpolated site (STyp 0), files under the temp folder.</summary>
     Private Shared Function Year(lat As Single, lon As Single, type As Integer, name As String) As Integer
         STyp = 0
         Dim f = System.IO.Path.Combine(System.IO.Path.GetTempPath(), name)
-        Return get_meteo_ll(lat, lon, -999, f & ".epw", f & ".txt", DataPath(), type, 1)
+        Return get_meteo_ll(lat, lon, -999, f & ".epw", f & ".txt", DataDir(), type, 1)
     End Function
 
     Private Shared Function MonthMean(a(,) As Single, m As Integer) As Double
@@ -98,7 +90,7 @@ Public Class WeatherGeneratorTests
     <Fact>
     Public Sub UsSiteHumidityPressureAndLongWave()
         STyp = 0
-        Dim o = get_meteo_m(40.3F, -99.6F, 800, -6, 0, 1996, 2005, DataPath())
+        Dim o = get_meteo_m(40.3F, -99.6F, 800, -6, 0, 1996, 2005, DataDir())
         Assert.Equal(0.0F, o.fd(0, 14))
         Dim p As Single = 1013.25 * (1 - 0.0065 * 800 / 288.15) ^ 5.255
         For m = 0 To 11
