@@ -2,7 +2,6 @@
 ' members that telravik calls and hands the work on to Microsoft.Data.Sqlite: the file named by
 ' "Data Source=" in a Jet connection string is opened as a SQLite database; the Provider and
 ' password parts are ignored. Jet's positional ? markers are bound in the order of AddWithValue.
-Imports Microsoft.Data.Sqlite
 
 Namespace System.Data.OleDb
 
