@@ -97,7 +97,7 @@ Module mngen
     ''' Reads CMTabName (datadir & "cmtable.rdm") into CMx: 5 records of 252 Single, record k + 1
     ''' for the class of monthly mean clearness index 0.3 + 0.1 k. A record holds the quantiles at
     ''' p = (j + 0.5) / 252 of the daily clearness index distribution of Bendt, Collares-Pereira
-    ''' and Rabl (1981) for that monthly mean (tools/cmtable makes the file). A missing or short
+    ''' and Rabl (1981) for that monthly mean (tools/datamaker makes the file). A missing or short
     ''' file sets NotPossFlag = -1.
     ''' </summary>
     Public Sub CM_read()

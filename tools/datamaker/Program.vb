@@ -66,6 +66,7 @@ Module DataMaker
         MakeSRegRast()
         MakeSatellite()
         MakeZonalMeans()
+        MakeCmTable()
         For Each name As String In {"sdkorr.txt", "station_hhor3.txt"}
             File.WriteAllBytes(outdir & name, New Byte() {})
         Next
@@ -445,4 +446,44 @@ Module DataMaker
             WriteText("zonalmean_" & names(q) & ".txt", lines)
         Next
     End Sub
+
+    ''' <summary>
+    ''' cmtable.rdm, the table CM_read (src/mngen.vb) reads: 5 records of 252 Single, one for each
+    ''' class of the monthly mean clearness index Kbar = 0.3, 0.4, 0.5, 0.6, 0.7 (the five classes of
+    ''' the generalised curves of Liu and Jordan 1960). Record k holds the quantiles Kt(p) at
+    ''' p = (j + 0.5) / 252, j = 0 to 251, of the daily clearness index distribution of Bendt,
+    ''' Collares-Pereira and Rabl (1981):
+    '''   F(Kt) = (exp(g Kmin) - exp(g Kt)) / (exp(g Kmin) - exp(g Kmax)),
+    '''   Kmin = 0.05, Kmax = 0.6313 + 0.267 Kbar - 11.9 (Kbar - 0.75)^8,
+    ''' with g chosen so that the mean of the distribution is Kbar (found by bisection).
+    ''' </summary>
+    Sub MakeCmTable()
+        Dim zeile(251) As Single
+        Dim kbar, kmin, kmax, lo, hi, g, e1, e2 As Double
+        Dim fn As Integer = NewGrid("cmtable.rdm", 1008)
+        For k As Integer = 0 To 4
+            kbar = 0.3 + 0.1 * k
+            kmin = 0.05
+            kmax = 0.6313 + 0.267 * kbar - 11.9 * (kbar - 0.75) ^ 8
+            lo = -60 : hi = 60
+            For it As Integer = 1 To 200
+                g = (lo + hi) / 2
+                If CmMean(g, kmin, kmax) < kbar Then lo = g Else hi = g
+            Next it
+            e1 = Exp(g * kmin) : e2 = Exp(g * kmax)
+            For j As Integer = 0 To 251
+                zeile(j) = Log(e1 - (j + 0.5) / 252 * (e1 - e2)) / g
+            Next j
+            FilePut(fn, zeile, k + 1, False)
+        Next k
+        FileClose(fn)
+    End Sub
+
+    ' Mean of the Bendt et al. distribution for g, Kmin and Kmax.
+    Function CmMean(g As Double, kmin As Double, kmax As Double) As Double
+        If Abs(g) < 0.000001 Then Return (kmin + kmax) / 2
+        Dim e1 As Double = Exp(g * kmin), e2 As Double = Exp(g * kmax)
+        Return ((kmin - 1 / g) * e1 - (kmax - 1 / g) * e2) / (e1 - e2)
+    End Function
+
 End Module
