@@ -15,6 +15,28 @@ Module TestData
         Return IO.Path.Combine(d.FullName, "data") & "/"
     End Function
 
+    ''' <summary>
+    ''' A new temporary data directory, ending with "/", that links every file of DataDir() but the
+    ''' databases, which are copied; each statement of sql then runs on the copy of db.
+    ''' </summary>
+    Function DataWith(db As String, ParamArray sql() As String) As String
+        Dim dir As String = IO.Directory.CreateTempSubdirectory("telravik").FullName & "/"
+        For Each file As String In IO.Directory.GetFiles(DataDir())
+            If file.EndsWith(".mdb") Then
+                IO.File.Copy(file, dir & IO.Path.GetFileName(file))
+            Else
+                IO.File.CreateSymbolicLink(dir & IO.Path.GetFileName(file), file)
+            End If
+        Next
+        Dim connection As New Data.OleDb.OleDbConnection("Data Source=" & dir & db)
+        connection.Open()
+        For Each statement As String In sql
+            Call New Data.OleDb.OleDbCommand(statement, connection).ExecuteNonQuery()
+        Next
+        connection.Close()
+        Return dir
+    End Function
+
     Function TempFile(name As String) As String
         Return IO.Path.Combine(IO.Path.GetTempPath(), "telravik_" & name)
     End Function
