@@ -133,7 +133,7 @@ Partial Module InterPolation
                         For jj = 0 To 11
                             Jahr = jj + 1
                             DDi2(jj, iii) = Reader("dd" & Jahr)
-                            DDi2(12, iii) = DDi2(12, iii) + DDi2(jj, iii)
+                            If DDi2(12, iii) <> -999 Then DDi2(12, iii) = DDi2(12, iii) + DDi2(jj, iii)
                             ' A month adds to the vector sum only when both its direction and its
                             ' speed are above -900.
                             If DDi2(jj, iii) > -900 And FFi2(jj, iii) > -900 And DDi2(12, iii) <> -999 Then
@@ -343,12 +343,13 @@ Partial Module InterPolation
                 Reader = Befehl.ExecuteReader
                 If Reader.HasRows Then
                     While Reader.Read
+                        DDi2(12, iii) = 0
                         i = 0
                         j = 0
                         For jj = 0 To 11
                             Jahr = jj + 1
                             DDi2(jj, iii) = Reader("dd" & Jahr)
-                            DDi2(12, iii) = DDi2(12, iii) + DDi2(jj, iii)
+                            If DDi2(12, iii) <> -999 Then DDi2(12, iii) = DDi2(12, iii) + DDi2(jj, iii)
                             If DDi2(jj, iii) > -900 And FFi2(jj, iii) > -900 And DDi2(12, iii) <> -999 Then
                                 j = FFi2(jj, iii) * Math.Cos(DDi2(jj, iii) * 0.01745329) + j
                                 i = FFi2(jj, iii) * Math.Sin(DDi2(jj, iii) * 0.01745329) + i
