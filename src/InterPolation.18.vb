@@ -67,7 +67,7 @@ Partial Module InterPolation
 
     Sub calc_timezone()
         Dim zifile As Short
-        Dim ttz(360) As Single
+        Dim ttz(359) As Single
         Dim piz As Short
         Dim plz As Short
 
@@ -92,8 +92,9 @@ Partial Module InterPolation
             End If
             FileGet(zifile, ttz, piz)
             FileClose(zifile)
-            ' The grid value is stored with the opposite sign, so it is negated here.
-            IZZone = -(ttz(plz))
+            ' The grid value is stored with the opposite sign, so it is negated here. Column plz is
+            ' 1-based and sits at element plz - 1.
+            IZZone = -(ttz(plz - 1))
             ' If the grid value is more than 3 hours away from the zone that the longitude gives,
             ' the longitude zone is used. For example, longitude 16.4 gives Fix(1.59) = 1.
             If Abs(IZZone - Fix(longitude / 15 + 0.5)) > 3 Then
@@ -102,6 +103,7 @@ Partial Module InterPolation
         Catch ex As Exception
             ' If the file cannot be read, the zone falls back to 0.
             IZZone = 0
+            FileClose(zifile)
         End Try
     End Sub
 

@@ -24,4 +24,13 @@ Public Class StationReadTests
         Next
     End Sub
 
+    ' The time zone is read from the site's own cell of a 360-value record: (46, 29) is in the
+    ' UTC+1 block, its eastern neighbour (46, 30) is not.
+    <Fact>
+    Public Sub TimeZoneIsTheSitesOwnCell()
+        STyp = 0
+        get_meteo_m(46.9, 29.5, 500, -99, 0, 1996, 2005, DataDir())
+        Assert.Equal(1.0F, IZZone)
+    End Sub
+
 End Class

@@ -314,17 +314,14 @@ Module DataMaker
     End Sub
 
     Sub MakeTimezone()
-        ' Flat position p = (row - 1) * 360 + lon cell + 181 with row = lat cell + 91, so each
-        ' record's first value belongs to the row below, and one value follows the last record.
+        ' Record lat cell + 91 holds the 360 cells of that latitude, element lon cell + 180.
         Dim n As Integer = NewGrid("timezone.rdm", 1440)
         Dim row(359) As Single
-        For r As Integer = 1 To 181
+        For r As Integer = 1 To 180
             For e As Integer = 0 To 359
-                Dim p As Integer = (r - 1) * 360 + e
-                Dim ilat As Integer = Min(89, CInt(Floor((p - 1) / 360)) - 90)
-                row(e) = -UtcOffset(Max(-90, ilat), FloorMod(p - 1, 360) - 180)
+                row(e) = -UtcOffset(r - 91, e - 180)
             Next
-            If r <= 180 Then FilePut(n, row, r) Else FilePut(n, row(0), r)
+            FilePut(n, row, r)
         Next
         FileClose(n)
     End Sub
