@@ -34,6 +34,7 @@ Partial Module InterPolation
             connectionSTNU.Close()
         Catch ex As Exception
             Dim myerror As String = ex.Message
+            Throw New Exception("-1")
         End Try
     End Sub
 
@@ -62,6 +63,7 @@ Partial Module InterPolation
         Catch ex As Exception
             Dim myerror As String = ex.Message
             connectionSTNU.Close()
+            Throw New Exception("-1")
         End Try
     End Sub
 
