@@ -11,7 +11,7 @@ Partial Module InterPolation
 
         ' The record length of 576 bytes is 144 Singles of 4 bytes each, matching q(0..143). Each
         ' record is one station, selected by DRYNr.
-        FileOpen(ih, datadir & "\drymm2.rdm", OpenMode.Random, OpenAccess.Read, , 576)
+        FileOpen(ih, datadir & "drymm2.rdm", OpenMode.Random, OpenAccess.Read, , 576)
         ' Each record holds twelve monthly values per quantity, stored in blocks of 12 at fixed
         ' offsets.
         FileGet(ih, q, DRYNr)
@@ -81,7 +81,7 @@ Partial Module InterPolation
         ' ffi(12) is still the twelve-month sum here, because it is divided only further down; its
         ' sign matches the mean.
         If ffi(12) <= 0.0# Then
-            ddi(12) = CShort(ddi(12) = ddi(12) / 12)
+            ddi(12) = -999
         ElseIf ffei(12) > 0.0# Then
             ddi(12) = 90 - 57.29577951# * Math.Atan(ffni(12) / ffei(12))
         ElseIf ffei(12) < 0.0# Then
@@ -138,7 +138,7 @@ Partial Module InterPolation
                 SHHF = False
                 SKuerzel = "SMAD"
             Case 106
-                DRYNr = 2
+                DRYNr = 1
                 SMANr = 14
                 SHHF = True
                 SKuerzel = "ALTD"
