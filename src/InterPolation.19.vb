@@ -6,7 +6,7 @@ Partial Module InterPolation
         Dim mnm(13) As Short, mntag(13) As Short
         Dim nra As Short, k As Short, i As Short, j As Short, mona As Short
 
-        Dim nreinlsg As Short, dsum As Single
+        Dim nreinlsg As Short, dsum As Single, rrsum(12) As Single
 
         ffei(12) = 0 : ffni(12) = 0 : tti(12) = 0 : rhi(12) = 0 : ppi(12) = 0 : ghi(12) = 0
         ffi(12) = 0 : tdi(12) = 0 : tpsi(12) = 0 : bgi(12) = 0 : rri(12) = 0 : sdi(12) = 0
@@ -37,6 +37,9 @@ Partial Module InterPolation
                     nreinlsg = 0
                     taday(i) = 0
                     ghdm(i) = 0
+                    ' dsum still holds the previous day's precipitation and mona that day's month
+                    ' here, so the rain day is counted before mona moves on (dsum is 0 on day 0).
+                    If dsum > 10 Then rdi(mona) = rdi(mona) + 1
                     mona = 0
                     ' Maps day number i+1 to month index 0..11 using non-leap cumulative month
                     ' ends.
@@ -66,10 +69,7 @@ Partial Module InterPolation
                         Case Is <= 366
                             mona = 11
                     End Select
-                    ' dsum still holds the previous day's precipitation here, so it must be tested
-                    ' before the reset below.
                     If i > 0 Then
-                        If dsum > 10 Then rdi(mona) = rdi(mona) + 1
                         If taminday(i) < minti(mona) Then minti(mona) = taminday(i)
                         If tamaxday(i) > maxti(mona) Then maxti(mona) = tamaxday(i)
                         tamindm(mona) = tamindm(mona) + taminday(i)
@@ -183,10 +183,10 @@ Partial Module InterPolation
 
                     irdmon(mona) = irdmon(mona) + ird(i, nreinlsg)
                     irvmon(mona) = irvmon(mona) + irv(i, nreinlsg)
-                    ' Only non-negative hourly precipitation is summed. CShort rounds the running
-                    ' total at every step, and mntag counts the hours that were used.
+                    ' Only non-negative hourly precipitation is summed, in rrsum so that tenths are
+                    ' kept, and mntag counts the hours that were used.
                     If ppt(i, nreinlsg) >= 0 Then
-                        rri(mona) = CShort(rri(mona) + ppt(i, nreinlsg))
+                        rrsum(mona) = rrsum(mona) + ppt(i, nreinlsg)
                         mntag(mona) = mntag(mona) + 1
                     End If
                     sdi(mona) = -999
@@ -257,7 +257,7 @@ Partial Module InterPolation
             ' Monthly precipitation is kept only with more than 300 valid hours; otherwise it is
             ' -999.
             If mntag(mona) > 300 Then
-                rri(mona) = rri(mona)
+                rri(mona) = CShort(rrsum(mona))
             Else
                 rri(mona) = -999
             End If
@@ -293,6 +293,7 @@ Partial Module InterPolation
                 ddi(mona) = 180
             End If
         Next mona
+        If Array.IndexOf(rri, -999S, 0, 12) >= 0 Then rri(12) = -999
         ' Annual values are the plain mean of the 12 monthly means, so every month has equal
         ' weight whatever its length.
         ffei(12) = ffei(12) / 12
@@ -310,7 +311,7 @@ Partial Module InterPolation
         bgi(12) = -999
         sdi(12) = -999
         If ffi(12) <= 0 Then
-            ddi(12) = ddi(12) = ddi(12) / 12
+            ddi(12) = -999
         ElseIf ffei(12) > 0 Then
             ddi(12) = CShort(90 - 57.29577951 * Math.Atan(ffni(12) / ffei(12)))
         ElseIf ffei(12) < 0 Then
