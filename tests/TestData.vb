@@ -16,13 +16,14 @@ Module TestData
     End Function
 
     ''' <summary>
-    ''' A new temporary data directory, ending with "/", that links every file of DataDir() but the
-    ''' databases, which are copied; each statement of sql then runs on the copy of db.
+    ''' A new temporary data directory, ending with "/", that links the large grids of DataDir() and
+    ''' copies the other files (CM_read takes cmtable.rdm's length, which a link would not give);
+    ''' each statement of sql then runs on the copy of db.
     ''' </summary>
     Function DataWith(db As String, ParamArray sql() As String) As String
         Dim dir As String = IO.Directory.CreateTempSubdirectory("telravik").FullName & "/"
         For Each file As String In IO.Directory.GetFiles(DataDir())
-            If file.EndsWith(".mdb") Then
+            If New IO.FileInfo(file).Length < 100000 Then
                 IO.File.Copy(file, dir & IO.Path.GetFileName(file))
             Else
                 IO.File.CreateSymbolicLink(dir & IO.Path.GetFileName(file), file)
