@@ -86,9 +86,10 @@ Partial Module InterPolation
             j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
             z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
 
-            ' Wraps the east edge. For longitude 178 and larad 4, z = 182 becomes -178 and j1 =
-            ' 174.
+            ' Wraps the east and west edges. For longitude 178 and larad 4, z = 182 becomes -178 and
+            ' j1 = 174; for longitude -178, j1 = -182 becomes 178.
             If (z > 180) Then z = z - 360
+            If (j1 < -180) Then j1 = j1 + 360
 
             ' When j1 > z after wrapping, the box crosses the 180° meridian. The longitude test
             ' then becomes an OR of the two sides.
@@ -134,18 +135,19 @@ l_111:
             z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
 
             If (z > 180) Then z = z - 360
+            If (j1 < -180) Then j1 = j1 + 360
 
             If (j1 > z) Then
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 1)"
                 End If
             Else
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 1)"
                 End If
             End If
 
@@ -172,18 +174,19 @@ l_112:
             z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
 
             If (z > 180) Then z = z - 360
+            If (j1 < -180) Then j1 = j1 + 360
 
             If (j1 > z) Then
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 1)"
                 End If
             Else
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 1)"
                 End If
             End If
             SQLstring1 = sqlwhere
@@ -208,18 +211,19 @@ l_113:
             z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
 
             If (z > 180) Then z = z - 360
+            If (j1 < -180) Then j1 = j1 + 360
 
             If (j1 > z) Then
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 1)"
                 End If
             Else
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 1)"
                 End If
             End If
 
@@ -236,9 +240,7 @@ l_114:
             j2 = CShort(Fix(System.Math.Round(latitude + 20, 0)))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
-                ' From this step on, the longitude half-width stays at 10/cos(latitude) while the
-                ' latitude band keeps growing.
-                larad = CSng(System.Math.Round(10 / System.Math.Cos(CDbl(latrad)), 0))
+                larad = CSng(System.Math.Round(20 / System.Math.Cos(CDbl(latrad)), 0))
                 If larad > 180 - 1 Then larad = 180 - 1
             Else
                 larad = 180 - 1
@@ -248,18 +250,19 @@ l_114:
             z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
 
             If (z > 180) Then z = z - 360
+            If (j1 < -180) Then j1 = j1 + 360
 
             If (j1 > z) Then
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 1)"
                 End If
             Else
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 1)"
                 End If
             End If
 
@@ -275,7 +278,7 @@ l_115:
             j2 = CShort(Fix(System.Math.Round(latitude + 30, 0)))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
-                larad = CSng(System.Math.Round(10 / System.Math.Cos(CDbl(latrad)), 0))
+                larad = CSng(System.Math.Round(30 / System.Math.Cos(CDbl(latrad)), 0))
                 If larad > 180 - 1 Then larad = 180 - 1
             Else
                 larad = 180 - 1
@@ -285,18 +288,19 @@ l_115:
             z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
 
             If (z > 180) Then z = z - 360
+            If (j1 < -180) Then j1 = j1 + 360
 
             If (j1 > z) Then
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and (lon > " & j1 & " or lon < " & z & ") and (yn_td2 = 1)"
                 End If
             Else
                 If Period_Adaption = 0 Then
                     sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td1 = 1)"
                 Else
-                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 2)"
+                    sqlwhere = "lat > " & ind1 & " and lat < " & j2 & " and lon > " & j1 & " and lon < " & z & " and (yn_td2 = 1)"
                 End If
             End If
 

@@ -122,9 +122,13 @@ Partial Module InterPolation
             End If
             lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
             lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
-            ' Only the eastern edge is wrapped, e.g. 178 + 4 = 182 becomes -178.
+            ' Edges past ±180 are wrapped, e.g. 178 + 4 = 182 becomes -178 and -178 - 4 = -182
+            ' becomes 178.
             If lond > 180 Then
                 lond = lond - 360
+            End If
+            If lono < -180 Then
+                lono = lono + 360
             End If
             ' After wrapping, the west edge is greater than the east edge, so the box spans the
             ' ±180 meridian and the longitude test becomes an OR.
@@ -158,6 +162,9 @@ Partial Module InterPolation
                 If lond > 180 Then
                     lond = lond - 360
                 End If
+                If lono < -180 Then
+                    lono = lono + 360
+                End If
                 If lono > lond Then
                     dbsel = "lat > " & lato & " and lat < " & latd & " and (lon > " & lono & " or lon < " & lond & ")"
                 Else
@@ -187,6 +194,9 @@ Partial Module InterPolation
             If lond > 180 Then
                 lond = lond - 360
             End If
+            If lono < -180 Then
+                lono = lono + 360
+            End If
             If lono > lond Then
                 dbsel = "lat > " & lato & " and lat < " & latd & " and (lon > " & lono & " or lon < " & lond & ")"
             Else
@@ -214,6 +224,9 @@ Partial Module InterPolation
             If lond > 180 Then
                 lond = lond - 360
             End If
+            If lono < -180 Then
+                lono = lono + 360
+            End If
             If lono > lond Then
                 dbsel = "lat > " & lato & " and lat < " & latd & " and (lon > " & lono & " or lon < " & lond & ")"
             Else
@@ -230,9 +243,7 @@ Partial Module InterPolation
             lato = CShort(Fix(Round(globaldefinitions.latitude - 20, 0)))
             latd = CShort(Fix(Round(globaldefinitions.latitude + 20, 0)))
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                ' The longitude half-width stays at 10 / cos(latitude) here, while the latitude
-                ' band widens to ±20 degrees.
-                xatan = CSng(Round(10 / Cos(globaldefinitions.latrad), 0))
+                xatan = CSng(Round(20 / Cos(globaldefinitions.latrad), 0))
                 If xatan > 179 Then
                     xatan = 179
                 End If
@@ -243,6 +254,9 @@ Partial Module InterPolation
             lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
             If lond > 180 Then
                 lond = lond - 360
+            End If
+            If lono < -180 Then
+                lono = lono + 360
             End If
             If lono > lond Then
                 dbsel = "lat > " & lato & " and lat < " & latd & " and (lon > " & lono & " or lon < " & lond & ")"
@@ -257,10 +271,9 @@ Partial Module InterPolation
             End If
 27:         pvalelev = 3000
             lato = CShort(Fix(Round(globaldefinitions.latitude - 30, 0)))
-            ' The latitude band reaches 30 degrees south of the site but only 20 degrees north.
-            latd = CShort(Fix(Round(globaldefinitions.latitude + 20, 0)))
+            latd = CShort(Fix(Round(globaldefinitions.latitude + 30, 0)))
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                xatan = CSng(Round(10 / Cos(globaldefinitions.latrad), 0))
+                xatan = CSng(Round(30 / Cos(globaldefinitions.latrad), 0))
                 If xatan > 179 Then
                     xatan = 179
                 End If
@@ -271,6 +284,9 @@ Partial Module InterPolation
             lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
             If lond > 180 Then
                 lond = lond - 360
+            End If
+            If lono < -180 Then
+                lono = lono + 360
             End If
             If lono > lond Then
                 dbsel = "lat > " & lato & " and lat < " & latd & " and (lon > " & lono & " or lon < " & lond & ")"

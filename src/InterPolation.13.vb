@@ -99,9 +99,10 @@ Partial Module InterPolation
             lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
             lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
 
-            ' When the box crosses 180 degrees, the upper bound wraps and the filter needs OR
-            ' instead of AND.
+            ' When the box crosses 180 degrees, the upper or lower bound wraps and the filter needs
+            ' OR instead of AND.
             If lonx > 180 Then lonx = lonx - 360
+            If lonx0 < -180 Then lonx0 = lonx0 + 360
 
             If lonx0 > lonx Then
                 filtr = "lat > " & latx0 & " and lat < " & latx & " and (lon > " & lonx0 & " or lon < " & lonx & ")"
@@ -133,6 +134,7 @@ l0:         rad1 = 300
             lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
 
             If lonx > 180 Then lonx = lonx - 360
+            If lonx0 < -180 Then lonx0 = lonx0 + 360
 
             If lonx0 > lonx Then
                 filtr = "lat > " & latx0 & " and lat < " & latx & " and (lon > " & lonx0 & " or lon < " & lonx & ")"
@@ -160,6 +162,7 @@ l1:         rad1 = 500
             lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
 
             If lonx > 180 Then lonx = lonx - 360
+            If lonx0 < -180 Then lonx0 = lonx0 + 360
 
             If lonx0 > lonx Then
                 filtr = "lat > " & latx0 & " and lat < " & latx & " and (lon > " & lonx0 & " or lon < " & lonx & ")"
@@ -186,6 +189,7 @@ l2:         rad1 = 1000
             lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
 
             If lonx > 180 Then lonx = lonx - 360
+            If lonx0 < -180 Then lonx0 = lonx0 + 360
 
             If lonx0 > lonx Then
                 filtr = "lat > " & latx0 & " and lat < " & latx & " and (lon > " & lonx0 & " or lon < " & lonx & ")"
@@ -205,7 +209,7 @@ l3:         rad1 = 2000
             latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 20, 0)))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
-                o = Math.Round((10 / Math.Cos(globaldefinitions.latrad)), 0)
+                o = Math.Round((20 / Math.Cos(globaldefinitions.latrad)), 0)
                 If o > 179 Then o = 179
             Else
                 o = 179
@@ -214,6 +218,7 @@ l3:         rad1 = 2000
             lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
 
             If lonx > 180 Then lonx = lonx - 360
+            If lonx0 < -180 Then lonx0 = lonx0 + 360
 
             If lonx0 > lonx Then
                 filtr = "lat > " & latx0 & " and lat < " & latx & " and (lon > " & lonx0 & " or lon < " & lonx & ")"
@@ -230,10 +235,10 @@ l3:         rad1 = 2000
 l4:         rad1 = 3000
 
             latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 30, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 20, 0)))
+            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 30, 0)))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
-                o = Math.Round((10 / Math.Cos(globaldefinitions.latrad)), 0)
+                o = Math.Round((30 / Math.Cos(globaldefinitions.latrad)), 0)
                 If o > 179 Then o = 179
             Else
                 o = 179
@@ -242,6 +247,7 @@ l4:         rad1 = 3000
             lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
 
             If lonx > 180 Then lonx = lonx - 360
+            If lonx0 < -180 Then lonx0 = lonx0 + 360
 
             If lonx0 > lonx Then
                 filtr = "lat > " & latx0 & " and lat < " & latx & " and (lon > " & lonx0 & " or lon < " & lonx & ")"

@@ -113,10 +113,11 @@ Partial Module InterPolation
             lon1 = Fix(Math.Round(longitude - rim, 0))
             lon2 = Fix(Math.Round(longitude + rim, 0))
             If lon2 > 180 Then lon2 = lon2 - 360
+            If lon1 < -180 Then lon1 = lon1 + 360
 
-            ' lon1 > lon2 only after lon2 has wrapped past 180, which means the box crosses the
-            ' antimeridian. For example, longitude 179 with rim 4 gives lon1 175 and lon2 -177, so
-            ' the filter becomes lon > 175 or lon < -177.
+            ' lon1 > lon2 only after lon2 has wrapped past 180 or lon1 past -180, which means the
+            ' box crosses the antimeridian. For example, longitude 179 with rim 4 gives lon1 175
+            ' and lon2 -177, so the filter becomes lon > 175 or lon < -177.
             If lon1 > lon2 Then
                 minw = "lat > " & bred1 & " and lat < " & bred2 & " and (lon > " & lon1 & " or lon < " & lon2 & ")"
             Else
@@ -148,6 +149,7 @@ Radius300:
             lon1 = Fix(Math.Round(longitude - rim, 0))
             lon2 = Fix(Math.Round(longitude + rim, 0))
             If lon2 > 180 Then lon2 = lon2 - 360
+            If lon1 < -180 Then lon1 = lon1 + 360
 
             If lon1 > lon2 Then
                 minw = "lat > " & bred1 & " and lat < " & bred2 & " and (lon > " & lon1 & " or lon < " & lon2 & ")"
@@ -178,6 +180,7 @@ Stage1:
             lon1 = Fix(Math.Round(longitude - rim, 0))
             lon2 = Fix(Math.Round(longitude + rim, 0))
             If lon2 > 180 Then lon2 = lon2 - 360
+            If lon1 < -180 Then lon1 = lon1 + 360
 
             If lon1 > lon2 Then
                 minw = "lat > " & bred1 & " and lat < " & bred2 & " and (lon > " & lon1 & " or lon < " & lon2 & ")"
@@ -208,6 +211,7 @@ Radius1000:
             lon1 = Fix(Math.Round(longitude - rim, 0))
             lon2 = Fix(Math.Round(longitude + rim, 0))
             If lon2 > 180 Then lon2 = lon2 - 360
+            If lon1 < -180 Then lon1 = lon1 + 360
 
             If lon1 > lon2 Then
                 minw = "lat > " & bred1 & " and lat < " & bred2 & " and (lon > " & lon1 & " or lon < " & lon2 & ")"
@@ -230,7 +234,7 @@ Radius2000:
             bred1 = Fix(Math.Round(latitude - 20, 0))
             bred2 = Fix(Math.Round(latitude + 20, 0))
             If Math.Cos(latrad) > 0.01 Then
-                rim = Math.Round(10 / Math.Cos(latrad), 0)
+                rim = Math.Round(20 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
@@ -238,6 +242,7 @@ Radius2000:
             lon1 = Fix(Math.Round(longitude - rim, 0))
             lon2 = Fix(Math.Round(longitude + rim, 0))
             If lon2 > 180 Then lon2 = lon2 - 360
+            If lon1 < -180 Then lon1 = lon1 + 360
 
             If lon1 > lon2 Then
                 minw = "lat > " & bred1 & " and lat < " & bred2 & " and (lon > " & lon1 & " or lon < " & lon2 & ")"
@@ -257,9 +262,9 @@ Radius3000:
             '    Find the stations within a certain radly from actual position
             '
             bred1 = Fix(Math.Round(latitude - 30, 0))
-            bred2 = Fix(Math.Round(latitude + 20, 0))
+            bred2 = Fix(Math.Round(latitude + 30, 0))
             If Math.Cos(latrad) > 0.01 Then
-                rim = Math.Round(10 / Math.Cos(latrad), 0)
+                rim = Math.Round(30 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
@@ -267,6 +272,7 @@ Radius3000:
             lon1 = Fix(Math.Round(longitude - rim, 0))
             lon2 = Fix(Math.Round(longitude + rim, 0))
             If lon2 > 180 Then lon2 = lon2 - 360
+            If lon1 < -180 Then lon1 = lon1 + 360
 
             If lon1 > lon2 Then
                 minw = "lat > " & bred1 & " and lat < " & bred2 & " and (lon > " & lon1 & " or lon < " & lon2 & ")"

@@ -91,11 +91,14 @@ Partial Module InterPolation
             dvxc0 = Fix(Round(longitude - vinc, 0))
             dvxc1 = Fix(Round(longitude + vinc, 0))
 
-            ' An east edge past 180 is wrapped negative, which makes dvxc0 exceed dvxc1; the OR
-            ' filter then matches both sides of the date line. Example: longitude 178, vinc 4
-            ' gives lon > 174 or lon < -178.
+            ' An east edge past 180 is wrapped negative (a west edge past -180 positive), which
+            ' makes dvxc0 exceed dvxc1; the OR filter then matches both sides of the date line.
+            ' Example: longitude 178, vinc 4 gives lon > 174 or lon < -178.
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
+            End If
+            If dvxc0 < -180 Then
+                dvxc0 = dvxc0 + 360
             End If
 
             If dvxc0 > dvxc1 Then
@@ -134,6 +137,9 @@ Partial Module InterPolation
                 If dvxc1 > 180 Then
                     dvxc1 = dvxc1 - 360
                 End If
+                If dvxc0 < -180 Then
+                    dvxc0 = dvxc0 + 360
+                End If
                 If dvxc0 > dvxc1 Then
                     filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
                         & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
@@ -168,6 +174,9 @@ Partial Module InterPolation
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
             End If
+            If dvxc0 < -180 Then
+                dvxc0 = dvxc0 + 360
+            End If
             If dvxc0 > dvxc1 Then
                 filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
@@ -200,6 +209,9 @@ Partial Module InterPolation
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
             End If
+            If dvxc0 < -180 Then
+                dvxc0 = dvxc0 + 360
+            End If
             If dvxc0 > dvxc1 Then
                 filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
@@ -220,7 +232,7 @@ Partial Module InterPolation
             dvyc2 = Fix(Round(latitude - 20, 0))
             dvxc2 = Fix(Round(latitude + 20, 0))
             If Cos(latrad) > 0.01 Then
-                vinc = Round(10 / Cos(latrad), 0)
+                vinc = Round(20 / Cos(latrad), 0)
                 If vinc > 179 Then
                     vinc = 179
                 End If
@@ -231,6 +243,9 @@ Partial Module InterPolation
             dvxc1 = Fix(Round(longitude + vinc, 0))
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
+            End If
+            If dvxc0 < -180 Then
+                dvxc0 = dvxc0 + 360
             End If
             If dvxc0 > dvxc1 Then
                 filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
@@ -247,9 +262,9 @@ Partial Module InterPolation
 klar1:      'Sixth trial, after fifth trial failed to find sufficient stations.
             vrad = 3000
             dvyc2 = Fix(Round(latitude - 30, 0))
-            dvxc2 = Fix(Round(latitude + 20, 0))
+            dvxc2 = Fix(Round(latitude + 30, 0))
             If Cos(latrad) > 0.01 Then
-                vinc = Round(10 / Cos(latrad), 0)
+                vinc = Round(30 / Cos(latrad), 0)
                 If vinc > 179 Then
                     vinc = 179
                 End If
@@ -260,6 +275,9 @@ klar1:      'Sixth trial, after fifth trial failed to find sufficient stations.
             dvxc1 = Fix(Round(longitude + vinc, 0))
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
+            End If
+            If dvxc0 < -180 Then
+                dvxc0 = dvxc0 + 360
             End If
             If dvxc0 > dvxc1 Then
                 filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _

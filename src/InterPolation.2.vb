@@ -113,8 +113,12 @@ Partial Module InterPolation
             If rown > 180 Then
                 rown = rown - 360
             End If
-            ' When the east bound has wrapped past 180, the box crosses the antimeridian and lon
-            ' must match either side. For longitude 178 and width 4: lon > 174 or lon < -178.
+            If icol < -180 Then
+                icol = icol + 360
+            End If
+            ' When the east bound has wrapped past 180 or the west bound past -180, the box
+            ' crosses the antimeridian and lon must match either side. For longitude 178 and
+            ' width 4: lon > 174 or lon < -178; for -178: lon > 178 or lon < -174.
             If (icol > rown) Then
                 filterstringgh = "lat > " + CStr(irow) + " and lat < " + CStr(colk) + " and (lon > " + CStr(icol) + " or lon < " + CStr(rown) + ")"
             Else
@@ -148,6 +152,9 @@ Partial Module InterPolation
             If rown > 180 Then
                 rown = rown - 360
             End If
+            If icol < -180 Then
+                icol = icol + 360
+            End If
             If (icol > rown) Then
                 filterstringgh = "lat > " + CStr(irow) + " and lat < " + CStr(colk) + " and (lon > " + CStr(icol) + " or lon < " + CStr(rown) + ")"
             Else
@@ -175,6 +182,9 @@ Partial Module InterPolation
             If rown > 180 Then
                 rown = rown - 360
             End If
+            If icol < -180 Then
+                icol = icol + 360
+            End If
             If (icol > rown) Then
                 filterstringgh = "lat > " + CStr(irow) + " and lat < " + CStr(colk) + " and (lon > " + CStr(icol) + " or lon < " + CStr(rown) + ")"
             Else
@@ -201,6 +211,9 @@ Partial Module InterPolation
             If rown > 180 Then
                 rown = rown - 360
             End If
+            If icol < -180 Then
+                icol = icol + 360
+            End If
             If (icol > rown) Then
                 filterstringgh = "lat > " + CStr(irow) + " and lat < " + CStr(colk) + " and (lon > " + CStr(icol) + " or lon < " + CStr(rown) + ")"
             Else
@@ -226,6 +239,9 @@ Partial Module InterPolation
             rown = Fix(System.Math.Round(longitude + latwidth, 0))
             If rown > 180 Then
                 rown = rown - 360
+            End If
+            If icol < -180 Then
+                icol = icol + 360
             End If
             If (icol > rown) Then
                 filterstringgh = "lat > " + CStr(irow) + " and lat < " + CStr(colk) + " and (lon > " + CStr(icol) + " or lon < " + CStr(rown) + ")"

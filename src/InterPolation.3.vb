@@ -82,9 +82,10 @@ Partial Module InterPolation
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
-      ' lonmin > lonmax only after lonmax wrapped past 180, so the box crosses the 180 degree
-      ' meridian and both sides are joined with OR.
+      ' lonmin > lonmax only after lonmax wrapped past 180 or lonmin past -180, so the box
+      ' crosses the 180 degree meridian and both sides are joined with OR.
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
       Else
@@ -115,6 +116,7 @@ Partial Module InterPolation
         lonmin = Fix(Round(longitude - faktor_lon, 0))
         lonmax = Fix(Round(longitude + faktor_lon, 0))
         If lonmax > 180 Then lonmax = lonmax - 360
+        If lonmin < -180 Then lonmin = lonmin + 360
 
         If (lonmin > lonmax) Then
           sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -145,6 +147,7 @@ adr5:
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -172,6 +175,7 @@ adr10:
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -200,6 +204,7 @@ adr20:
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"

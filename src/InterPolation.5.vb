@@ -304,10 +304,13 @@ Rep1:
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
 
-            ' When the east bound has wrapped past 180 the box crosses the date line, so the
-            ' longitude test becomes an OR of the two sides.
+            ' When the east bound has wrapped past 180 or the west bound past -180 the box crosses
+            ' the date line, so the longitude test becomes an OR of the two sides.
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
             Else
@@ -345,6 +348,9 @@ ToInt:      SearchRadius = 300
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
@@ -377,6 +383,9 @@ FaktorOkay3: SearchRadius = 500
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
+            End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
             End If
 
 
@@ -412,6 +421,9 @@ FaktorOkay5: SearchRadius = 1000
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
@@ -446,6 +458,9 @@ FaktorOkay10: SearchRadius = 2000
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
@@ -479,6 +494,9 @@ FaktorOkay20: SearchRadius = 3000
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
+            End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
             End If
 
             If (WestLon > EastLon) Then

@@ -246,10 +246,14 @@ Partial Module InterPolation
             loeh = Fix(Math.Round(longitude + CL, 0))
 
             ' The box is wrapped across the dateline. At longitude 178 with CL 4, loeh 182 becomes
-            ' -178, and since loel 174 > -178 the filter uses "or".
+            ' -178, and since loel 174 > -178 the filter uses "or"; at -178, loel -182 becomes 178.
             If loeh > 180 Then
 
                 loeh = loeh - 360
+            End If
+            If loel < -180 Then
+
+                loel = loel + 360
             End If
 
             If loel > loeh Then
@@ -318,6 +322,10 @@ Partial Module InterPolation
 
                     loeh = loeh - 360
                 End If
+                If loel < -180 Then
+
+                    loel = loel + 360
+                End If
 
                 If loel > loeh Then
 
@@ -381,6 +389,10 @@ Partial Module InterPolation
             If loeh > 180 Then
 
                 loeh = loeh - 360
+            End If
+            If loel < -180 Then
+
+                loel = loel + 360
             End If
 
             If loel > loeh Then
@@ -446,6 +458,10 @@ Partial Module InterPolation
 
                 loeh = loeh - 360
             End If
+            If loel < -180 Then
+
+                loel = loel + 360
+            End If
 
             If loel > loeh Then
 
@@ -508,6 +524,10 @@ Partial Module InterPolation
 
                 loeh = loeh - 360
             End If
+            If loel < -180 Then
+
+                loel = loel + 360
+            End If
 
             If loel > loeh Then
 
@@ -569,6 +589,10 @@ Partial Module InterPolation
             If loeh > 180 Then
 
                 loeh = loeh - 360
+            End If
+            If loel < -180 Then
+
+                loel = loel + 360
             End If
 
             If loel > loeh Then

@@ -111,9 +111,10 @@ CENTER:
 
             iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
             iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
-            ' Wraps past 180. If the start then exceeds the end, the box crosses the date line, so
-            ' the longitude test needs OR.
+            ' Wraps past 180 and -180. If the start then exceeds the end, the box crosses the date
+            ' line, so the longitude test needs OR.
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
+            If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
                 cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
@@ -151,6 +152,7 @@ CENTER:
             iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
             iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
+            If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
                 cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
@@ -182,6 +184,7 @@ weiterrechnen1:
             iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
             iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
+            If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
                 cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
@@ -214,6 +217,7 @@ jumpmehr1:
             iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
             iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
+            If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
                 cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
@@ -239,7 +243,7 @@ dritte:
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
-                sLimit2 = System.Math.Round(10 / Cos(latrad), 0)
+                sLimit2 = System.Math.Round(20 / Cos(latrad), 0)
                 If sLimit2 > 179 Then sLimit2 = 179
             Else
                 sLimit2 = 179
@@ -248,6 +252,7 @@ dritte:
             iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
             iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
+            If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
                 cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
@@ -269,11 +274,11 @@ dritte:
 vierte:
             sTemp = 3000
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 30, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 20, 0)))
+            iLa2 = CShort(Fix(System.Math.Round(Latitude + 30, 0)))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
-                sLimit2 = System.Math.Round(10 / Cos(latrad), 0)
+                sLimit2 = System.Math.Round(30 / Cos(latrad), 0)
                 If sLimit2 > 179 Then sLimit2 = 179
             Else
                 sLimit2 = 179
@@ -282,6 +287,7 @@ vierte:
             iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
             iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
+            If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
                 cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else

@@ -158,10 +158,11 @@ Partial Module InterPolation
 			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
 			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
 			If elon > 180 Then elon = elon - 360
+			If wlon < -180 Then wlon = wlon + 360
 
-			' When elon wrapped past 180 it becomes smaller than wlon, so the longitude band is
-			' taken as an OR across the dateline. For example, longitude 179 with limit 4 gives
-			' wlon 175 and elon -177.
+			' When elon wrapped past 180 (or wlon past -180) it becomes smaller than wlon, so the
+			' longitude band is taken as an OR across the dateline. For example, longitude 179
+			' with limit 4 gives wlon 175 and elon -177.
 			If wlon > elon Then
 				dewpointquery = "lat > " & slat & " and lat < " & nlat & " and (lon > " & wlon & " or lon < " & elon & ")"
 			Else
@@ -192,6 +193,7 @@ block300:
 			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
 			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
 			If elon > 180 Then elon = elon - 360
+			If wlon < -180 Then wlon = wlon + 360
 
 			If wlon > elon Then
 				dewpointquery = "lat > " & slat & " and lat < " & nlat & " and (lon > " & wlon & " or lon < " & elon & ")"
@@ -220,6 +222,7 @@ block500:
 			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
 			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
 			If elon > 180 Then elon = elon - 360
+			If wlon < -180 Then wlon = wlon + 360
 
 			If wlon > elon Then
 				dewpointquery = "lat > " & slat & " and lat < " & nlat & " and (lon > " & wlon & " or lon < " & elon & ")"
@@ -248,6 +251,7 @@ block1000:
 			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
 			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
 			If elon > 180 Then elon = elon - 360
+			If wlon < -180 Then wlon = wlon + 360
 
 			If wlon > elon Then
 				dewpointquery = "lat > " & slat & " and lat < " & nlat & " and (lon > " & wlon & " or lon < " & elon & ")"
@@ -267,7 +271,7 @@ block2000:
 			nlat = Fix(System.Math.Round(latitude + 20, 0))
 
 			If System.Math.Cos(latrad) > 0.01 Then
-				LonLimmit = System.Math.Round(10 / System.Math.Cos(latrad), 0)
+				LonLimmit = System.Math.Round(20 / System.Math.Cos(latrad), 0)
 				If LonLimmit > 179 Then LonLimmit = 179
 			Else
 				LonLimmit = 179
@@ -276,6 +280,7 @@ block2000:
 			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
 			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
 			If elon > 180 Then elon = elon - 360
+			If wlon < -180 Then wlon = wlon + 360
 
 			If wlon > elon Then
 				dewpointquery = "lat > " & slat & " and lat < " & nlat & " and (lon > " & wlon & " or lon < " & elon & ")"
@@ -295,7 +300,7 @@ block3000:
 			nlat = Fix(System.Math.Round(latitude + 30, 0))
 
 			If System.Math.Cos(latrad) > 0.01 Then
-				LonLimmit = System.Math.Round(10 / System.Math.Cos(latrad), 0)
+				LonLimmit = System.Math.Round(30 / System.Math.Cos(latrad), 0)
 				If LonLimmit > 179 Then LonLimmit = 179
 			Else
 				LonLimmit = 179
@@ -304,6 +309,7 @@ block3000:
 			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
 			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
 			If elon > 180 Then elon = elon - 360
+			If wlon < -180 Then wlon = wlon + 360
 
 			If wlon > elon Then
 				dewpointquery = "lat > " & slat & " and lat < " & nlat & " and (lon > " & wlon & " or lon < " & elon & ")"
