@@ -315,7 +315,9 @@ l_110:
                 Do While ii <> drstn.Length - 1
                     ii = ii + 1
 
-                    ' Rows with a null in column 4 get no new distance.
+                    ' Rows with a null in column 4 get no new distance and keep t_pot_interpol at
+                    ' -999, so neither test below takes them.
+                    t_pot_interpol = -999
                     If Not IsDBNull(drstn(ii)(4)) Then
 
                         laenge1 = CDbl(0.01745329) * CSng(drstn(ii)("lat"))

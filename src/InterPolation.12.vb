@@ -288,6 +288,9 @@ Partial Module InterPolation
                 lout = -1
                 Do While lout <> (diplma.Length - 1)
                     lout = lout + 1
+                    ' A row with a null in column 4 keeps pvalint at -999, so neither test below
+                    ' takes it.
+                    pvalint = -999
                     If Not IsDBNull(diplma(lout).Item(4)) Then
                         xlat = 0.01745329 * CSng(diplma(lout).Item("lat"))
                         xlon = 0.01745329 * CSng(diplma(lout).Item("lon"))

@@ -261,6 +261,9 @@ kundi:
                 While ii <> rows.Length - 1
                     ii = ii + 1
 
+                    ' A row with a null in column 4 keeps kierr at -999, so neither test below
+                    ' takes it.
+                    kierr = -999
                     If Not IsDBNull(rows(ii)(4)) Then
 
                         latrad = 0.01745329 * CSng(rows(ii)("lat"))

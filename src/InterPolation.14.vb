@@ -284,6 +284,9 @@ Stage2:
                 Dim numj As Integer = -1
                 Do Until numj = wmon.Length - 1
                     numj += 1
+                    ' A row with a null in column 4 keeps drgenc at -999, so neither test below
+                    ' takes it.
+                    drgenc = -999
                     If Not IsDBNull(wmon(numj)(4)) Then
                         lat2 = d2r * CSng(wmon(numj).Item("lat"))
                         lonr = d2r * CSng(wmon(numj).Item("lon"))

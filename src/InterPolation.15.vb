@@ -282,7 +282,9 @@ klar:
                 While ((nk <> selectr2005dd.Length - 1))
                     nk += 1
                     ' The null check reads the fifth column by position, so the column order of
-                    ' winddirection matters.
+                    ' winddirection matters. A row with a null there keeps i0 at -999, so neither
+                    ' test below takes it.
+                    i0 = -999
                     If Not (IsDBNull(selectr2005dd(nk).Item(4))) Then
                         pltr = 0.01745329 * CSng(selectr2005dd(nk)("lat"))
                         pldr = 0.01745329 * CSng(selectr2005dd(nk)("lon"))

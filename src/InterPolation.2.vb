@@ -242,6 +242,8 @@ Partial Module InterPolation
                 irec = -1
                 Do Until irec = strIDX.Length - 1
                     irec += 1
+                    ' A row with a null in column 4 keeps count at 0, so neither test below takes it.
+                    count = 0
                     If Not IsDBNull(strIDX(irec).Item(4)) Then
                         lat0 = 0.01745329 * CSng(strIDX(irec).Item("lat"))
                         lon0 = 0.01745329 * CSng(strIDX(irec).Item("lon"))

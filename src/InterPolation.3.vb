@@ -217,6 +217,8 @@ dist50:
       If ADResult.Length > 0 Then
         Dim dist3 As Integer
         For dist3 = 0 To ADResult.Length - 1
+          ' A row with a null in column 4 keeps Meanvalue at -999, so neither test below takes it.
+          Meanvalue = -999
           If (IsDBNull(ADResult(dist3).Item(4))) Then GoTo adr_out
 
           lat_stw = CSng(ADResult(dist3).Item("lat")) * (1.745329E-02)

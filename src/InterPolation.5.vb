@@ -506,6 +506,9 @@ FaktorOK:
 
                     NrStatFound = NrStatFound + 1
 
+                    ' A row with a null in column 4 keeps tauwahr at -999, so neither test below
+                    ' takes it.
+                    tauwahr = -999
                     If Not IsDBNull(myDataViewsvar(NrStatFound).Item(4)) Then
 
                         ''''rechnet den Abstand vom Bodenpunkt zur jeweiligen Station

@@ -610,6 +610,10 @@ Partial Module InterPolation
 
                     irow = irow + 1
 
+                    ' A row with a null in column 4 keeps crfloat at -999, so neither test below
+                    ' takes it.
+                    crfloat = -999
+
                     If IsDBNull(rows(irow).Item(4)) = False Then
 
                         bula = 0.017453290 * CSng(rows(irow).Item("lat"))

@@ -301,6 +301,9 @@ jumpfurt:
                 Dim g As Integer = -1
                 Do Until g = rows1.Length - 1
                     g = g + 1
+                    ' A row with a null in column 4 keeps sFFAMIS at -999, so neither test below
+                    ' takes it.
+                    sFFAMIS = -999
                     If Not IsDBNull(rows1(g).Item(4)) Then
 
                         ' Degrees to radians (pi/180).

@@ -324,7 +324,9 @@ block_end:
 				KCOUNT = -1
 				Do While Not KCOUNT = queryrows.Length - 1
 					KCOUNT = KCOUNT + 1
-					' Rows with a null in column 4 are not evaluated for distance.
+					' Rows with a null in column 4 are not evaluated for distance and keep TdSip at
+					' -999, so neither test below takes them.
+					TdSip = -999
 					If Not IsDBNull(queryrows(KCOUNT).Item(4)) Then
 
 						LatRad2 = 0.01745329 * CSng(queryrows(KCOUNT).Item("lat"))
