@@ -19,6 +19,7 @@ Partial Module InterPolation
                 ' The search for every station restarts at record 1, so the stations may appear in
                 ' any order in the file.
                 irec = 0
+                Seek(Filenum, 1)
                 While Not EOF(Filenum)
                     irec = irec + 1
                     FileGet(Filenum, gh_ar, irec)
@@ -43,8 +44,8 @@ Partial Module InterPolation
                 End While
 100:
                 ' The label is reached on a match or at end of file. This test decides the case
-                ' from the id in the last record read.
-                If CStr(gh_ar(0)) = sta1 Or CStr(gh_ar(0)) = sta2 Or CStr(gh_ar(0)) = sta3 Or CStr(gh_ar(0)) = sta4 Or CStr(gh_ar(0)) = sta5 Or CStr(gh_ar(0)) = sta6 Then
+                ' from the id in the last record read, which must be the current station's.
+                If CStr(gh_ar(0)) = Choose(ista + 1, sta1, sta2, sta3, sta4, sta5, sta6) Then
                     For imon = 0 To 11
                         ' File months 1..12 go to indexes 0..11. Index 12 is not written here.
                         GHi2(imon, ista) = gh_ar(imon + 1)
@@ -94,6 +95,7 @@ Partial Module InterPolation
 
             For ista = 0 To nsta - 1
                 irec = 0
+                Seek(Filenum, 1)
                 While Not EOF(Filenum)
                     irec = irec + 1
                     FileGet(Filenum, tt_ar, irec)
@@ -115,7 +117,7 @@ Partial Module InterPolation
 
                 End While
 200:
-                If CStr(tt_ar(0)) = sta1 Or CStr(tt_ar(0)) = sta2 Or CStr(tt_ar(0)) = sta3 Or CStr(tt_ar(0)) = sta4 Or CStr(tt_ar(0)) = sta5 Or CStr(tt_ar(0)) = sta6 Then
+                If CStr(tt_ar(0)) = Choose(ista + 1, sta1, sta2, sta3, sta4, sta5, sta6) Then
                     For imon = 0 To 11
                         TTi2(imon, ista) = tt_ar(imon + 1)
                     Next imon
@@ -159,6 +161,7 @@ Partial Module InterPolation
 
             For ista = 0 To nsta - 1
                 irec = 0
+                Seek(Filenum, 1)
                 While Not EOF(Filenum)
                     irec = irec + 1
                     FileGet(Filenum, td_ar, irec)
@@ -180,7 +183,7 @@ Partial Module InterPolation
 
                 End While
 300:
-                If CStr(td_ar(0)) = sta1 Or CStr(td_ar(0)) = sta2 Or CStr(td_ar(0)) = sta3 Or CStr(td_ar(0)) = sta4 Or CStr(td_ar(0)) = sta5 Or CStr(td_ar(0)) = sta6 Then
+                If CStr(td_ar(0)) = Choose(ista + 1, sta1, sta2, sta3, sta4, sta5, sta6) Then
                     For imon = 0 To 11
                         Tdi2(imon, ista) = td_ar(imon + 1)
                     Next imon
