@@ -13,7 +13,7 @@ Partial Module InterPolation
         Dim c_del_phi As Single, s_del_phi As Single, c_del_lamb As Single, s_del_lamb As Single, s_del_psi As Single, c_del_psi As Single, chord As Single, rho As Single
         Dim del_Psi1 As Single
         Dim Ino As Short, latweight As Single, weightGh As Single, weightTt As Single
-        Dim Array1(58) As Single, Array2(13) As Single
+        Dim Array1(57) As Single, Array2(12) As Single
         Dim SUMA As Single, st As Single
         Dim Center As Short, Region As Short, RegionEx As Short, MN_in As Short, strstation As String, Station As String
         Dim ITI10 As Single, IGH10 As Single, IGH10n As Single, IGH10x As Single
@@ -232,9 +232,8 @@ readradiation: 'Read solar radiation
         GoTo AllDone
         'end of read radiation
 AllDone:    'Read extreme for meteorological regions
-        ' For temperature the regional table is used only beyond 400, so a nearest station between
-        ' 200 and 400 leaves ti10n and ti10x holding their earlier values.
-        If (Param = 1 And weightGh) > 200 Or Param = 2 And weightTt > 400 Then            'If no nearby measurements, read arrays for meteorological region
+        ' The regional table is used wherever the nearest station lies beyond 200.
+        If Param = 1 And weightGh > 200 Or Param = 2 And weightTt > 200 Then            'If no nearby measurements, read arrays for meteorological region
             filenum = FreeFile()
             ' Radiation records start at 1 and temperature records at 32. Field 0 is the region
             ' code and fields 1..12 the monthly spreads, in percent for radiation.
@@ -287,7 +286,7 @@ AllDone:    'Read extreme for meteorological regions
                 gh10x(12) /= 12 : gh10n(12) /= 12                                       'Average annual values
                 If Gh_year <> 1 Then
                     SUMA = 0
-                    For i = 0 To 11 : SUMA += Array2(j + 1) / ghiori(i) : Next i : SUMA /= 12
+                    For i = 0 To 11 : SUMA += Array2(If(latitude > 0.0, i, (i + 6) Mod 12) + 1) / ghiori(i) : Next i : SUMA /= 12
                     st = 0.015 + 0.311 * SUMA                               'Assume the same relative temporary decrease as for temperature
                     gh10x(12) = 0.0 : gh10n(12) = 0.0
                     For i = 0 To 11
@@ -319,7 +318,7 @@ AllDone:    'Read extreme for meteorological regions
                 ti10x(12) /= 12 : ti10n(12) /= 12                                       'Average annual values
                 If Ta_year <> 1 Then
                     SUMA = 0
-                    For i = 0 To 11 : SUMA += Array2(j + 1) : Next i : SUMA /= 12
+                    For i = 0 To 11 : SUMA += Array2(i + 1) : Next i : SUMA /= 12
                     st = 0.18 + 0.37 * SUMA                               'Assume the same relative temporary decrease as for temperature
                     ti10x(12) = 0.0 : ti10n(12) = 0.0
                     If latitude > 0.0 Then
