@@ -199,7 +199,7 @@ Partial Module InterPolation
 
         Dim reader As Short
         Dim os As Single
-        Dim nulldieci(1093) As Short
+        Dim nulldieci(1092) As Short
 
         os = 0
 
@@ -246,6 +246,7 @@ Partial Module InterPolation
 
             ' Unlike the zonal readers, this routine reports failure only through -999 and raises
             ' no exception.
+            FileClose(reader)
             snowlast = -999
 
         End Try
