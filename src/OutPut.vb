@@ -13,8 +13,8 @@ Module OutPut
         Dim vslop, nslop, summ, JahrNeb As Single
         Dim Nebmon As Single
         Dim MyMonth As Short
+        Dim handle As Short
         Try
-            Dim handle As Short
             handle = FreeFile()
             FileOpen(handle, outname2, OpenMode.Output)
 
@@ -41,8 +41,8 @@ Module OutPut
                     JahrNeb += Je
                     For hi = 0 To 23
                         Sonne.SetHour(hi, True)
-                        ' Hours 0 to 10 go to nslop and hours 11 to 23 to vslop; both are divided
-                        ' by 12 per day below.
+                        ' Hours 0 to 10 go to nslop and hours 11 to 23 to vslop; they are divided
+                        ' by 11 and 13 per day below.
                         If hi < 11 Then nslop += rh(dofy, hi) Else vslop += rh(dofy, hi)
                         If ta(dofy, hi) < 15.5 Then summ += (15.5 - ta(dofy, hi))
                     Next
@@ -51,8 +51,8 @@ Module OutPut
                 ' 10.5 give 5.
                 summ /= 24
 
-                nslop /= 12 * dpm
-                vslop /= 12 * dpm
+                nslop /= 11 * dpm
+                vslop /= 13 * dpm
                 ' Sunshine as a percentage of possible daylight hours; a month without daylight
                 ' gives 0.
                 If JahrNeb > 0 Then Nebmon = 100 * sdi(MyMonth) / JahrNeb Else Nebmon = 0
@@ -63,6 +63,7 @@ Module OutPut
             Next
             FileClose(handle)
         Catch ex As Exception
+            FileClose(handle)
             ' The original message is dropped; callers receive the code "-15".
             Throw New Exception("-15")
         End Try
@@ -334,8 +335,9 @@ Module OutPut
         Dim hSave, I0Value As Single
         Dim dofm_t, l_sy_best, hi_l1 As Short
         Dim monat, minu, dofy_t, mi_l1 As Short
+        Dim fs As FileStream = Nothing
         Try
-            Dim fs As New FileStream(savename, FileMode.Create, FileAccess.Write, FileShare.Write)
+            fs = New FileStream(savename, FileMode.Create, FileAccess.Write, FileShare.Write)
             Dim sw As New StreamWriter(fs)
             Trennz = Chr(9)
             strDummy = SName
@@ -452,6 +454,11 @@ Module OutPut
             ' Marks the run as failed before the message is passed on; the stack trace is not
             ' kept.
             NotPossFlag = -1
+            ' The file is closed; a second failure while closing is not passed on.
+            Try
+                If fs IsNot Nothing Then fs.Close()
+            Catch
+            End Try
             Throw New Exception(myerror)
         End Try
     End Sub
@@ -579,7 +586,11 @@ Module OutPut
             sw.Flush()
             sw.Close()
         Catch ex As Exception
-            ' Any failure while writing reaches the caller only as "-16".
+            ' Any failure while writing reaches the caller only as "-16", with the file closed.
+            Try
+                fs.Close()
+            Catch
+            End Try
             Throw New Exception("-16")
         End Try
     End Sub

@@ -667,8 +667,8 @@ Module Sonne
                     tl_daily(dofy) = tlx
                 End If
 
-                tl_daily(dofy) = Max(tl_daily(dofy), tl_daily(dofy) * 0.75)
-                tl_daily(dofy) = Min(tl_daily(dofy), tl_daily(dofy) * 1.2)
+                tl_daily(dofy) = Max(tl_daily(dofy), tlx * 0.75)
+                tl_daily(dofy) = Min(tl_daily(dofy), tlx * 1.2)
                 tldbi(diy) = tldbi(diy) + tl_daily(dofy)
 
             Next dofm
@@ -679,7 +679,7 @@ Module Sonne
 
         For diy = 0 To 11
             strue = tldbi(diy)
-            gcsi(diy) = 0 : ghex(diy) = 0
+            gcsi(diy) = 0 : ghex(diy) = 0 : beammo(diy) = 0
             dp = DaysPerMonth(diy)
             allCS = 0
 
@@ -870,7 +870,7 @@ Module Sonne
             If ktdy(dofy) <= 0.6 Then
                 f = 1.1
             ElseIf ktdy(dofy) > 0.6 And ktdy(dofy) <= 1 Then
-                f = 1.175 - 0.125 * (ktdy(dofy) / GHmaxDy(dofy))
+                f = 1.175 - 0.125 * ktdy(dofy)
             Else
                 f = 1.05
             End If
