@@ -93,7 +93,7 @@ Module Turbidity
                 TL = TL / 12
                 ' After the loop i is 12, so this writes element 12. tli must hold at least 13
                 ' entries.
-                tli(i) = TL * TL_reduction_factor
+                tli(i) = TL
 
             Else
                 TL = 0
@@ -188,6 +188,7 @@ Module Turbidity
             ' topo_100s5 runs from -180 degrees longitude and has row 1 at the south pole.
             ' Floor(Lat+90)+1 equals the Int(Lat)+91 used for the water vapour file.
             zi = Int(Lat + 90) + 1
+            If zi > 180 Then zi = 180
             If z0 < 1 Then z0 = z0 + 360
             If z0 > 360 Then z0 = z0 - 360
 
@@ -217,6 +218,7 @@ Module Turbidity
             'WRITE INTO THE ZONE BUFFER
             z0 = Int(Lon + 180) + 1
             zi = Int(Lat) + 91
+            If zi > 180 Then zi = 180
             If z0 < 1 Then z0 = z0 + 360
             If z0 > 360 Then z0 = z0 - 360
             If month = 12 Then
@@ -365,31 +367,32 @@ Module Turbidity
         TLa = System.Math.Exp(CShort(z - zi) / 8435.2)
 
 
-        Dim tldata9(719) As Short
+        Dim tldata9(4319) As Short
 
         tl_file = FreeFile()
 
         Try
-            FileOpen(tl_file, datadir & "tldata3.rdm", OpenMode.Random, OpenAccess.Read, , 1440)
+            ' tldata3 has the 1/12 degree layout TLxx reads: 8640-byte rows, 2160 rows a month.
+            FileOpen(tl_file, datadir & "tldata3.rdm", OpenMode.Random, OpenAccess.Read, , 8640)
 
             'Write into the zone buffer
-            z0 = Int((Lon + 180) * 2) + 1 '2 values per degree lat-lon, in the longuitude direction 360/2
-            zi = Int((90 + Lat) * 2) + 1 '90 because it is latitude
+            z0 = Int((Lon + 180) * 12) + 1 '12 values per degree lat-lon, in the longuitude direction 360/12
+            zi = Int((90 + Lat) * 12) + 1 '90 because it is latitude
 
-            If z0 < 1 Then z0 = z0 + 720
-            If z0 > 720 Then z0 = z0 - 720
-            If zi > 360 Then zi = 360 'drop all latitudes beyond here in the turbidity file
+            If z0 < 1 Then z0 = z0 + 4320
+            If z0 > 4320 Then z0 = z0 - 4320
+            If zi > 2160 Then zi = 2160 'drop all latitudes beyond here in the turbidity file
 
 
-            ' Monthly blocks are 360 rows apart. This version applies no reduction factor.
+            ' Monthly blocks are 2160 rows apart. This version applies no reduction factor.
             If month = 12 Then
 
                 TL = 0
                 For i = 0 To 11
-                    FileGet(tl_file, tldata9, zi + i * 360)
+                    FileGet(tl_file, tldata9, zi + i * 2160)
                     'FileGet gets the specificed record from the random access file and reads is into a specified 
                     'variable. Here it reads zi into terr_zone and converts it to the variables type.
-                    'one record block per month, so here a loop is used and zi+i*360
+                    'one record block per month, so here a loop is used and zi+i*2160
 
                     TL = TL + System.Math.Round(tldata9(z0 - 1) / 100 * TLa, 3)
                     tli(i) = System.Math.Round(tldata9(z0 - 1) / 100 * TLa, 3)
@@ -401,7 +404,7 @@ Module Turbidity
             Else
 
                 TL = 0
-                FileGet(tl_file, tldata9, zi + month * 360)
+                FileGet(tl_file, tldata9, zi + month * 2160)
                 'FileGet gets the specificed record from the random access file and reads is into a specified 
                 'variable. Here it reads zi into terr_zone and converts it to the variables type.
                 TL = System.Math.Round(tldata9(z0 - 1) / 100 * TLa, 3)
@@ -660,13 +663,13 @@ Module Turbidity
                 For i = 0 To 11
 
                     FileGet(tl_file, tldata2, zi + i * 180)
-                    tli(i) = System.Math.Round(tldata2(z0 - 1) * TLa, 3)
-                    TL = TL + tli(i)
+                    aoti(i) = System.Math.Round(tldata2(z0 - 1) * TLa, 3)
+                    TL = TL + aoti(i)
 
                 Next
 
                 TL = TL / 12
-                ' Monthly values go to tli(0 to 11), while the annual mean goes to aoti(12).
+                ' Monthly values go to aoti(0 to 11) and the annual mean to aoti(12).
                 aoti(i) = TL
 
             Else
