@@ -262,10 +262,10 @@ Module horizont
                         ' -0.02 with sp2 7.0 and 7.5 give 7.25.
                         SAU(AnzSAu(dofy) - 1, dofy) = sp2(i) - (sp1(i) * (sp2(i) - sp2(i + 1)) / (sp1(i) - sp1(i + 1)))
                         If AnzSAu(dofy) > 1 Then
-                            If SAU(AnzSAu(dofy) - 1, dofy) < SAU(AnzSAu(dofy) - 1, dofy) Then
+                            If SAU(AnzSAu(dofy) - 1, dofy) < SAU(AnzSAu(dofy) - 2, dofy) Then
                                 dmL = SAU(AnzSAu(dofy) - 1, dofy)
-                                SAU(AnzSAu(dofy) - 1, dofy) = SAU(AnzSAu(dofy), dofy)
-                                SAU(AnzSAu(dofy), dofy) = dmL
+                                SAU(AnzSAu(dofy) - 1, dofy) = SAU(AnzSAu(dofy) - 2, dofy)
+                                SAU(AnzSAu(dofy) - 2, dofy) = dmL
                             End If
                         End If
                     End If
@@ -496,9 +496,8 @@ Module horizont
                     tmp(xpda) = azimuthcounter
                 Next
                 ReDim EledumO(360)
-                ' Array assignment shares the array, so from here EledumO and elm0S name the same
-                ' storage and the ReDim above is discarded.
-                EledumO = elm0S
+                ' A copy, so the averages below read elm0S and not their own results.
+                Array.Copy(elm0S, EledumO, elm0S.Length)
                 For xpda = 1 To vxres - 2
                     ' Runs of 1 to 5 directions standing more than 2 to 6 degrees above both sides
                     ' are flattened, widening then narrowing again. Assigning 0.5*(...) to Integer
