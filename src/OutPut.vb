@@ -360,7 +360,7 @@ Module OutPut
                         Else
                             ' Hour 23 of the last day has no following hour, so its own value is
                             ' reused and the slope after minute 30 is zero.
-                            If dofy < 365 Then
+                            If dofy < tnr(13, sy(13)) - 1 Then
                                 TaO = ta(dofy + 1, 0)
                                 ffO = ff(dofy + 1, 0)
                             Else
