@@ -82,9 +82,10 @@ Partial Module InterPolation
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
-      ' lonmin > lonmax only after lonmax wrapped past 180, so the box crosses the 180 degree
-      ' meridian and both sides are joined with OR.
+      ' lonmin > lonmax only after lonmax wrapped past 180 or lonmin past -180, so the box
+      ' crosses the 180 degree meridian and both sides are joined with OR.
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
       Else
@@ -115,6 +116,7 @@ Partial Module InterPolation
         lonmin = Fix(Round(longitude - faktor_lon, 0))
         lonmax = Fix(Round(longitude + faktor_lon, 0))
         If lonmax > 180 Then lonmax = lonmax - 360
+        If lonmin < -180 Then lonmin = lonmin + 360
 
         If (lonmin > lonmax) Then
           sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -145,6 +147,7 @@ adr5:
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -172,6 +175,7 @@ adr10:
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -200,6 +204,7 @@ adr20:
       lonmin = Fix(Round(longitude - faktor_lon, 0))
       lonmax = Fix(Round(longitude + faktor_lon, 0))
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If (lonmin > lonmax) Then
         sqldummy = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ") and (yn_gh1 = 1 or yn_gh2 = 1)"
@@ -217,6 +222,8 @@ dist50:
       If ADResult.Length > 0 Then
         Dim dist3 As Integer
         For dist3 = 0 To ADResult.Length - 1
+          ' A row with a null in column 4 keeps Meanvalue at -999, so neither test below takes it.
+          Meanvalue = -999
           If (IsDBNull(ADResult(dist3).Item(4))) Then GoTo adr_out
 
           lat_stw = CSng(ADResult(dist3).Item("lat")) * (1.745329E-02)

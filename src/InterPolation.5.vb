@@ -304,10 +304,13 @@ Rep1:
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
 
-            ' When the east bound has wrapped past 180 the box crosses the date line, so the
-            ' longitude test becomes an OR of the two sides.
+            ' When the east bound has wrapped past 180 or the west bound past -180 the box crosses
+            ' the date line, so the longitude test becomes an OR of the two sides.
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
             Else
@@ -345,6 +348,9 @@ ToInt:      SearchRadius = 300
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
@@ -377,6 +383,9 @@ FaktorOkay3: SearchRadius = 500
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
+            End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
             End If
 
 
@@ -412,6 +421,9 @@ FaktorOkay5: SearchRadius = 1000
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
@@ -445,6 +457,9 @@ FaktorOkay10: SearchRadius = 2000
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
+            End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
             End If
 
             If (WestLon > EastLon) Then
@@ -480,6 +495,9 @@ FaktorOkay20: SearchRadius = 3000
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
             End If
+            If (WestLon < -180) Then
+                WestLon = CShort(WestLon + 360)
+            End If
 
             If (WestLon > EastLon) Then
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and (lon > " & WestLon & " or lon < " & EastLon & ")")
@@ -506,6 +524,9 @@ FaktorOK:
 
                     NrStatFound = NrStatFound + 1
 
+                    ' A row with a null in column 4 keeps tauwahr at -999, so neither test below
+                    ' takes it.
+                    tauwahr = -999
                     If Not IsDBNull(myDataViewsvar(NrStatFound).Item(4)) Then
 
                         ''''rechnet den Abstand vom Bodenpunkt zur jeweiligen Station

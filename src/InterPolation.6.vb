@@ -246,10 +246,14 @@ Partial Module InterPolation
             loeh = Fix(Math.Round(longitude + CL, 0))
 
             ' The box is wrapped across the dateline. At longitude 178 with CL 4, loeh 182 becomes
-            ' -178, and since loel 174 > -178 the filter uses "or".
+            ' -178, and since loel 174 > -178 the filter uses "or"; at -178, loel -182 becomes 178.
             If loeh > 180 Then
 
                 loeh = loeh - 360
+            End If
+            If loel < -180 Then
+
+                loel = loel + 360
             End If
 
             If loel > loeh Then
@@ -318,6 +322,10 @@ Partial Module InterPolation
 
                     loeh = loeh - 360
                 End If
+                If loel < -180 Then
+
+                    loel = loel + 360
+                End If
 
                 If loel > loeh Then
 
@@ -381,6 +389,10 @@ Partial Module InterPolation
             If loeh > 180 Then
 
                 loeh = loeh - 360
+            End If
+            If loel < -180 Then
+
+                loel = loel + 360
             End If
 
             If loel > loeh Then
@@ -446,6 +458,10 @@ Partial Module InterPolation
 
                 loeh = loeh - 360
             End If
+            If loel < -180 Then
+
+                loel = loel + 360
+            End If
 
             If loel > loeh Then
 
@@ -507,6 +523,10 @@ Partial Module InterPolation
             If loeh > 180 Then
 
                 loeh = loeh - 360
+            End If
+            If loel < -180 Then
+
+                loel = loel + 360
             End If
 
             If loel > loeh Then
@@ -570,6 +590,10 @@ Partial Module InterPolation
 
                 loeh = loeh - 360
             End If
+            If loel < -180 Then
+
+                loel = loel + 360
+            End If
 
             If loel > loeh Then
 
@@ -609,6 +633,10 @@ Partial Module InterPolation
                 Do Until irow = rows.Length - 1
 
                     irow = irow + 1
+
+                    ' A row with a null in column 4 keeps crfloat at -999, so neither test below
+                    ' takes it.
+                    crfloat = -999
 
                     If IsDBNull(rows(irow).Item(4)) = False Then
 
