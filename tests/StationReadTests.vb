@@ -2,22 +2,11 @@
 ' sample data.
 Public Class StationReadTests
 
-    ''' <summary>
-    ''' DataWith with cmtable.rdm copied rather than linked: FileLen gives a link's own size, which
-    ''' CM_read takes for a short table.
-    ''' </summary>
-    Private Shared Function CopyWith(db As String, ParamArray sql() As String) As String
-        Dim dir As String = DataWith(db, sql)
-        IO.File.Delete(dir & "cmtable.rdm")
-        IO.File.Copy(DataDir() & "cmtable.rdm", dir & "cmtable.rdm")
-        Return dir
-    End Function
-
     ' A station whose wind direction lacks one month (not December) has no annual direction, so
     ' the directions are interpolated instead of keeping the -999 month.
     <Fact>
     Public Sub StationWithOneMissingDirectionMonthTakesInterpolatedDirections()
-        Dim dir As String = CopyWith("dat2005pwv.mdb", "UPDATE winddirection SET dd3 = -999 WHERE wmonr = 66600")
+        Dim dir As String = DataWith("dat2005pwv.mdb", "UPDATE winddirection SET dd3 = -999 WHERE wmonr = 66600")
         Assert.Equal(1, get_meteo("66600", TempFile("dd.epw"), TempFile("dd.txt"), dir, 0, 1))
         For m As Integer = 0 To 12
             Assert.InRange(ddi(m), 0S, 360S)
