@@ -24,12 +24,12 @@ Partial Module InterPolation
         FileGet(kanalnr, Rasterzeile, Ypos, False)
         FileClose(kanalnr)
 
-        MNReg = Rasterzeile(xindex)
+        If (xindex >= 0) And (xindex <= 71) Then MNReg = Rasterzeile(xindex)
         If MNReg = 0 Then
             'Punkt wird nicht erfasst woraufhin nach Nachbarn gesucht wird
-            If (xindex >= 0) And (xindex <= 71) Then
-                If Rasterzeile(xindex) >= 0 Then
-                    MNReg = Rasterzeile(xindex)
+            If ((xindex + 2) >= 0) And ((xindex + 2) <= 71) Then
+                If Rasterzeile(xindex + 2) >= 0 Then
+                    MNReg = Rasterzeile(xindex + 2)
                     If MNReg = 0 Then
                         If ((xindex - 2) >= 0) And ((xindex - 2) <= 71) Then
                             If Rasterzeile(xindex - 2) > 0 Then
@@ -90,7 +90,7 @@ Partial Module InterPolation
         FileClose(kanalnr)
 
         ' Unlike SRegion, this keeps the raw raster value without mapping or neighbour search.
-        Grossregion = Rasterzeile(xindex)
+        If (xindex >= 0) And (xindex <= 71) Then Grossregion = Rasterzeile(xindex)
     End Sub
     Public Sub SetClimZone(ByVal Region As Object)
         Dim Zone As Object

@@ -31,6 +31,8 @@ Partial Module InterPolation
                 Dim ixtop As Single = (62 - (ix - 1) / 3 + 1 / 6)
                 Dim iylft As Single = ((iy - 1) / 3 - 180 + 1 / 6)
                 Dim iyrgt As Single = ((iy + 1) / 3 - 180 + 1 / 6)
+                ' The columns go round the globe, so the neighbours of 0 and 1079 wrap.
+                Dim iyr As Short = (iy + 1) Mod 1080, iyl As Short = (iy + 1079) Mod 1080
                 ' Take the neighbouring column and row on the side where the point lies, so the
                 ' four values are the corners around it.
                 If (longitude >= lonb And longitude < iyrgt) Then
@@ -40,11 +42,11 @@ Partial Module InterPolation
                         wghtlist(2) = Math.Sqrt((latitude - ixtop) ^ 2 + (longitude - iyrgt) ^ 2)
                         wghtlist(3) = Math.Sqrt((latitude - ixtop) ^ 2 + (longitude - lonb) ^ 2)
                         ptlst(0) = fresh(iy)
-                        ptlst(1) = fresh(iy + 1)
+                        ptlst(1) = fresh(iyr)
                         ' The second FileGet overwrites fresh, so both values from row ix must be
                         ' copied into ptlst before it. The same holds in the other three branches.
                         FileGet(Dt, fresh, ix - 1)
-                        ptlst(2) = fresh(iy + 1)
+                        ptlst(2) = fresh(iyr)
                         ptlst(3) = fresh(iy)
                     Else
                         wghtlist(0) = Math.Sqrt((latitude - latb) ^ 2 + (longitude - lonb) ^ 2)
@@ -52,9 +54,9 @@ Partial Module InterPolation
                         wghtlist(2) = Math.Sqrt((latitude - ixbot) ^ 2 + (longitude - iyrgt) ^ 2)
                         wghtlist(3) = Math.Sqrt((latitude - ixbot) ^ 2 + (longitude - lonb) ^ 2)
                         ptlst(0) = fresh(iy)
-                        ptlst(1) = fresh(iy + 1)
+                        ptlst(1) = fresh(iyr)
                         FileGet(Dt, fresh, ix + 1)
-                        ptlst(2) = fresh(iy + 1)
+                        ptlst(2) = fresh(iyr)
                         ptlst(3) = fresh(iy)
                     End If
                 Else
@@ -64,9 +66,9 @@ Partial Module InterPolation
                         wghtlist(2) = Math.Sqrt((latitude - ixtop) ^ 2 + (longitude - iylft) ^ 2)
                         wghtlist(3) = Math.Sqrt((latitude - ixtop) ^ 2 + (longitude - lonb) ^ 2)
                         ptlst(0) = fresh(iy)
-                        ptlst(1) = fresh(iy - 1)
+                        ptlst(1) = fresh(iyl)
                         FileGet(Dt, fresh, ix - 1)
-                        ptlst(2) = fresh(iy - 1)
+                        ptlst(2) = fresh(iyl)
                         ptlst(3) = fresh(iy)
 
                     Else
@@ -75,9 +77,9 @@ Partial Module InterPolation
                         wghtlist(2) = Math.Sqrt((latitude - ixbot) ^ 2 + (longitude - iylft) ^ 2)
                         wghtlist(3) = Math.Sqrt((latitude - ixbot) ^ 2 + (longitude - lonb) ^ 2)
                         ptlst(0) = fresh(iy)
-                        ptlst(1) = fresh(iy - 1)
+                        ptlst(1) = fresh(iyl)
                         FileGet(Dt, fresh, ix + 1)
-                        ptlst(2) = fresh(iy - 1)
+                        ptlst(2) = fresh(iyl)
                         ptlst(3) = fresh(iy)
                     End If
                 End If
@@ -139,7 +141,7 @@ Partial Module InterPolation
         Dim Dt As Short
         Dim pint As Single, prad As Single
         Dim monthname As String
-        Dim fresh(1079) As Short, fresh2(1920) As Short
+        Dim fresh(1079) As Short, fresh2(1919) As Short
         Dim ir As Short, ic As Short
 
         ' This is a 1/40-degree grid counted from latitude 62.95 and longitude -19.0625. At 52.0,
@@ -175,6 +177,7 @@ Partial Module InterPolation
                 FileClose(Dt)
             Catch Ex As Exception
                 ' Any read error returns -999 here, whereas GhInt_Sat rethrows.
+                FileClose(Dt)
                 pint = -999
             End Try
         End If

@@ -206,10 +206,10 @@ Partial Module InterPolation
 				'#
 			Case 13	' Deep Foehn Cases
 				GetLageF = 2
-				If alti > 1000 Then
-					GetLageF = 2
-				ElseIf alti > 2000 Then
+				If alti > 2000 Then
 					GetLageF = 3
+				ElseIf alti > 1000 Then
+					GetLageF = 2
 				End If
 				'#
 		End Select

@@ -183,12 +183,12 @@ Module mathfunc
 
         End If
 
-        ' Raster rows run from north to south. Y just below 300 gives row 0, and Y = 75 gives row
-        ' 44.
-        i = 45 - Int((Y - 75) / 5) - 1 ' spaltenmittel
+        ' Raster rows run from north to south as records 1 to 45. Y just below 300 gives record
+        ' 1, and Y = 75 gives record 45.
+        i = 45 - Int((Y - 75) / 5) ' spaltenmittel
         j = Int((X - 480) / 5)
 
-        If (i >= 0 And i <= 44) Then
+        If (i >= 1 And i <= 45) Then
             bf_ref = FreeFile()
             ' This changes the process-wide current directory as a side effect.
             ChDir(datadir)
@@ -202,9 +202,10 @@ Module mathfunc
                 If k = 0 Then InOutCH_Loc = 0
                 FileClose(bf_ref)
             Catch ex As Exception
-                ' The error is not rethrown, so a failed read leaves the result at -1.
+                ' The file is closed and the error passed on with its message.
                 ErrMsg = ex.Message
                 FileClose(bf_ref)
+                Throw New Exception(ErrMsg)
             End Try
         Else
             InOutCH_Loc = 0 'Ausserhalb CH-Rastermatrix
@@ -693,7 +694,7 @@ Module mathfunc
             ElseIf m = 12 Then
                 UnitWh = X * 8760
             ElseIf m < 0 Then
-                UnitWh = X * 0.001
+                UnitWh = X
             End If
         Else
             UnitWh = X
@@ -793,7 +794,7 @@ Module mathfunc
                 Case 5
                     UniGXInv = Format(UnitkWhInv(X, m), "0")
                 Case 6
-                    UniGXInv = Format(1000 * UnitkWhInv(X, m), "0")
+                    UniGXInv = Format(UnitkWhInv(X, m) / 1000, "0")
                 Case 7
                     UniGXInv = Format(UnitkWhd_inv(X), "0.00")
                 Case Else
@@ -1077,9 +1078,9 @@ Module mathfunc
     ''' One row of SRegRast.rdm, holding 72 five-km cells in a 144-byte record.
     ''' </summary>
     Public Structure f72i
-        <VBFixedArray(72)> Public fd() As Short
+        <VBFixedArray(71)> Public fd() As Short
         Public Sub Initialize()
-            ReDim fd(72)
+            ReDim fd(71)
         End Sub
     End Structure
 
