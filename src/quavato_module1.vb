@@ -138,10 +138,9 @@ Public Module quavato_module1
                 Calculate()
             Catch ex As Exception
                 ' Fix converts the exception message to a number, so a status code must be thrown
-                ' as numeric text, such as "-1" from read_wmonr and read_cityID. Non-numeric text
-                ' makes Fix throw, and the outer Catch then returns out with every cell still -999
-                ' except the status.
-                out.fd(0, 14) = Fix(ex.Message)
+                ' as numeric text, such as "-1" from read_wmonr and read_cityID. Any other message
+                ' gives the generic failure code -1.
+                out.fd(0, 14) = If(IsNumeric(ex.Message), Fix(ex.Message), -1)
             End Try
 
             Jgr = -1
@@ -255,8 +254,8 @@ Public Module quavato_module1
             Catch ex As Exception
                 ' Calculate errors are caught here, so both output files are still written
                 ' afterwards. The return value is 1 on success, 12 if the database is missing,
-                ' otherwise the numeric code from the exception.
-                get_meteo_ll = Fix(ex.Message)
+                ' otherwise the numeric code from the exception, or -1 for any other message.
+                get_meteo_ll = If(IsNumeric(ex.Message), Fix(ex.Message), -1)
             End Try
 
             If Len(fileA) = 0 Then
@@ -270,7 +269,7 @@ Public Module quavato_module1
             FENNOVO_OutputB(fileB)
 
         Catch ex As Exception
-            get_meteo_ll = Fix(ex.Message)
+            get_meteo_ll = If(IsNumeric(ex.Message), Fix(ex.Message), -1)
         End Try
 
     End Function
@@ -292,10 +291,13 @@ Public Module quavato_module1
             End If
 
             yearx = 2005
+            ' read_wmonr reads the period, so it is set before the station is read.
+            Period_Adaption = temp_period         '0 für altes Verfahren, 1 für neues Verfahren
+            Period_AdaptionR = 1            'G-version
             SIndex = stationID                  '0 : read data from file
             ' IDs below 10000 are looked up in mn50_cities, the rest as wmonr in mn60_stations.
             ' SIndex takes stationID through an implicit conversion, so non-numeric text throws
-            ' and is turned into the return code by the outer Catch.
+            ' and is turned into the return code -1 by the outer Catch.
             If stationID < 10000 Then
                 read_cityID()
                 STypProv = 9                    ' CITY 
@@ -311,9 +313,6 @@ Public Module quavato_module1
 
             SIndexProv = SIndex
 
-            Period_Adaption = temp_period         '0 für altes Verfahren, 1 für neues Verfahren
-            Period_AdaptionR = 1            'G-version
-
             set_location_params()
 
             ' neuer Parameter
@@ -323,7 +322,7 @@ Public Module quavato_module1
             Try
                 Calculate()
             Catch ex As Exception
-                get_meteo = Fix(ex.Message)
+                get_meteo = If(IsNumeric(ex.Message), Fix(ex.Message), -1)
             End Try
 
             If Len(fileA) = 0 Then
@@ -337,7 +336,7 @@ Public Module quavato_module1
             FENNOVO_OutputB(fileB)
 
         Catch ex As Exception
-            get_meteo = Fix(ex.Message)
+            get_meteo = If(IsNumeric(ex.Message), Fix(ex.Message), -1)
         End Try
 
     End Function
@@ -372,8 +371,7 @@ Public Module quavato_module1
 
                 STypProv = myReader("Stypdb")      'nur 3/10 möglich
 
-                ' This reads Period_Adaption as it stands on entry. get_meteo assigns the new
-                ' period only after this sub returns.
+                ' get_meteo sets Period_Adaption and Period_AdaptionR before calling this sub.
                 If Period_Adaption = 0 Then
                     beginnPT = myReader("tyearbeg")
                     endPT = myReader("tyearend")
