@@ -511,8 +511,10 @@ l_110:
 
             Next
 
-            ' The annual dew point is the plain mean of the twelve stored monthly values.
+            ' The annual dew point is the plain mean of the twelve stored monthly values, or -999
+            ' when a month is missing.
             tdi(12) = CSng(tdi(12) / 12)
+            If Array.IndexOf(tdi, -999.0F, 0, 12) >= 0 Then tdi(12) = -999
             ' Annual humidity comes from the annual dew point and tti(12), not from averaging
             ' monthly humidity.
             rhi(12) = rhcalc(tdi(12), tti(12))
@@ -537,6 +539,7 @@ l_100:
             Next
 
             tdi(12) = CSng(tdi(12) / 12)
+            If Array.IndexOf(tdi, -999.0F, 0, 12) >= 0 Then tdi(12) = -999
             rhi(12) = rhcalc(tdi(12), tti(12))
 
         Catch e As Exception

@@ -4,8 +4,9 @@ Imports System.Data.OleDb
 Partial Module InterPolation
     ''' <summary>
     ''' Fills globaldefinitions.rri(0..11) with interpolated monthly precipitation for the current
-    ''' site and rri(12) with their sum. It also sets NStatRRFlag to the number of stations used (at
-    ''' most 6), to 99 when one station sits at the site, or to 0 when the zonal mean is used.
+    ''' site and rri(12) with their sum, or -999 when a month is missing. It also sets NStatRRFlag
+    ''' to the number of stations used (at most 6), to 99 when one station sits at the site, or to 0
+    ''' when the zonal mean is used.
     ''' </summary>
     Public Sub RRInterPolGeo()
 
@@ -475,6 +476,7 @@ Partial Module InterPolation
                 globaldefinitions.rri(12) = globaldefinitions.rri(12) + globaldefinitions.rri(iav)
                 iav = iav + 1
             Loop Until iav > 11
+            If Array.IndexOf(globaldefinitions.rri, -999S, 0, 12) >= 0 Then globaldefinitions.rri(12) = -999
             ' Gives back to the caller the Period_Adaption value it had on entry.
             If NewAdaptionFlag = True Then
                 globaldefinitions.Period_Adaption = 1
@@ -495,6 +497,7 @@ Partial Module InterPolation
                 globaldefinitions.rri(12) = globaldefinitions.rri(12) + globaldefinitions.rri(iav)
                 iav = iav + 1
             Loop Until iav > 11
+            If Array.IndexOf(globaldefinitions.rri, -999S, 0, 12) >= 0 Then globaldefinitions.rri(12) = -999
             ' 99 marks the single-station case.
             globaldefinitions.NStatRRFlag = 99
         Catch RRerror As Exception

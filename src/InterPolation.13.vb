@@ -479,13 +479,14 @@ kundi:
                 End If
 
                 ' sdi(0..11) hold the monthly values and sdi(12) their running total. That total
-                ' was reset to 0 before the search began.
+                ' was reset to 0 before the search began; a missing month makes it -999 below.
                 globaldefinitions.sdi(vdj) = Math.Round(kierr, 1)
 
                 nstatsd = kkf
 
                 globaldefinitions.sdi(12) += globaldefinitions.sdi(vdj)
             Next vdj
+            If Array.FindIndex(globaldefinitions.sdi, 0, 12, Function(s) s <= -100) >= 0 Then globaldefinitions.sdi(12) = -999
             ' NStatSDFlag records how many stations were used (at most 6). It is 99 for a
             ' single-station result and 0 on failure.
             globaldefinitions.NStatSDFlag = kkf
@@ -540,6 +541,7 @@ skip1:
                 globaldefinitions.sdi(12) += globaldefinitions.sdi(vdj)
 
             Next vdj
+            If Array.FindIndex(globaldefinitions.sdi, 0, 12, Function(s) s <= -100) >= 0 Then globaldefinitions.sdi(12) = -999
 
             globaldefinitions.NStatSDFlag = 99
 

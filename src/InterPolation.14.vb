@@ -440,8 +440,8 @@ Stage2:
                     If wavenr > 0 Then
                         drgenc = wsum / wavenr
                     Else
-                        ' When no station has data for the month, -999 is stored and also added
-                        ' into rdi(12).
+                        ' When no station has data for the month, -999 is stored, and rdi(12)
+                        ' becomes -999 after the loop.
                         drgenc = -999
                     End If
                 End If
@@ -452,6 +452,7 @@ Stage2:
                 numstatc = inde
                 rdi(12) += rdi(numstatb)
             Next numstatb
+            If Array.IndexOf(rdi, -999S, 0, 12) >= 0 Then rdi(12) = -999
             NStatRDFlag = inde
             Exit Sub
 
@@ -469,6 +470,7 @@ Stage3:
                 rdi(numstatb) = Math.Round(drgenc, 1)
                 rdi(12) += rdi(numstatb)
             Next numstatb
+            If Array.IndexOf(rdi, -999S, 0, 12) >= 0 Then rdi(12) = -999
             NStatRDFlag = 99
             Exit Sub
         Catch ex As Exception

@@ -478,6 +478,7 @@ klar:
             Else
                 ddi(12) = CShort(ddi(12) = ddi(12) / 12)
             End If
+            If Array.IndexOf(ddi, -999S, 0, 12) >= 0 Or Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ddi(12) = -999
             Exit Sub
 
 
@@ -515,6 +516,7 @@ klar:
             Else
                 ddi(12) = CShort(ddi(12) = ddi(12) / 12)
             End If
+            If Array.IndexOf(ddi, -999S, 0, 12) >= 0 Or Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ddi(12) = -999
         Catch ex As Exception
             Dim error_str As String
             error_str = ex.Message

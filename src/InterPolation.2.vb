@@ -610,12 +610,14 @@ Partial Module InterPolation
                 Else
                     ghi(imon) = System.Math.Round(ghinGHz, 1)
                 End If
-                ' Missing months are left out of the sum, but the divisor stays 12.
+                ' Missing months are left out of the sum; with any of them the annual value is
+                ' -999.
                 If ghi(imon) > -99 Then
                     ghi(12) = ghi(12) + ghi(imon)
                 End If
             Next imon
             ghi(12) = ghi(12) / 12
+            If Array.FindIndex(ghi, 0, 12, Function(g) g < 0) >= 0 Then ghi(12) = -999
             NStatGhFlag = nstat
             ' The code in NStatGhFlag means: the station count normally; 98 - nstat when the
             ' nearest station is beyond 133; 90 beyond 300; 99 for the single-station path; 0 on
@@ -716,6 +718,8 @@ Partial Module InterPolation
             ZonalMean_GH()
             NStatGhFlag = nstat
         End If
+        ' A month missing at the station leaves no annual mean, but its other months stay.
+        If Array.FindIndex(ghi, 0, 12, Function(g) g < 0) >= 0 Then ghi(12) = -999
         Exit Sub
 
 400:

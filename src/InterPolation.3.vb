@@ -498,7 +498,7 @@ adr_out:
 
         End If
 
-        ' Only valid months are summed, but the sum is always divided by 12.
+        ' Only valid months are summed; with a missing month the annual value is -999.
         If (ghi(imon) > -99) Then ghi(12) = ghi(12) + ghi(imon)
 
         imon = imon + 1
@@ -506,6 +506,7 @@ adr_out:
       Loop Until imon = 12
 
       ghi(12) = ghi(12) / 12
+      If Array.IndexOf(ghi, -999.0F, 0, 12) >= 0 Then ghi(12) = -999
 
       ' The interpolation path leaves here, so the zonal-mean fallback after the Try is reached
       ' only from the single-station path.

@@ -933,7 +933,8 @@ FaktorOK:
 
                 End If
 
-                ' Monthly values are rounded to 0.1. A missing month adds -999 to the annual sum.
+                ' Monthly values are rounded to 0.1. A missing month makes the annual value -999
+                ' below.
                 tti(iTimePoint) = Round(tauwahr, 1)
 
                 NrStatTa = nrStationsHU
@@ -945,6 +946,7 @@ FaktorOK:
             Loop Until iTimePoint > 11
 
             tti(12) = tti(12) / 12
+            If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
             NStatTaFlag = nrStationsHU
 
@@ -1003,6 +1005,9 @@ Ende:
             ZonalMean_TT()
             NStatTaFlag = 0
         End If
+
+        ' A month missing at the station leaves no annual mean, but its other months stay.
+        If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
         If changed = True Then
             Exit Sub

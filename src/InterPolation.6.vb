@@ -959,6 +959,7 @@ Partial Module InterPolation
             Loop While imon <= 11
 
             tti(12) = tti(12) / 12
+            If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
             ' The multi-station path returns here. The check after the Try block runs only after
             ' the single-station path.
@@ -1027,6 +1028,9 @@ Partial Module InterPolation
             Exit Sub
 
         End If
+
+        ' A month missing at the station leaves no annual mean, but its other months stay.
+        If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
         Exit Sub
 

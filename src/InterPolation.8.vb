@@ -547,6 +547,7 @@ mittellabel:
             If iMonat < 12 Then GoTo mittellabel
 
             ffi(12) = ffi(12) / 12
+            If Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ffi(12) = -999
 
             ' Number of stations used, at most 6. 99 means a single station on the point, and 0
             ' means the zonal mean.
@@ -582,6 +583,7 @@ FF7:
             iMonat = CShort(iMonat + 1)
             If iMonat < 12 Then GoTo FF7
             ffi(12) = ffi(12) / 12
+            If Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ffi(12) = -999
             NStatFFFlag = 99
 
         Catch ex1

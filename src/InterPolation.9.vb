@@ -533,6 +533,7 @@ block3030:
 			If currentMonth <= 11 Then GoTo block3030
 
 			tdi(12) = tdi(12) / 12
+			If Array.IndexOf(tdi, -999.0F, 0, 12) >= 0 Then tdi(12) = -999
 			rhi(12) = mathfunc.rhcalc(tdi(12), tti(12))
 			' Number of stations used, at most 6.
 			NStatTdFlag = NStatDFlag
@@ -555,6 +556,7 @@ block_choose:
 				rhi(currentMonth) = mathfunc.rhcalc(tdi(currentMonth), tti(currentMonth))
 			Next currentMonth
 			tdi(12) = tdi(12) / 12
+			If Array.IndexOf(tdi, -999.0F, 0, 12) >= 0 Then tdi(12) = -999
 			rhi(12) = mathfunc.rhcalc(tdi(12), tti(12))
 			' 99 marks that one station closer than 1 km supplied all values.
 			NStatTdFlag = 99
