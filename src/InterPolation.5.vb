@@ -19,7 +19,7 @@ Partial Module InterPolation
         Dim NearestStation(120) As String
         Dim XSmall(6) As Single
         Dim alt(120) As Short
-        Dim XSmallLat(6) As Single
+        Dim XSmallLat(120) As Single
         Dim StatUse(120) As Short
         Dim NearestStationLon(6) As Single
 
@@ -688,6 +688,7 @@ FaktorOK:
                     ' number.
                     index = CShort(Array.IndexOf(intpolstat, SortArrayStat(kk)))
                     alt(kk) = intpolstat_alt(index)
+                    XSmallLat(kk) = intpolstat_lat(index)
                     StatUseArray(kk) = StatUse(index)
                 Next
 
@@ -704,6 +705,7 @@ FaktorOK:
                     Array.Copy(intpolstat_wt, XSmall, nrStationsHU)
                     Array.Copy(intpolstat, NearestStation, nrStationsHU)
                     Array.Copy(intpolstat_alt, alt, nrStationsHU)
+                    Array.Copy(intpolstat_lat, XSmallLat, nrStationsHU)
                     Array.Copy(StatUse, StatUseArray, nrStationsHU)
                 End If
 

@@ -35,7 +35,7 @@ Partial Module InterPolation
         Dim Ylon(120) As Single
         Dim wmonr(120) As String
         Dim Abstand(6) As Single
-        Dim la(6) As Single
+        Dim la(120) As Single
         Dim altista(120) As Short
         Dim lo(6) As Single
         Dim Lokaldb(6) As Single
@@ -760,6 +760,8 @@ Partial Module InterPolation
 
                     altista(ii) = allsta(foldst)
 
+                    la(ii) = Ylat(foldst)
+
                 Next ii
 
                 ' Only the six nearest are kept, matching the six slots passed to readsta_tt.
@@ -776,6 +778,8 @@ Partial Module InterPolation
                 Array.Copy(wmstat, wmonr, u)
 
                 Array.Copy(allsta, altista, u)
+
+                Array.Copy(Ylat, la, u)
 
             End If
 
