@@ -30,7 +30,7 @@ Partial Module InterPolation
         Dim sjf, cjf, sjf1, cjf1 As Single
         Dim sdf, cdf, xd, hd, dhrm, qto, qo As Single
         Dim ft(5) As Single
-        Dim i0, wmos, pls, dda As Single
+        Dim i0, wmos, pls, dda, ddc As Single
         Dim l, km, k, j, m, d As Short
         Dim dvyc2, dvxc2, dvxc0, dvxc1 As Short
         Dim nk As Integer
@@ -430,12 +430,16 @@ klar:
                     If (dfc(j) > 0 And dfc(j) < qo) Then qo = dfc(j)
                 Next
 
+                ' Directions are averaged as weighted unit vectors (east in dda, north in ddc), so
+                ' 350 and 10 give 0, not 180.
                 dda = 0.00
+                ddc = 0.00
                 d = 0
                 For j = 0 To (km - 1)
                     pls = dfc(j) / vrad
                     If ft(j) > -100 And pls > 0 Then
-                        dda += ft(j) * ((1 - pls) ^ 2 / pls ^ 2)
+                        dda += Sin(ft(j) * 0.01745329) * ((1 - pls) ^ 2 / pls ^ 2)
+                        ddc += Cos(ft(j) * 0.01745329) * ((1 - pls) ^ 2 / pls ^ 2)
                     End If
                 Next
 
@@ -446,7 +450,7 @@ klar:
 
                     ' No usable station for this hour gives -999.
                     If wmos > 0 Then
-                        i0 = dda / wmos
+                        i0 = (Atan2(dda, ddc) * 57.29577951 + 360) Mod 360
                     Else
                         i0 = -999
                     End If
@@ -476,7 +480,7 @@ klar:
                     ddi(12) = 180
                 End If
             Else
-                ddi(12) = CShort(ddi(12) = ddi(12) / 12)
+                ddi(12) = CShort(ddi(12) / 12)
             End If
             If Array.IndexOf(ddi, -999S, 0, 12) >= 0 Or Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ddi(12) = -999
             Exit Sub
@@ -514,7 +518,7 @@ klar:
                     ddi(12) = 180
                 End If
             Else
-                ddi(12) = CShort(ddi(12) = ddi(12) / 12)
+                ddi(12) = CShort(ddi(12) / 12)
             End If
             If Array.IndexOf(ddi, -999S, 0, 12) >= 0 Or Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ddi(12) = -999
         Catch ex As Exception

@@ -1,4 +1,4 @@
-' The year column of the interpolated monthly values.
+' The year column of the interpolated monthly values, and the mean wind direction.
 Public Class InterpolatedYearTests
 
     <Fact>
@@ -29,6 +29,16 @@ Public Class InterpolatedYearTests
             Assert.Equal(-999.0F, ghi(5))
             Assert.Equal(-999.0F, ghi(12))
         Next site
+    End Sub
+
+    <Fact>
+    Public Sub WindDirectionIsAveragedAcrossNorth()
+        ' Stations west of the site blow from 350 degrees in January, the others from 10.
+        Dim dir As String = DataWith("dat2005pwv.mdb",
+            "UPDATE winddirection SET dd1 = CASE WHEN lon < 8.1 THEN 350 ELSE 10 END")
+        STyp = 0
+        Dim table = get_meteo_m(46.9, 8.1, 860, 1, 0, 1980, 1990, dir)
+        Assert.True(table.fd(1, 0) <= 10 Or table.fd(1, 0) >= 350, CStr(table.fd(1, 0)))
     End Sub
 
 End Class
