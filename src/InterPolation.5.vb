@@ -19,7 +19,7 @@ Partial Module InterPolation
         Dim NearestStation(120) As String
         Dim XSmall(6) As Single
         Dim alt(120) As Short
-        Dim XSmallLat(6) As Single
+        Dim XSmallLat(120) As Single
         Dim StatUse(120) As Short
         Dim NearestStationLon(6) As Single
 
@@ -709,6 +709,7 @@ FaktorOK:
                     ' number.
                     index = CShort(Array.IndexOf(intpolstat, SortArrayStat(kk)))
                     alt(kk) = intpolstat_alt(index)
+                    XSmallLat(kk) = intpolstat_lat(index)
                     StatUseArray(kk) = StatUse(index)
                 Next
 
@@ -725,6 +726,7 @@ FaktorOK:
                     Array.Copy(intpolstat_wt, XSmall, nrStationsHU)
                     Array.Copy(intpolstat, NearestStation, nrStationsHU)
                     Array.Copy(intpolstat_alt, alt, nrStationsHU)
+                    Array.Copy(intpolstat_lat, XSmallLat, nrStationsHU)
                     Array.Copy(StatUse, StatUseArray, nrStationsHU)
                 End If
 
@@ -954,7 +956,8 @@ FaktorOK:
 
                 End If
 
-                ' Monthly values are rounded to 0.1. A missing month adds -999 to the annual sum.
+                ' Monthly values are rounded to 0.1. A missing month makes the annual value -999
+                ' below.
                 tti(iTimePoint) = Round(tauwahr, 1)
 
                 NrStatTa = nrStationsHU
@@ -966,6 +969,7 @@ FaktorOK:
             Loop Until iTimePoint > 11
 
             tti(12) = tti(12) / 12
+            If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
             NStatTaFlag = nrStationsHU
 
@@ -1024,6 +1028,9 @@ Ende:
             ZonalMean_TT()
             NStatTaFlag = 0
         End If
+
+        ' A month missing at the station leaves no annual mean, but its other months stay.
+        If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
         If changed = True Then
             Exit Sub

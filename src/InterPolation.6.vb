@@ -35,7 +35,7 @@ Partial Module InterPolation
         Dim Ylon(120) As Single
         Dim wmonr(120) As String
         Dim Abstand(6) As Single
-        Dim la(6) As Single
+        Dim la(120) As Single
         Dim altista(120) As Short
         Dim lo(6) As Single
         Dim Lokaldb(6) As Single
@@ -788,6 +788,8 @@ Partial Module InterPolation
 
                     altista(ii) = allsta(foldst)
 
+                    la(ii) = Ylat(foldst)
+
                 Next ii
 
                 ' Only the six nearest are kept, matching the six slots passed to readsta_tt.
@@ -804,6 +806,8 @@ Partial Module InterPolation
                 Array.Copy(wmstat, wmonr, u)
 
                 Array.Copy(allsta, altista, u)
+
+                Array.Copy(Ylat, la, u)
 
             End If
 
@@ -987,6 +991,7 @@ Partial Module InterPolation
             Loop While imon <= 11
 
             tti(12) = tti(12) / 12
+            If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
             ' The multi-station path returns here. The check after the Try block runs only after
             ' the single-station path.
@@ -1055,6 +1060,9 @@ Partial Module InterPolation
             Exit Sub
 
         End If
+
+        ' A month missing at the station leaves no annual mean, but its other months stay.
+        If Array.IndexOf(tti, -999.0F, 0, 12) >= 0 Then tti(12) = -999
 
         Exit Sub
 
