@@ -171,8 +171,8 @@ Partial Module InterPolation
             FileClose(reader)
 
             ' Do this with all values...
-            If tdi(12) > -100.0# Then
-                ' tdi(12) becomes a monthly mean only when the sum is above -100.
+            If tdi(12) / 12.0# > -100.0# Then
+                ' tdi(12) becomes a monthly mean only when that mean is above -100.
                 tdi(12) = tdi(12) / 12.0#
             Else
                 For monthi = 0 To 11

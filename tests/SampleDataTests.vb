@@ -86,6 +86,15 @@ Public Class SampleDataTests
     End Sub
 
     <Fact>
+    Public Sub ColdFarSiteKeepsItsZonalDewPoints()
+        ' Zone I at 75 N: the year's zonal dew points sum below -100, yet every month is valid.
+        Dim table = MonthlyTable(75, 25, -999, -99)
+        Assert.Equal(0.0F, table.fd(0, 14))
+        AssertMonths(rhi, 20, 100)
+        Assert.Equal(tdi.Take(12).Average(), tdi(12), 2)
+    End Sub
+
+    <Fact>
     Public Sub WmoStationOfType3TakesItsOwnValuesAndType10GetsInterpolated()
         Dim fileA = IO.Path.Combine(IO.Path.GetTempPath(), "telravik_sample_A.epw")
         Dim fileB = IO.Path.Combine(IO.Path.GetTempPath(), "telravik_sample_B.txt")
