@@ -32,6 +32,8 @@ Public Class PublicFunctionTests
         Assert.StartsWith("LOCATION,", lines(0))
         Assert.StartsWith("DATA PERIODS,", lines(7))
         Dim inv = Globalization.CultureInfo.InvariantCulture
+        ' RH sums of each month over the EPW hours 1-11 and 12-24 (hours 0-10 and 11-23).
+        Dim rhSum(11, 1) As Double, rhHours(11, 1) As Integer
         For i As Integer = 8 To lines.Length - 1
             Dim f() As String = lines(i).Split(","c)
             Assert.Equal(32, f.Length)
@@ -40,6 +42,8 @@ Public Class PublicFunctionTests
             Assert.InRange(v(6), -40, 45)                ' dry bulb
             Assert.InRange(v(7), -50, v(6) + 0.1)        ' dew point
             Assert.InRange(v(8), 1, 100)                 ' relative humidity
+            rhSum(CInt(v(1)) - 1, If(v(3) <= 11, 0, 1)) += v(8)
+            rhHours(CInt(v(1)) - 1, If(v(3) <= 11, 0, 1)) += 1
             Assert.InRange(v(9), 85000, 105000)          ' pressure in Pa
             Assert.InRange(v(12), 100, 550)              ' long-wave from the sky
             For k As Integer = 13 To 15                  ' global, beam normal, diffuse
@@ -50,11 +54,14 @@ Public Class PublicFunctionTests
         Next i
         Dim monthly() As String = IO.File.ReadAllLines(fileB)
         Assert.Equal(12, monthly.Length)
-        For Each line As String In monthly
-            Dim numbers() As String = line.Split(" "c)
+        For m As Integer = 0 To 11
+            Dim numbers() As String = monthly(m).Split(" "c)
             Assert.Equal(8, numbers.Length)
             Assert.All(numbers, Sub(s) Double.Parse(s, inv))
-        Next
+            ' The two RH columns are the means of the two half days.
+            Assert.Equal(rhSum(m, 0) / rhHours(m, 0), Double.Parse(numbers(4), inv), 0.15)
+            Assert.Equal(rhSum(m, 1) / rhHours(m, 1), Double.Parse(numbers(5), inv), 0.15)
+        Next m
     End Sub
 
     <Fact>

@@ -1,31 +1,5 @@
-' Runs get_meteo_ll on the sample data (data/) and checks the monthly text file against the EPW year
-' and the radiation globals it leaves behind.
+' Runs get_meteo_m on the sample data (data/) and checks the hourly beam it leaves behind.
 Public Class SolarOutputTests
-
-    <Fact>
-    Public Sub MonthlyFileAgreesWithTheHourlyYear()
-        STyp = 0
-        Dim fileA = TempFile("solar.epw"), fileB = TempFile("solar.txt")
-        Assert.Equal(1, get_meteo_ll(40.3, -99.6, 700, fileA, fileB, DataDir(), 0, 1))
-        Dim inv = Globalization.CultureInfo.InvariantCulture
-        Dim epw() As String = IO.File.ReadAllLines(fileA)
-        Dim monthly() As String = IO.File.ReadAllLines(fileB)
-        For m As Integer = 1 To 12
-            ' The two RH columns are the means of the EPW hours 1-11 and 12-24 (hours 0-10 and 11-23).
-            Dim sum(1) As Double, n(1) As Integer
-            For i As Integer = 8 To epw.Length - 1
-                Dim f() As String = epw(i).Split(","c)
-                If CInt(f(1)) = m Then
-                    Dim half As Integer = If(CInt(f(3)) <= 11, 0, 1)
-                    sum(half) += Double.Parse(f(8), inv)
-                    n(half) += 1
-                End If
-            Next i
-            Dim cols() As String = monthly(m - 1).Split(" "c)
-            Assert.Equal(sum(0) / n(0), Double.Parse(cols(4), inv), 0.15)
-            Assert.Equal(sum(1) / n(1), Double.Parse(cols(5), inv), 0.15)
-        Next m
-    End Sub
 
     <Fact>
     Public Sub BeamOfClearDaysStaysNearTheClearSkyBeam()
