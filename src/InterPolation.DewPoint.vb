@@ -335,10 +335,10 @@ block_end:
 					TdSip = -999
 					If Not IsDBNull(queryrows(KCOUNT).Item(4)) Then
 
-						LatRad2 = 0.01745329 * CSng(queryrows(KCOUNT).Item("lat"))
+						LatRad2 = DGTORD * CSng(queryrows(KCOUNT).Item("lat"))
 
 						'calculate distance between site and station
-						lonraobrad = 0.01745329 * CSng(queryrows(KCOUNT).Item("lon"))  'changed to radiant
+						lonraobrad = DGTORD * CSng(queryrows(KCOUNT).Item("lon"))  'changed to radiant
 						slonraob = System.Math.Sin(lonraobrad)
 						clonraob = System.Math.Cos(lonraobrad)
 						slon = System.Math.Sin(lonrad)
@@ -356,7 +356,7 @@ block_end:
 						If dGCPoint > System.Math.PI / 2 Then dGCPoint = dGCPoint - System.Math.PI / 2
 
 						'Berücksichtigung des Höhenunterschieds
-						taLDBComp = 1 + 0.3 * System.Math.Abs(latrad - LatRad2) * 57.29577951 * (1 + (slat2 + slatgc) / 2)
+						taLDBComp = 1 + 0.3 * System.Math.Abs(latrad - LatRad2) * RDTODG * (1 + (slat2 + slatgc) / 2)
 						' The altitude difference times 0.4 enters as a further distance component
 						' before the latitude factor is applied. For example, a station at 0 km
 						' ground distance but 500 higher counts as 200, and stations beyond the

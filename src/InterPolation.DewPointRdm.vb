@@ -324,8 +324,8 @@ l_110:
                     t_pot_interpol = -999
                     If Not IsDBNull(drstn(ii)(4)) Then
 
-                        laenge1 = CDbl(0.01745329) * CSng(drstn(ii)("lat"))
-                        LonAngleGeo = CDbl(0.01745329) * CSng(drstn(ii)("lon"))
+                        laenge1 = DGTORD * CSng(drstn(ii)("lat"))
+                        LonAngleGeo = DGTORD * CSng(drstn(ii)("lon"))
 
                         c2 = CSng(System.Math.Sin(LonAngleGeo))
                         c1 = CSng(System.Math.Cos(LonAngleGeo))
@@ -353,7 +353,7 @@ l_110:
 
                         ' Stretches the distance by the latitude difference in degrees. For two
                         ' points on the equator 1° apart, the factor is 1 + 0.3*1*1 = 1.3.
-                        xte = 1 + 0.3 * System.Math.Abs(latrad - laenge1) * 57.29577951 * (1 + (k3 + lhy) / 2)
+                        xte = 1 + 0.3 * System.Math.Abs(latrad - laenge1) * RDTODG * (1 + (k3 + lhy) / 2)
 
                         ' Combines ground km with 0.4 times the altitude difference. For 10 km
                         ' apart and 100 higher: sqrt(100 + 1600) ≈ 41.2, then times xte.

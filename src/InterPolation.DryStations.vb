@@ -58,13 +58,13 @@ Partial Module InterPolation
             ' the ffni(12) total and the annual direction.
             ffni(i) = CSng(Math.Sqrt(Math.Pow(ffi(i), 2) - Math.Pow(ffei(i), 2)))
             ffni(12) = ffni(12) + ffni(i)
-            ' 57.29577951 is 180/π, converting the Atan result to degrees. The result is measured
+            ' RDTODG is 180/π, converting the Atan result to degrees. The result is measured
             ' clockwise from the ffni axis. For example, ffei=3 and ffni=3 give Atan(1)=45° and
             ' ddi=45, while ffei=-3 and ffni=3 give 270-(-45)=315.
             If ffei(i) > 0.0# Then
-                ddi(i) = 90 - 57.29577951# * Math.Atan(ffni(i) / ffei(i))
+                ddi(i) = 90 - RDTODG * Math.Atan(ffni(i) / ffei(i))
             ElseIf ffei(i) < 0.0# Then
-                ddi(i) = 270 - 57.29577951# * Math.Atan(ffni(i) / ffei(i))
+                ddi(i) = 270 - RDTODG * Math.Atan(ffni(i) / ffei(i))
             ElseIf ffni(i) > 0.0# Then
                 ddi(i) = 360
             ElseIf ffni(i) < 0.0# Then
@@ -83,9 +83,9 @@ Partial Module InterPolation
         If ffi(12) <= 0.0# Then
             ddi(12) = -999
         ElseIf ffei(12) > 0.0# Then
-            ddi(12) = 90 - 57.29577951# * Math.Atan(ffni(12) / ffei(12))
+            ddi(12) = 90 - RDTODG * Math.Atan(ffni(12) / ffei(12))
         ElseIf ffei(12) < 0.0# Then
-            ddi(12) = 270 - 57.29577951# * Math.Atan(ffni(12) / ffei(12))
+            ddi(12) = 270 - RDTODG * Math.Atan(ffni(12) / ffei(12))
         ElseIf ffni(12) > 0.0# Then
             ddi(12) = 360
         ElseIf ffni(12) < 0.0# Then

@@ -39,12 +39,12 @@ Partial Module InterPolation
                 ' A cheap box test in degrees, so trigonometry runs only for stations within 20
                 ' degrees in both directions.
                 If Math.Abs(LON_in - longitude) < 20.0 And Math.Abs(LAT_in - latitude) < 20.0 Then
-                    s_del_phi = Math.Sin(LON_in * 0.01745329)                   'arcodistance calculations with weighting of altitude and latitude in the south
-                    c_del_phi = Math.Cos(LON_in * 0.01745329)
+                    s_del_phi = Math.Sin(LON_in * DGTORD)                   'arcodistance calculations with weighting of altitude and latitude in the south
+                    c_del_phi = Math.Cos(LON_in * DGTORD)
                     s_del_lamb = Math.Sin(lonrad)                               'constant terms 
                     c_del_lamb = Math.Cos(lonrad)
-                    s_del_psi = Math.Sin(LAT_in * 0.01745329)
-                    c_del_psi = Math.Cos(LAT_in * 0.01745329)
+                    s_del_psi = Math.Sin(LAT_in * DGTORD)
+                    c_del_psi = Math.Cos(LAT_in * DGTORD)
                     sinHs = Math.Sin(latrad)
                     cosHs = Math.Cos(latrad)
                     ' This is the straight-line distance between the two points as unit vectors
@@ -147,12 +147,12 @@ readradiation: 'Read solar radiation
                     Next i
                 End If
                 If Math.Abs(LON_in - longitude) < 20.0 And Math.Abs(LAT_in - latitude) < 20.0 And LowLimit = True Then
-                    s_del_phi = Math.Sin(LON_in * 0.01745329)                   'arcodistance calculations with weighting of altitude and latitude in the south
-                    c_del_phi = Math.Cos(LON_in * 0.01745329)
+                    s_del_phi = Math.Sin(LON_in * DGTORD)                   'arcodistance calculations with weighting of altitude and latitude in the south
+                    c_del_phi = Math.Cos(LON_in * DGTORD)
                     s_del_lamb = Math.Sin(lonrad)                               'constant terms 
                     c_del_lamb = Math.Cos(lonrad)
-                    s_del_psi = Math.Sin(LAT_in * 0.01745329)
-                    c_del_psi = Math.Cos(LAT_in * 0.01745329)
+                    s_del_psi = Math.Sin(LAT_in * DGTORD)
+                    c_del_psi = Math.Cos(LAT_in * DGTORD)
                     sinHs = Math.Sin(latrad)
                     cosHs = Math.Cos(latrad)
                     chord = Math.Sqrt((c_del_psi * s_del_phi - cosHs * s_del_lamb) ^ 2 + (c_del_psi * c_del_phi - cosHs * c_del_lamb) ^ 2 + (s_del_psi - sinHs) ^ 2)                'chord length of remaining arc (unit circle)

@@ -261,8 +261,8 @@ Partial Module InterPolation
                     ' A row with a null in column 4 keeps count at 0, so neither test below takes it.
                     count = 0
                     If Not IsDBNull(strIDX(irec).Item(4)) Then
-                        lat0 = 0.01745329 * CSng(strIDX(irec).Item("lat"))
-                        lon0 = 0.01745329 * CSng(strIDX(irec).Item("lon"))
+                        lat0 = DGTORD * CSng(strIDX(irec).Item("lat"))
+                        lon0 = DGTORD * CSng(strIDX(irec).Item("lon"))
                         sinlon0 = System.Math.Sin(lon0)
                         coslon0 = System.Math.Cos(lon0)
                         sinlonk = System.Math.Sin(lonrad)
@@ -284,7 +284,7 @@ Partial Module InterPolation
                         ' + mean sine of both latitudes). Two points near 45N that are 2 degrees
                         ' apart give 1 + 0.3*2*1.707, about 2.02. Southern latitudes have negative
                         ' sines and so get a smaller penalty.
-                        ghfac = 1 + 0.3 * System.Math.Abs(latrad - lat0) * 57.29577951 * (1 + (sinlat0 + sinlatk) / 2)
+                        ghfac = 1 + 0.3 * System.Math.Abs(latrad - lat0) * RDTODG * (1 + (sinlat0 + sinlatk) / 2)
                         ' The result is an effective distance in km. An altitude difference of
                         ' 1000 weighs as much as 150 km of horizontal offset.
                         distance = ghfac * System.Math.Sqrt((dista0 * 6378) ^ 2 + (0.15 * (strIDX(irec).Item("alt") - altitude)) ^ 2)

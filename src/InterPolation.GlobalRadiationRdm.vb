@@ -226,8 +226,8 @@ dist50:
           Meanvalue = -999
           If (IsDBNull(ADResult(dist3).Item(4))) Then GoTo adr_out
 
-          lat_stw = CSng(ADResult(dist3).Item("lat")) * (1.745329E-02)
-          lon_stw = CSng(ADResult(dist3).Item("lon")) * (1.745329E-02)
+          lat_stw = CSng(ADResult(dist3).Item("lat")) * DGTORD
+          lon_stw = CSng(ADResult(dist3).Item("lon")) * DGTORD
 
           term2 = Sin(lon_stw)
           term1 = Cos(lon_stw)
@@ -252,7 +252,7 @@ dist50:
 
           ' Penalises latitude offset: 1 + 0.3 per degree of latitude difference times (1 + mean
           ' sine of both latitudes). At the equator a 1 degree offset gives 1.3.
-          dist_faktor = 1 + 0.3 * (Abs(latrad - lat_stw)) * 57.29577951 * (1 + (AR2 + SWV4_de) / 2)
+          dist_faktor = 1 + 0.3 * (Abs(latrad - lat_stw)) * RDTODG * (1 + (AR2 + SWV4_de) / 2)
 
           ' Effective distance in km: the horizontal distance combined with 0.15 times the
           ' height difference, then scaled by dist_faktor. For example, 100 km and a height

@@ -309,8 +309,8 @@ Partial Module InterPolation
                     ' takes it.
                     pvalint = -999
                     If Not IsDBNull(diplma(lout).Item(4)) Then
-                        xlat = 0.01745329 * CSng(diplma(lout).Item("lat"))
-                        xlon = 0.01745329 * CSng(diplma(lout).Item("lon"))
+                        xlat = DGTORD * CSng(diplma(lout).Item("lat"))
+                        xlon = DGTORD * CSng(diplma(lout).Item("lon"))
                         slon = CSng(Sin(xlon))
                         clon = CSng(Cos(xlon))
                         slonr = CSng(Sin(globaldefinitions.lonrad))
@@ -332,7 +332,7 @@ Partial Module InterPolation
                         End If
                         ' Stretches the distance by latitude difference, e.g. 2 degrees apart with
                         ' both sines near 0.5 gives 1 + 0.3·2·1.5 = 1.9.
-                        Elevation_Limit = 1 + 0.3 * Abs(globaldefinitions.latrad - xlat) * 57.29577951 * (1 + (slat + slatr) / 2)
+                        Elevation_Limit = 1 + 0.3 * Abs(globaldefinitions.latrad - xlat) * RDTODG * (1 + (slat + slatr) / 2)
                         ' The altitude difference enters scaled by 0.2, so a higher or lower
                         ' station counts as farther away.
                         distance = CSng(Elevation_Limit * Sqrt((winkel * 6378) ^ 2 + (0.2 * (diplma(lout).Item("alt") - globaldefinitions.altitude)) ^ 2))

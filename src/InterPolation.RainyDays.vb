@@ -43,7 +43,6 @@ Partial Module InterPolation
         Dim templ1(6) As Single
         Dim numli1(120) As Short
 
-        Const d2r As Double = 0.01745329
 
         Dim minw As Object
         Dim wque As String
@@ -294,8 +293,8 @@ Stage2:
                     ' takes it.
                     drgenc = -999
                     If Not IsDBNull(wmon(numj)(4)) Then
-                        lat2 = d2r * CSng(wmon(numj).Item("lat"))
-                        lonr = d2r * CSng(wmon(numj).Item("lon"))
+                        lat2 = DGTORD * CSng(wmon(numj).Item("lat"))
+                        lonr = DGTORD * CSng(wmon(numj).Item("lon"))
                         cos1 = Math.Sin(lonr)
                         f = Math.Cos(lonr)
                         sum1 = Math.Sin(lonrad)
@@ -313,7 +312,7 @@ Stage2:
                         If dljavr > Math.PI / 2 Then dljavr = dljavr - Math.PI / 2
                         ' This penalty grows with the latitude difference in degrees. Two points
                         ' at the equator 2° apart give 1 + 0.3*2*1 = 1.6.
-                        rim2 = 1 + 0.3 * Math.Abs(latrad - lat2) * 57.29577951 * (1 + (sum2 + disk) / 2)
+                        rim2 = 1 + 0.3 * Math.Abs(latrad - lat2) * RDTODG * (1 + (sum2 + disk) / 2)
                         ' Arc length uses an Earth radius of 6378 km. The altitude difference is
                         ' scaled by 0.3 and combined with the arc length before the latitude
                         ' penalty is applied.

@@ -284,9 +284,9 @@ Partial Module InterPolation
             ' > 0, so N = E = 1 gives 45. It is 270 − atan(N/E) for E < 0, 360 for pure north and
             ' 180 for pure south. With both components zero, ddi is left unchanged.
             If ffei(mona) > 0 Then
-                ddi(mona) = CShort(90 - 57.29577951 * Math.Atan(ffni(mona) / ffei(mona)))
+                ddi(mona) = CShort(90 - RDTODG * Math.Atan(ffni(mona) / ffei(mona)))
             ElseIf ffei(mona) < 0 Then
-                ddi(mona) = CShort(270 - 57.29577951 * Math.Atan(ffni(mona) / ffei(mona)))
+                ddi(mona) = CShort(270 - RDTODG * Math.Atan(ffni(mona) / ffei(mona)))
             ElseIf ffni(mona) > 0 Then
                 ddi(mona) = 360
             ElseIf ffni(mona) < 0 Then
@@ -313,9 +313,9 @@ Partial Module InterPolation
         If ffi(12) <= 0 Then
             ddi(12) = -999
         ElseIf ffei(12) > 0 Then
-            ddi(12) = CShort(90 - 57.29577951 * Math.Atan(ffni(12) / ffei(12)))
+            ddi(12) = CShort(90 - RDTODG * Math.Atan(ffni(12) / ffei(12)))
         ElseIf ffei(12) < 0 Then
-            ddi(12) = CShort(270 - 57.29577951 * Math.Atan(ffni(12) / ffei(12)))
+            ddi(12) = CShort(270 - RDTODG * Math.Atan(ffni(12) / ffei(12)))
         ElseIf ffni(12) > 0 Then
             ddi(12) = 360
         ElseIf ffni(12) < 0 Then

@@ -232,10 +232,10 @@ Partial Module InterPolation
                     If ta(iout, nwind) > tamaxday(iout) Then tamaxday(iout) = ta(iout, nwind)
                     Rr = Rr + ppt(iout, nwind)
                     If FFE(iout, nwind) > 0 Then
-                        ' 57.29577951 is 180/π. For example, FFE=1 and FFN=1 gives 90-45 = 45.
-                        dd(iout, nwind) = CSng(90 - 57.29577951 * Atan(FFN(iout, nwind) / FFE(iout, nwind)))
+                        ' RDTODG is 180/π. For example, FFE=1 and FFN=1 gives 90-45 = 45.
+                        dd(iout, nwind) = CSng(90 - RDTODG * Atan(FFN(iout, nwind) / FFE(iout, nwind)))
                     ElseIf FFE(iout, nwind) < 0 Then
-                        dd(iout, nwind) = CSng(270 - 57.29577951 * Atan(FFN(iout, nwind) / FFE(iout, nwind)))
+                        dd(iout, nwind) = CSng(270 - RDTODG * Atan(FFN(iout, nwind) / FFE(iout, nwind)))
                     Else
                         If FFN(iout, nwind) > 0 Then
                             dd(iout, nwind) = 360

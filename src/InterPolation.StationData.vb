@@ -137,11 +137,11 @@ Partial Module InterPolation
                             ' A month adds to the vector sum only when both its direction and its
                             ' speed are above -900.
                             If DDi2(jj, iii) > -900 And FFi2(jj, iii) > -900 And DDi2(12, iii) <> -999 Then
-                                ' 0.01745329 is pi/180. Directions are bearings clockwise from
+                                ' Directions are bearings clockwise from
                                 ' north, so cosine gives the north part and sine the east part.
                                 ' Weighting by speed lets windy months dominate the mean.
-                                j = FFi2(jj, iii) * Math.Cos(DDi2(jj, iii) * 0.01745329) + j
-                                i = FFi2(jj, iii) * Math.Sin(DDi2(jj, iii) * 0.01745329) + i
+                                j = FFi2(jj, iii) * Math.Cos(DDi2(jj, iii) * DGTORD) + j
+                                i = FFi2(jj, iii) * Math.Sin(DDi2(jj, iii) * DGTORD) + i
 
                             Else
                                 DDi2(12, iii) = -999
@@ -156,16 +156,16 @@ Partial Module InterPolation
                             If FFi2(12, iii) <= 0 Then
                                 DDi2(12, iii) = -999
                             ElseIf i > 0 Then
-                                ' 57.29577951 is 180/pi. Atan(j/i) is the angle from east,
+                                ' Atan(j/i) is the angle from east,
                                 ' counterclockwise, and 90 minus it turns that into a bearing. For
                                 ' example, every month at 90 degrees and 3 m/s gives i = 36 and j
                                 ' = 0, which yields 90.
-                                DDi2(12, iii) = 90 - 57.29577951 * Math.Atan(j / i)
+                                DDi2(12, iii) = 90 - RDTODG * Math.Atan(j / i)
                             ElseIf i < 0 Then
                                 ' With i < 0 the vector points west, so Atan's result is shifted
                                 ' by 180. For example, every month at 270 degrees gives j = 0,
                                 ' which yields 270.
-                                DDi2(12, iii) = 270 - 57.29577951 * Math.Atan(j / i)
+                                DDi2(12, iii) = 270 - RDTODG * Math.Atan(j / i)
                             Else
                                 ' A purely north or south vector has i = 0 and cannot go through
                                 ' Atan. North is stored as 360, not 0.
@@ -351,8 +351,8 @@ Partial Module InterPolation
                             DDi2(jj, iii) = Reader("dd" & Jahr)
                             If DDi2(12, iii) <> -999 Then DDi2(12, iii) = DDi2(12, iii) + DDi2(jj, iii)
                             If DDi2(jj, iii) > -900 And FFi2(jj, iii) > -900 And DDi2(12, iii) <> -999 Then
-                                j = FFi2(jj, iii) * Math.Cos(DDi2(jj, iii) * 0.01745329) + j
-                                i = FFi2(jj, iii) * Math.Sin(DDi2(jj, iii) * 0.01745329) + i
+                                j = FFi2(jj, iii) * Math.Cos(DDi2(jj, iii) * DGTORD) + j
+                                i = FFi2(jj, iii) * Math.Sin(DDi2(jj, iii) * DGTORD) + i
 
                             Else
                                 DDi2(12, iii) = -999
@@ -365,9 +365,9 @@ Partial Module InterPolation
                             If FFi2(12, iii) <= 0 Then
                                 DDi2(12, iii) = -999
                             ElseIf i > 0 Then
-                                DDi2(12, iii) = 90 - 57.29577951 * Math.Atan(j / i)
+                                DDi2(12, iii) = 90 - RDTODG * Math.Atan(j / i)
                             ElseIf i < 0 Then
-                                DDi2(12, iii) = 270 - 57.29577951 * Math.Atan(j / i)
+                                DDi2(12, iii) = 270 - RDTODG * Math.Atan(j / i)
                             Else
                                 If j > 0 Then
                                     DDi2(12, iii) = 360

@@ -272,8 +272,8 @@ kundi:
                     kierr = -999
                     If Not IsDBNull(rows(ii)(4)) Then
 
-                        latrad = 0.01745329 * CSng(rows(ii)("lat"))
-                        lonrad = 0.01745329 * CSng(rows(ii)("lon"))
+                        latrad = DGTORD * CSng(rows(ii)("lat"))
+                        lonrad = DGTORD * CSng(rows(ii)("lon"))
 
                         fistrad = Math.Sin(lonrad)
                         lonc = Math.Cos(lonrad)
@@ -300,7 +300,7 @@ kundi:
                         ' Latitude penalty that stretches distance when the station lies north or
                         ' south of the site. At the equator a 2 degree difference gives 1 + 0.3 *
                         ' 2 * 1 = 1.6.
-                        fioff = 1 + 0.3 * Math.Abs(globaldefinitions.latrad - latrad) * 57.29577951 * (1 + (vrad + htotrad) / 2)
+                        fioff = 1 + 0.3 * Math.Abs(globaldefinitions.latrad - latrad) * RDTODG * (1 + (vrad + htotrad) / 2)
 
                         ' Height difference is added in quadrature at 0.4 per unit, so a 500
                         ' height difference alone counts as 200 of distance.

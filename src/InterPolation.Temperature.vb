@@ -532,11 +532,11 @@ FaktorOK:
                         ''''rechnet den Abstand vom Bodenpunkt zur jeweiligen Station
                         ''''aus und weist ihn zu
 
-                        value = 0.01745329 * CSng(myDataViewsvar(NrStatFound).Item("lat"))
+                        value = DGTORD * CSng(myDataViewsvar(NrStatFound).Item("lat"))
 
                         'schon inBogenmaß übergeben
 
-                        minvalue2 = 0.01745329 * CSng(myDataViewsvar(NrStatFound).Item("lon"))
+                        minvalue2 = DGTORD * CSng(myDataViewsvar(NrStatFound).Item("lon"))
 
                         y = Sin(minvalue2)
                         i = Cos(minvalue2)
@@ -561,7 +561,7 @@ FaktorOK:
                         ' strongly at higher latitudes. With both points near 45 degrees (sines
                         ' about 0.707) and 2 degrees apart, the factor is 1 + 0.3 * 2 * 1.707 =
                         ' 2.02.
-                        CorrTerrain = 1 + (0.3 * Abs(latrad - value) * 57.29577951 * (1 + (u + v) / 2))
+                        CorrTerrain = 1 + (0.3 * Abs(latrad - value) * RDTODG * (1 + (u + v) / 2))
 
                         ' The distance blends great-circle km (central angle times 6378) with 0.4
                         ' per unit of height difference, then scales by CorrTerrain. For example,

@@ -640,9 +640,9 @@ Partial Module InterPolation
 
                     If IsDBNull(rows(irow).Item(4)) = False Then
 
-                        bula = 0.017453290 * CSng(rows(irow).Item("lat"))
+                        bula = DGTORD * CSng(rows(irow).Item("lat"))
 
-                        bulo = 0.017453290 * CSng(rows(irow).Item("lon"))
+                        bulo = DGTORD * CSng(rows(irow).Item("lon"))
 
                         sinlon = Math.Sin(bulo)
 
@@ -684,7 +684,7 @@ Partial Module InterPolation
                         ' Stretches the distance by latitude difference, more so at high northern
                         ' latitudes. Site at 50 degrees and station at 52: 1 + 0.3 * 2 * (1 +
                         ' (0.766 + 0.788) / 2) = about 2.07.
-                        bft = 1 + ((0.3 * (Math.Abs(latrad - bula) * 57.29577951)) * (1 + ((br1 + breitef) / 2)))
+                        bft = 1 + ((0.3 * (Math.Abs(latrad - bula) * RDTODG)) * (1 + ((br1 + breitef) / 2)))
 
                         ' Great-circle km combined with 0.4 times the altitude difference, then
                         ' scaled by bft. Example: 0.01 rad (63.8 km) and 100 altitude units give

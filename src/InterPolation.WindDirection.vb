@@ -304,8 +304,8 @@ klar:
                     ' test below takes it.
                     i0 = -999
                     If Not (IsDBNull(selectr2005dd(nk).Item(4))) Then
-                        pltr = 0.01745329 * CSng(selectr2005dd(nk)("lat"))
-                        pldr = 0.01745329 * CSng(selectr2005dd(nk)("lon"))
+                        pltr = DGTORD * CSng(selectr2005dd(nk)("lat"))
+                        pldr = DGTORD * CSng(selectr2005dd(nk)("lon"))
                         sdf = Sin(pldr)
                         cdf = Cos(pldr)
                         sjf = Sin(lonrad)
@@ -327,7 +327,7 @@ klar:
                         ' Each degree of latitude difference adds 0.3 to a distance factor, scaled
                         ' by 1 plus the mean sine of the two latitudes. Example: site and station
                         ' near 30° and 1° apart give about 1 + 0.3·1·1.5 = 1.45.
-                        dhrm = 1 + 0.3 * Abs((latrad - pltr)) * 57.29577951 * (1 + (sdf1 + sjf1) / 2)
+                        dhrm = 1 + 0.3 * Abs((latrad - pltr)) * RDTODG * (1 + (sdf1 + sjf1) / 2)
                         ' The altitude difference counts one tenth as a vertical leg beside the
                         ' surface distance, so a difference of 500 adds 50 under the root.
                         qto = dhrm * Sqrt(((hd * 6378) ^ 2 + (0.1 * (selectr2005dd(nk)("alt") - altitude)) ^ 2))
@@ -458,8 +458,8 @@ klar:
                 For j = 0 To (km - 1)
                     pls = dfc(j) / vrad
                     If ft(j) > -100 And pls > 0 Then
-                        dda += Sin(ft(j) * 0.01745329) * ((1 - pls) ^ 2 / pls ^ 2)
-                        ddc += Cos(ft(j) * 0.01745329) * ((1 - pls) ^ 2 / pls ^ 2)
+                        dda += Sin(ft(j) * DGTORD) * ((1 - pls) ^ 2 / pls ^ 2)
+                        ddc += Cos(ft(j) * DGTORD) * ((1 - pls) ^ 2 / pls ^ 2)
                     End If
                 Next
 
@@ -470,7 +470,7 @@ klar:
 
                     ' No usable station for this hour gives -999.
                     If wmos > 0 Then
-                        i0 = (Atan2(dda, ddc) * 57.29577951 + 360) Mod 360
+                        i0 = (Atan2(dda, ddc) * RDTODG + 360) Mod 360
                     Else
                         i0 = -999
                     End If
@@ -480,8 +480,8 @@ klar:
 
                 ' Section to calculate the average direction from each hour
                 ' scalar average of vectors.
-                vyc = ffi(l) * Cos(ddi(l) * 0.01745329) + vyc
-                vxc = ffi(l) * Sin(ddi(l) * 0.01745329) + vxc
+                vyc = ffi(l) * Cos(ddi(l) * DGTORD) + vyc
+                vxc = ffi(l) * Sin(ddi(l) * DGTORD) + vxc
                 l += 1
                 npa = km
             Loop While (l <= 11)
@@ -491,9 +491,9 @@ klar:
                 ' gives 90, pure west 270; due north gives 360 rather than 0, due south 180. A
                 ' zero sum leaves the 0 set at the start.
                 If vxc > 0 Then
-                    ddi(12) = Round(90 - 57.29577951 * Atan(vyc / vxc))
+                    ddi(12) = Round(90 - RDTODG * Atan(vyc / vxc))
                 ElseIf vxc < 0 Then
-                    ddi(12) = Round(270 - 57.29577951 * Atan(vyc / vxc))
+                    ddi(12) = Round(270 - RDTODG * Atan(vyc / vxc))
                 ElseIf vyc > 0 Then
                     ddi(12) = 360
                 ElseIf vyc < 0 Then
@@ -522,16 +522,16 @@ klar:
                 End If
                 ddi(l) = Round(i0, 1)
 
-                vyc = ffi(l) * Cos(ddi(l) * 0.01745329) + vyc
-                vxc = ffi(l) * Sin(ddi(l) * 0.01745329) + vxc
+                vyc = ffi(l) * Cos(ddi(l) * DGTORD) + vyc
+                vxc = ffi(l) * Sin(ddi(l) * DGTORD) + vxc
 
                 l += 1
             Loop While (l <= 11)
             If ffi(12) > 0 Then
                 If vxc > 0 Then
-                    ddi(12) = Round(90 - 57.29577951 * Atan(vyc / vxc))
+                    ddi(12) = Round(90 - RDTODG * Atan(vyc / vxc))
                 ElseIf vxc < 0 Then
-                    ddi(12) = Round(270 - 57.29577951 * Atan(vyc / vxc))
+                    ddi(12) = Round(270 - RDTODG * Atan(vyc / vxc))
                 ElseIf vyc > 0 Then
                     ddi(12) = 360
                 ElseIf vyc < 0 Then

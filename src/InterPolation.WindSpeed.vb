@@ -313,8 +313,8 @@ jumpfurt:
                     If Not IsDBNull(rows1(g).Item(4)) Then
 
                         ' Degrees to radians (pi/180).
-                        sLa1 = CSng(0.01745329 * CSng(rows1(g).Item("lat")))
-                        sLo1 = CSng(0.01745329 * CSng(rows1(g).Item("lon")))
+                        sLa1 = CSng(DGTORD * CSng(rows1(g).Item("lat")))
+                        sLo1 = CSng(DGTORD * CSng(rows1(g).Item("lon")))
 
                         sLo3 = CSng(Sin(sLo1))
                         sLo2 = CSng(Cos(sLo1))
@@ -338,7 +338,7 @@ jumpfurt:
                         If sPhi > 1.5707963267948966 Then sPhi = CSng(sPhi - 1.5707963267948966)
 
                         'Berücksichtiguing des Einzugfaktors:
-                        Faktor2 = CSng(1 + 0.3 * Abs(latrad - sLa1) * 57.29577951 * (1 + (sLa3 + sLa6) / 2))
+                        Faktor2 = CSng(1 + 0.3 * Abs(latrad - sLa1) * RDTODG * (1 + (sLa3 + sLa6) / 2))
 
                         ' Abstand zwischen Station und Rasterpunkt in km
                         Abstand = CSng(Faktor2 * Sqrt((sPhi * 6378) ^ 2 + (0.3 * (rows1(g).Item("alt") - Altitude)) ^ 2))

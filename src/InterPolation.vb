@@ -12,9 +12,8 @@ Partial Module InterPolation
         tempvariante = 0
         timesys = 0
         SIndex = SIndexProv
-        ' 0.01745329 is pi/180, so 45 degrees gives about 0.7854 rad.
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SKuerzel = Left(SName, 4)
         DayNrofMonth()
         Monatsname()

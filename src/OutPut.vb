@@ -436,10 +436,10 @@ Module OutPut
                                     End If
                                 End If
                             End If
-                            ' hs is in radians; 57.29577951 converts it to degrees. The hourly Gh
+                            ' hs is in radians; RDTODG converts it to degrees. The hourly Gh
                             ' value is repeated on all 60 minute rows.
                             strDummy = Format(l_sy_best, "0") & Chr(9) & Format(dofm_t, "0") & Chr(9) & Format(dofy_t, "0") & Chr(9) & Format(hi_l1, "0") & Chr(9) & Format(mi_l1, "0") & Chr(9) & Format(ghmi(dofy, hi * 60 + minu), "0") & Chr(9) & _
-                                KoTrm(hs * 57.29577951, 1) & Chr(9) & Format(I0Value * sinhs * sunpart, "0") & Chr(9) & Format(Gh(dofy, hi), "0") & Chr(9) & Format(dhmi(dofy, hi * 60 + minu), "0") & Chr(9) & _
+                                KoTrm(hs * RDTODG, 1) & Chr(9) & Format(I0Value * sinhs * sunpart, "0") & Chr(9) & Format(Gh(dofy, hi), "0") & Chr(9) & Format(dhmi(dofy, hi * 60 + minu), "0") & Chr(9) & _
                                 Format(gkmi(dofy, hi * 60 + minu), "0") & Chr(9) & Format(dkmi(dofy, hi * 60 + minu), "0") & Chr(9) & Format(hSave, "0") & Chr(9) & KoTrm(minTaO, 1) & Chr(9) & _
                                 KoTrm(minTaU, 1)
                             sw.WriteLine(strDummy)

@@ -192,11 +192,11 @@ Module Sonne
         Dim deklination As Object
         Dim Time_Zick As Single
         If jour > 173 Then
-            Time_Zick = 0.026 * Sin(0.017202424 * (jour - 173))
+            Time_Zick = 0.026 * Sin(RDPERDAY * (jour - 173))
         Else
             Time_Zick = 0.0
         End If
-        d = Asin(0.39795 * Sin(0.017202424 * (jour - Equinox))) + Time_Zick
+        d = Asin(0.39795 * Sin(RDPERDAY * (jour - Equinox))) + Time_Zick
 
         Dim doy25 As Object
         Dim day2 As Object = 2 * Math.PI / 365.2422
@@ -243,11 +243,11 @@ Module Sonne
     End Sub
 
     ''' <summary>
-    ''' 0.017202424 is 2π/365.25. The result ranges from about 1321 to 1413 W/m².
+    ''' The result ranges from about 1321 to 1413 W/m².
     ''' </summary>
     Public Function I0(tagja As Object) As Single
         ' Solarkonstante 1367 W/m² mit Korrektur für den Abstand Erde - Sonne
-        I0 = 1367 * (1 + 0.03344 * Cos(0.017202424 * tagja - 0.048869))
+        I0 = SK * (1 + 0.03344 * Cos(RDPERDAY * tagja - 0.048869))
     End Function
 
     Public Sub Sonnenwinkel(heur As Single, hourdata As Boolean)
@@ -389,7 +389,7 @@ Module Sonne
                 Dim cc1 As Single = Math.PI / 2 - latrad + d ' Sonnenhöhe mittags
                 ' The coefficient set depends on the noon sun height band: above 30°, 15–30°, or
                 ' 15° and below.
-                If 57.29577951 * cc1 > 30 Then ' < 60° Zenith
+                If RDTODG * cc1 > 30 Then ' < 60° Zenith
                     y = -0.017349
                     ab = 1.0258
                     ae = -0.0072178
@@ -400,7 +400,7 @@ Module Sonne
                     ad = 0.0019229
                     ag = -0.0028405
                     x = 0.0
-                ElseIf 57.29577951 * cc1 > 15 Then
+                ElseIf RDTODG * cc1 > 15 Then
                     y = -0.0082193
                     ab = 0.89233
                     ae = 0.25428
@@ -440,7 +440,7 @@ Module Sonne
 
                 ' hst is the module value left by the latest hourly run; it is not recomputed for
                 ' this day.
-                dha = 1 / (Sin(cc1) + 0.50572 * Math.Pow((57.29577951 * hst + 6.07995), -1.6364))
+                dha = 1 / (Sin(cc1) + 0.50572 * Math.Pow((RDTODG * hst + 6.07995), -1.6364))
 
                 If altitude < 5 Then
                     dr = 1
@@ -579,12 +579,12 @@ Module Sonne
     ''' </summary>
     Public Sub SetPlane(BetaDeg, GammaDeg) ' Neigung und Ausrichtung der Fläche
         Dim BetaRad As Single
-        BetaRad = 0.01745329 * BetaDeg
+        BetaRad = DGTORD * BetaDeg
 
         If BetaDeg > 89.9 Then cosflneig = 0 Else cosflneig = Cos(BetaRad)
         sinflneig = Sin(BetaRad)
 
-        flazi = 0.01745329 * GammaDeg
+        flazi = DGTORD * GammaDeg
         rdiso = 0.5 * (1 + cosflneig)
         rriso = 0.5 * (1 - cosflneig)
     End Sub
@@ -704,8 +704,8 @@ Module Sonne
                                 277.3971 * hs ^ 2)
                         ' mk2 is the relative air mass scaled by pressurex. dha is the same
                         ' without pressure and feeds the optical thickness.
-                        mk2 = pressurex / (Sin(hst) + 0.50572 * Pow((57.29577951 * hst + 6.07995), -1.6364))
-                        dha = 1 / (Sin(hst) + 0.50572 * Pow((57.29577951 * hst + 6.07995), -1.6364))
+                        mk2 = pressurex / (Sin(hst) + 0.50572 * Pow((RDTODG * hst + 6.07995), -1.6364))
+                        dha = 1 / (Sin(hst) + 0.50572 * Pow((RDTODG * hst + 6.07995), -1.6364))
 
                         If altitude < 5 Then
                             rp = 1
@@ -835,7 +835,7 @@ Module Sonne
 
 
         Zs = Math.Acos(sinhs)
-        Dim hs_in_grad As Single = 57.29577951 * hs
+        Dim hs_in_grad As Single = RDTODG * hs
         cosHs = Cos(hs)
         Dim locazs As Single
         ' The clamp keeps Acos defined when rounding pushes the ratio past ±1. Sign(ws) makes
@@ -851,7 +851,7 @@ Module Sonne
         If hs > 0 Then
 
             Dim hst_h As Single = hs + 0.061359 * (0.1594 + 1.123 * hs + 0.065656 * hs ^ 2) / (1 + 28.9344 * hs + 277.3971 * hs ^ 2)
-            am = airmass / (Sin(hst_h) + 0.50572 * Pow((57.29577951 * hst_h + 6.07995), -1.6364))
+            am = airmass / (Sin(hst_h) + 0.50572 * Pow((RDTODG * hst_h + 6.07995), -1.6364))
         Else
             ' 37.92 is close to the formula above evaluated at zero height.
             am = airmass * 37.92
@@ -1037,8 +1037,8 @@ Module Sonne
 
         Dim longEw0 As Single = lonrad
         Dim latE As Single = latrad
-        lonrad = longitudeX / 57.29577951
-        latrad = latitudeX / 57.29577951
+        lonrad = longitudeX / RDTODG
+        latrad = latitudeX / RDTODG
 
         Call SetLocation()
         Call SetMeteo()

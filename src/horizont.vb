@@ -124,8 +124,8 @@ Module horizont
             Next
             For idx3 = 0 To HorPt - 1
                 ' Everything downstream expects radians.
-                AzHor(idx3) = 0.01745329 * Azitmp(idx3)
-                HHor(idx3) = 0.01745329 * HEtmp(idx3)
+                AzHor(idx3) = DGTORD * Azitmp(idx3)
+                HHor(idx3) = DGTORD * HEtmp(idx3)
             Next
             FileClose(God2)
         Catch ex As Exception

@@ -403,7 +403,7 @@ Module mathfunc
     ''' The input is in degrees.minutes form. 46.30 means 46°30', which is 46.5°, or 0.81158 rad.
     ''' </summary>
     Public Function DegToRad(ByVal A As Single) As Single
-        DegToRad = 0.01745329 * ((A - Fix(A)) / 0.6 + Fix(A))
+        DegToRad = DGTORD * ((A - Fix(A)) / 0.6 + Fix(A))
     End Function
 
     ''' <summary>
@@ -751,7 +751,7 @@ Module mathfunc
     ''' Returns degrees.minutes form, so 0.81158 rad gives 46.30.
     ''' </summary>
     Public Function RadToDeg(ByVal A) As Single
-        RadToDeg = (A * 57.29577951 - Fix(A * 57.29577951)) * 0.6 + Fix(A * 57.29577951)
+        RadToDeg = (A * RDTODG - Fix(A * RDTODG)) * 0.6 + Fix(A * RDTODG)
     End Function
 
     ''' <summary>
@@ -955,9 +955,8 @@ Module mathfunc
         ' GeoLat = 16.9023892, which is 46.9511°.
         latitude = (GeoLat * 100) / 36
         longitude = (GeoLon * 100) / 36
-        ' 0.01745329 is pi / 180.
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
 
     End Sub
 
