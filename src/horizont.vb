@@ -52,11 +52,11 @@ Module horizont
     Public Sub HoriChoose(ByRef horiname As String)
 
         Dim Hoa1, Hoe1 As Single
-        Dim God2 As Short
+        Dim horiFile As Short
         Dim Azitmp(), HEtmp(), Ax As Single
         ' Room for 361 points, counting inserted ones; more raise an exception.
         ReDim AzHor(360) : ReDim HHor(360)
-        Dim tmp2(360, 25), hoa2tmp(360, 25)
+        Dim insertedAzi(360, 25), insertedEle(360, 25)
         Dim Azi2 As Single
         Dim k, n As Short
         Dim Anz(360) As Integer
@@ -64,13 +64,13 @@ Module horizont
         Dim NumHor, idx2, idx3, i As Short
         HorPt = 0
         Try
-            God2 = FreeFile()
-            FileOpen(God2, horiname, OpenMode.Input, OpenAccess.Read)
-            Do Until EOF(God2)
-                Input(God2, Hoa1) : Input(God2, Hoe1)
+            horiFile = FreeFile()
+            FileOpen(horiFile, horiname, OpenMode.Input, OpenAccess.Read)
+            Do Until EOF(horiFile)
+                Input(horiFile, Hoa1) : Input(horiFile, Hoe1)
                 ' One out-of-range pair abandons the whole file: arrays cleared, SHFGT5 False,
                 ' nothing further computed.
-                If Hoa1 < -180 Or Hoa1 > 180 Or Hoe1 < 0 Or Hoe1 > 90 Then FileClose(God2) : SHFGT5 = False : AzHor = Nothing : HHor = Nothing : Exit Sub
+                If Hoa1 < -180 Or Hoa1 > 180 Or Hoe1 < 0 Or Hoe1 > 90 Then FileClose(horiFile) : SHFGT5 = False : AzHor = Nothing : HHor = Nothing : Exit Sub
                 ' Any elevation above 5 degrees sets both flags; this path never clears them.
                 If Hoe1 > 5 Then
                     SHFGT5 = True
@@ -96,8 +96,8 @@ Module horizont
                         For idx2 = 0 To k - 1
                             Azi2 = 10 * (Int(AzHor(NumHor - 1) / 10) + idx2 + 1)
                             If (System.Math.Abs(Azi2 - AzHor(NumHor)) >= 1 And System.Math.Abs(Azi2 - AzHor(NumHor - 1)) >= 1 And System.Math.Abs(Azi2) < 150) Then
-                                tmp2(NumHor, n) = Azi2
-                                hoa2tmp(NumHor, n) = HHor(NumHor) + (AzHor(NumHor) - tmp2(NumHor, n)) * ((HHor(NumHor - 1) - HHor(NumHor)) / Ax)
+                                insertedAzi(NumHor, n) = Azi2
+                                insertedEle(NumHor, n) = HHor(NumHor) + (AzHor(NumHor) - insertedAzi(NumHor, n)) * ((HHor(NumHor - 1) - HHor(NumHor)) / Ax)
                                 n = n + 1
                             End If
 
@@ -113,8 +113,8 @@ Module horizont
             For NumHor = 0 To i - 1
                 If Anz(NumHor) > 0 Then
                     For idx2 = 0 To Anz(NumHor) - 1
-                        Azitmp(HorPt) = tmp2(NumHor, idx2)
-                        HEtmp(HorPt) = hoa2tmp(NumHor, idx2)
+                        Azitmp(HorPt) = insertedAzi(NumHor, idx2)
+                        HEtmp(HorPt) = insertedEle(NumHor, idx2)
                         HorPt = HorPt + 1
                     Next
                 End If
@@ -127,9 +127,9 @@ Module horizont
                 AzHor(idx3) = DGTORD * Azitmp(idx3)
                 HHor(idx3) = DGTORD * HEtmp(idx3)
             Next
-            FileClose(God2)
+            FileClose(horiFile)
         Catch ex As Exception
-            FileClose(God2)
+            FileClose(horiFile)
             ' Rethrown as a plain Exception carrying only the message.
             Throw New Exception(ex.Message)
         End Try
@@ -331,22 +331,22 @@ Module horizont
 
         Dim xres, vxres As Short
         Dim xpix As Short
-        Dim ScanAngle, elevationDiff, minelevation As Single
+        Dim ScanAngle, elevationDiff, maxElevation As Single
         Dim elm0S(360) As Integer
         Dim tmp(360) As Integer
         Dim EledumO() As Integer
-        Dim azimuthcounter As Short
+        Dim steepestDist As Short
         Dim elevationA1() As Short
-        Dim phi As Single
+        Dim radPerDeg As Single
 
         Dim xpStart, xpEnd, ypStart, ypEnd As Short
         Dim xpda As Short
         Dim xwStart As Short
 
         Dim xwi, ywi As Short
-        Dim ciso As Single
+        Dim horizDist As Single
         Dim CArray(,)
-        Dim hxi As Single
+        Dim stationAlt As Single
         Dim fname As String
 
         Dim Mdatlat, Mdatlon, lat, lon As Single
@@ -383,12 +383,12 @@ Module horizont
 
             If fname <> "" Then
                 '  get DEM-array from tested dem-matrix                                 
-                lon = longitude : lat = latitude : hxi = altitude
+                lon = longitude : lat = latitude : stationAlt = altitude
                 ' The window reaches 300 cells either side of the station at cell kx = 300; the
                 ' distance below hard-codes the same 300.
                 xwStart = 300
                 kx = xwStart
-                phi = 0.017453292
+                radPerDeg = 0.017453292
                 ' Cells per degree are xres/3 in x and 1200.3 in y.
                 xpStart = Int((lon - Mdatlon) * (xres / 3)) - xwStart
                 xpEnd = Int((lon - Mdatlon) * (xres / 3)) + xwStart
@@ -450,50 +450,50 @@ Module horizont
                 Next
                 'smoothing end
                 'altitude station and point
-                hxi = CArray(kx, kx)
-                If altitude > hxi Then hxi = altitude
+                stationAlt = CArray(kx, kx)
+                If altitude > stationAlt Then stationAlt = altitude
                 'Turning angle
                 vxres = 360
-                minelevation = 0.0
+                maxElevation = 0.0
                 ' One ray per whole degree, keeping the steepest elevation angle in degrees.
-                ' Starting from 0 keeps the horizon non-negative; azimuthcounter is the distance
+                ' Starting from 0 keeps the horizon non-negative; steepestDist is the distance
                 ' in cells to that point, 0 if nothing rises.
                 For xpda = 0 To vxres - 1
-                    ScanAngle = xpda * phi
-                    minelevation = 0.0
-                    azimuthcounter = 0
+                    ScanAngle = xpda * radPerDeg
+                    maxElevation = 0.0
+                    steepestDist = 0
                     'finding elevationDif between station and surrounding points
                     For xpix = 1 To kx - 1
                         xwi = System.Math.Round(xpix * System.Math.Sin(ScanAngle) + kx)
                         ywi = System.Math.Round(xpix * System.Math.Cos(ScanAngle) + kx)
                         'distance between station and current point / horizontal distance in meter
-                        ciso = 92.6 * System.Math.Sqrt(((xwi - 300) ^ 2) + ((ywi - 300) ^ 2))
+                        horizDist = 92.6 * System.Math.Sqrt(((xwi - 300) ^ 2) + ((ywi - 300) ^ 2))
                         ' Points past the window's far edge take the last row or column.
                         If xwi <= xpEnd - xpStart - 1 Then
                             If ywi <= ypEnd - ypStart - 1 Then
-                                elevationDiff = System.Math.Atan((CArray(xwi, ywi) - hxi) / (ciso)) / phi
+                                elevationDiff = System.Math.Atan((CArray(xwi, ywi) - stationAlt) / (horizDist)) / radPerDeg
                             Else
                                 'ausserhalb unterer Rand
-                                elevationDiff = System.Math.Atan((CArray(xwi, ypEnd - ypStart - 1) - hxi) / (ciso)) / phi
+                                elevationDiff = System.Math.Atan((CArray(xwi, ypEnd - ypStart - 1) - stationAlt) / (horizDist)) / radPerDeg
                             End If
                         Else
                             If ywi <= ypEnd - ypStart - 1 Then
                                 'ausserhalb rechter Rand
-                                elevationDiff = System.Math.Atan((CArray(xpEnd - xpStart - 1, ywi) - hxi) / (ciso)) / phi
+                                elevationDiff = System.Math.Atan((CArray(xpEnd - xpStart - 1, ywi) - stationAlt) / (horizDist)) / radPerDeg
                             Else
                                 'ausserhalb untere Ecke
-                                elevationDiff = System.Math.Atan((CArray(xpEnd - xpStart - 1, ypEnd - ypStart - 1) - hxi) / (ciso)) / phi
+                                elevationDiff = System.Math.Atan((CArray(xpEnd - xpStart - 1, ypEnd - ypStart - 1) - stationAlt) / (horizDist)) / radPerDeg
                             End If
                         End If
 
-                        If elevationDiff > minelevation Then
-                            minelevation = elevationDiff
-                            azimuthcounter = xpix
+                        If elevationDiff > maxElevation Then
+                            maxElevation = elevationDiff
+                            steepestDist = xpix
                         End If
 
                     Next
-                    elm0S(xpda) = System.Math.Round(minelevation)
-                    tmp(xpda) = azimuthcounter
+                    elm0S(xpda) = System.Math.Round(maxElevation)
+                    tmp(xpda) = steepestDist
                 Next
                 ReDim EledumO(360)
                 ' A copy, so the averages below read elm0S and not their own results.

@@ -8,36 +8,36 @@ Module mathfunc
         Dim AltitudeX_Loc As Short
         Dim lat_koeff As Single
         Dim lon_koeff As Single
-        Dim lat_jpg As String
-        Dim lon_jpg As String
-        Dim jpg_str As String
+        Dim lat_tile As String
+        Dim lon_tile As String
+        Dim tile_name As String
         Dim bf_ref As Short
         Dim zeichen As Single
         Dim zeilen As Single
-        Dim jpg_file As Short
+        Dim tile_file As Short
         Dim ind_datei As Short
         ' Tiles are 2 degrees wide and named after an odd degree. Latitudes from 45.5 up to 47.5
         ' all map to 45. For example, 46.7 gives Int(47.2 / 2) = 23, so 2 * 23 - 1 = 45.
         lat_koeff = 2 * Int((latitude + 0.5) / 2) - 1
-        lat_jpg = CInt(lat_koeff)
+        lat_tile = CInt(lat_koeff)
         ' Pads single-digit tile indices to two characters, so longitude 7.4 gives tile 5, written
         ' "05", and the file name becomes dtm3_45_05.
-        If Len(lat_jpg) = 1 Then lat_jpg = "0" + lat_jpg
+        If Len(lat_tile) = 1 Then lat_tile = "0" + lat_tile
         lon_koeff = 2 * Int((longitude + 0.5) / 2) - 1
-        lon_jpg = CInt(lon_koeff)
-        If Len(lon_jpg) = 1 Then lon_jpg = "0" + lon_jpg
-        jpg_str = "dtm3_" + lat_jpg + "_" + lon_jpg
+        lon_tile = CInt(lon_koeff)
+        If Len(lon_tile) = 1 Then lon_tile = "0" + lon_tile
+        tile_name = "dtm3_" + lat_tile + "_" + lon_tile
         ' The row width shrinks with the cosine of the tile's middle latitude. For tile 45 that is
         ' 3601 * cos(46°), which is about 2501.4 and becomes 2501 values per row.
         ind_datei = Fix(3601 * System.Math.Cos(((lat_koeff + 1) / 57.296)))
         Dim di_tmp(ind_datei) As Short
 
-        If IO.File.Exists(datadir + jpg_str + ".rdm") Then
+        If IO.File.Exists(datadir + tile_name + ".rdm") Then
             Try
-                jpg_file = FreeFile()
+                tile_file = FreeFile()
                 ' The record length is in bytes, 2 per Short value, so one record holds one
                 ' terrain row of ind_datei heights.
-                FileOpen(jpg_file, datadir + jpg_str + ".rdm", OpenMode.Random, OpenAccess.Read, , ind_datei * 2)
+                FileOpen(tile_file, datadir + tile_name + ".rdm", OpenMode.Random, OpenAccess.Read, , ind_datei * 2)
                 ' A tile holds ind_datei / 3 columns per degree. For longitude 7.4 in tile 5, (7.4
                 ' - 5) * 833.67 = 2000.8, which gives column 2000 (0-based).
                 zeichen = Int((longitude - lon_koeff) * (ind_datei / 3))
@@ -45,12 +45,12 @@ Module mathfunc
                 ' 1200.3 = 2040.5, which gives row 2040. It is read as record 2041 because
                 ' Random-mode records start at 1.
                 zeilen = Int((latitude - lat_koeff) * 1200.3)
-                FileGet(jpg_file, di_tmp, zeilen + 1, False)
+                FileGet(tile_file, di_tmp, zeilen + 1, False)
                 AltitudeX_Loc = di_tmp(zeichen)
-                FileClose(jpg_file)
+                FileClose(tile_file)
             Catch ex As Exception
                 Dim msg As String = ex.Message
-                FileClose(jpg_file)
+                FileClose(tile_file)
                 ' The file is closed before rethrowing so the file number is released. The new
                 ' exception carries only the message, not the original type or stack trace.
                 Throw New Exception(msg)
