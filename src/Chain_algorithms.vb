@@ -251,12 +251,10 @@ Module Chain_algorithms
             End If
 
         Catch ex As Exception
-            Dim strerror As String
-            strerror = ex.Message
             ' The flag is cleared so the next run starts clean; only the numeric code in the
             ' message is passed on.
             NotPossFlag = 0
-            Throw New Exception(strerror)
+            Throw New Exception(ex.Message)
         End Try
 
     End Sub

@@ -49,11 +49,10 @@ Module mathfunc
                 AltitudeX_Loc = di_tmp(zeichen)
                 FileClose(tile_file)
             Catch ex As Exception
-                Dim msg As String = ex.Message
                 FileClose(tile_file)
                 ' The file is closed before rethrowing so the file number is released. The new
                 ' exception carries only the message, not the original type or stack trace.
-                Throw New Exception(msg)
+                Throw New Exception(ex.Message)
             End Try
 
         Else
@@ -92,9 +91,8 @@ Module mathfunc
                     End If
                     FileClose(bf_ref)
                 Catch ex As Exception
-                    Dim msg As String = ex.Message
                     FileClose(bf_ref)
-                    Throw New Exception(msg)
+                    Throw New Exception(ex.Message)
                 End Try
             End If
 
@@ -116,7 +114,6 @@ Module mathfunc
         Dim step_Long As Short ' entspricht Zeichen in einer Datei
         Dim step_lat As Short
         Dim lineread(719) As Short
-        Dim feh_status As String
 
         bf_ref = FreeFile()
 
@@ -140,9 +137,8 @@ Module mathfunc
             FileClose(bf_ref)
 
         Catch ex As Exception
-            feh_status = ex.Message
             FileClose(bf_ref)
-            Throw New Exception(feh_status)
+            Throw New Exception(ex.Message)
         End Try
 
         AltitudeX_mr = lineread(step_Long - 1)
@@ -173,7 +169,6 @@ Module mathfunc
         Dim j As Short
         Dim zeile_einlesen As f72i
 
-        Dim ErrMsg As String
 
         InOutCH_Loc = -1
 
@@ -203,9 +198,8 @@ Module mathfunc
                 FileClose(bf_ref)
             Catch ex As Exception
                 ' The file is closed and the error passed on with its message.
-                ErrMsg = ex.Message
                 FileClose(bf_ref)
-                Throw New Exception(ErrMsg)
+                Throw New Exception(ex.Message)
             End Try
         Else
             InOutCH_Loc = 0 'Ausserhalb CH-Rastermatrix

@@ -413,7 +413,6 @@ Public Module quavato_module1
 
 
         Catch ex As Exception
-            Dim Message As String = ex.Message
             ' Every failure, including open, query and cast errors, is rethrown as "-1" so callers
             ' can read it as a number with Fix.
             Throw New Exception("-1")
@@ -457,7 +456,6 @@ Public Module quavato_module1
             End If
 
         Catch ex As Exception
-            Dim Message As String = ex.Message
             Throw New Exception("-1")
         End Try
 
