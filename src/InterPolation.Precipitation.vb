@@ -31,7 +31,7 @@ Partial Module InterPolation
         Dim clon, clonr, clat, clatr As Single
         '//     Index
         Dim m As Int16
-        Dim xatan, axdist, bval, statweight, Elevation_Limit As Single
+        Dim lonHalfWidth, axdist, bval, statweight, latFactor As Single
         Dim recs As DataRow()
         Dim diplma As DataRow()
         '//         Longitude range
@@ -49,12 +49,12 @@ Partial Module InterPolation
         Dim rmin1 As Single
         Dim nval As Int16
         Dim zaehler As Single
-        Dim pvalelev As Single
+        Dim searchRadius As Single
         Dim lout As Integer
         Dim slon, slonr, slat, slatr As Single
         ' Candidate buffers indexed by ny-1, filled in the order of the wmonr DESC selection.
         Dim altsort(120) As Int16
-        Dim pvalarr(120) As String
+        Dim wmoarr(120) As String
         Dim latarr(120) As Single
         Dim altarr(120) As Int16
         Dim distarr(120) As Single
@@ -77,7 +77,7 @@ Partial Module InterPolation
         Dim sortstr As String
 
         Try
-            '//         Distance radius limitations for precipitation interpolation (effective radius < pvalelev)
+            '//         Distance radius limitations for precipitation interpolation (effective radius < searchRadius)
             NewAdaptionFlag = False
 10:
             ' The retry with Period_Adaption = 0 jumps back here, reloads the data and repeats the
@@ -106,23 +106,23 @@ Partial Module InterPolation
             ' rri(12) collects the monthly sum, so it must start at zero before any month is
             ' added.
             globaldefinitions.rri(12) = 0
-            pvalelev = 200
-            ' Each stage pairs a radius in pvalelev with a lat/lon box around the site; the box
+            searchRadius = 200
+            ' Each stage pairs a radius in searchRadius with a lat/lon box around the site; the box
             ' only preselects rows, and the distance test below decides.
             lato = CShort(Fix(Round(globaldefinitions.latitude - 2, 0)))
             latd = CShort(Fix(Round(globaldefinitions.latitude + 2, 0)))
             ' The longitude half-width grows with 1/cos(latitude) to cover about the same ground
             ' width, e.g. 2 / cos(60°) = 4 degrees. Near the poles it is capped at 179 degrees.
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                xatan = CSng(Round(2 / Cos(globaldefinitions.latrad), 0))
-                If xatan > 179 Then
-                    xatan = 179
+                lonHalfWidth = CSng(Round(2 / Cos(globaldefinitions.latrad), 0))
+                If lonHalfWidth > 179 Then
+                    lonHalfWidth = 179
                 End If
             Else
-                xatan = 179
+                lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
+            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
+            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
             ' Edges past ±180 are wrapped, e.g. 178 + 4 = 182 becomes -178 and -178 - 4 = -182
             ' becomes 178.
             If lond > 180 Then
@@ -147,19 +147,19 @@ Partial Module InterPolation
                 If diplma.Length > 10 Then
                     GoTo 40
                 End If
-                pvalelev = 300
+                searchRadius = 300
                 lato = CShort(Fix(Round(globaldefinitions.latitude - 3, 0)))
                 latd = CShort(Fix(Round(globaldefinitions.latitude + 3, 0)))
                 If Cos(globaldefinitions.latrad) > 0.01 Then
-                    xatan = CSng(Round(3 / Cos(globaldefinitions.latrad), 0))
-                    If xatan > 179 Then
-                        xatan = 179
+                    lonHalfWidth = CSng(Round(3 / Cos(globaldefinitions.latrad), 0))
+                    If lonHalfWidth > 179 Then
+                        lonHalfWidth = 179
                     End If
                 Else
-                    xatan = 179
+                    lonHalfWidth = 179
                 End If
-                lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
-                lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
+                lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
+                lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
                 If lond > 180 Then
                     lond = lond - 360
                 End If
@@ -178,20 +178,20 @@ Partial Module InterPolation
                     GoTo 40
                 End If
             End If
-24:         pvalelev = 500
+24:         searchRadius = 500
             ' 500 km stage; the 1000, 2000 and 3000 stages below follow the same pattern.
             lato = CShort(Fix(Round(globaldefinitions.latitude - 5, 0)))
             latd = CShort(Fix(Round(globaldefinitions.latitude + 5, 0)))
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                xatan = CSng(Round(5 / Cos(globaldefinitions.latrad), 0))
-                If xatan > 179 Then
-                    xatan = 179
+                lonHalfWidth = CSng(Round(5 / Cos(globaldefinitions.latrad), 0))
+                If lonHalfWidth > 179 Then
+                    lonHalfWidth = 179
                 End If
             Else
-                xatan = 179
+                lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
+            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
+            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -209,19 +209,19 @@ Partial Module InterPolation
             If diplma.Length > 10 Then
                 GoTo 40
             End If
-25:         pvalelev = 1000
+25:         searchRadius = 1000
             lato = CShort(Fix(Round(globaldefinitions.latitude - 10, 0)))
             latd = CShort(Fix(Round(globaldefinitions.latitude + 10, 0)))
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                xatan = CSng(Round(10 / Cos(globaldefinitions.latrad), 0))
-                If xatan > 179 Then
-                    xatan = 179
+                lonHalfWidth = CSng(Round(10 / Cos(globaldefinitions.latrad), 0))
+                If lonHalfWidth > 179 Then
+                    lonHalfWidth = 179
                 End If
             Else
-                xatan = 179
+                lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
+            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
+            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -240,19 +240,19 @@ Partial Module InterPolation
             If diplma.Length > 10 Then
                 GoTo 40
             End If
-26:         pvalelev = 2000
+26:         searchRadius = 2000
             lato = CShort(Fix(Round(globaldefinitions.latitude - 20, 0)))
             latd = CShort(Fix(Round(globaldefinitions.latitude + 20, 0)))
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                xatan = CSng(Round(20 / Cos(globaldefinitions.latrad), 0))
-                If xatan > 179 Then
-                    xatan = 179
+                lonHalfWidth = CSng(Round(20 / Cos(globaldefinitions.latrad), 0))
+                If lonHalfWidth > 179 Then
+                    lonHalfWidth = 179
                 End If
             Else
-                xatan = 179
+                lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
+            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
+            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -270,19 +270,19 @@ Partial Module InterPolation
             If diplma.Length > 10 Then
                 GoTo 40
             End If
-27:         pvalelev = 3000
+27:         searchRadius = 3000
             lato = CShort(Fix(Round(globaldefinitions.latitude - 30, 0)))
             latd = CShort(Fix(Round(globaldefinitions.latitude + 30, 0)))
             If Cos(globaldefinitions.latrad) > 0.01 Then
-                xatan = CSng(Round(30 / Cos(globaldefinitions.latrad), 0))
-                If xatan > 179 Then
-                    xatan = 179
+                lonHalfWidth = CSng(Round(30 / Cos(globaldefinitions.latrad), 0))
+                If lonHalfWidth > 179 Then
+                    lonHalfWidth = 179
                 End If
             Else
-                xatan = 179
+                lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - xatan, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + xatan, 0)))
+            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
+            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -299,7 +299,7 @@ Partial Module InterPolation
             diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
 
 40:         ny = 0
-            ' Measures every preselected station and keeps those closer than pvalelev whose rr3
+            ' Measures every preselected station and keeps those closer than searchRadius whose rr3
             ' value is not the -999 missing marker.
             If diplma.Length > 0 Then
                 lout = -1
@@ -332,11 +332,11 @@ Partial Module InterPolation
                         End If
                         ' Stretches the distance by latitude difference, e.g. 2 degrees apart with
                         ' both sines near 0.5 gives 1 + 0.3·2·1.5 = 1.9.
-                        Elevation_Limit = 1 + 0.3 * Abs(globaldefinitions.latrad - xlat) * RDTODG * (1 + (slat + slatr) / 2)
+                        latFactor = 1 + 0.3 * Abs(globaldefinitions.latrad - xlat) * RDTODG * (1 + (slat + slatr) / 2)
                         ' The altitude difference enters scaled by 0.2, so a higher or lower
                         ' station counts as farther away.
-                        distance = CSng(Elevation_Limit * Sqrt((winkel * 6378) ^ 2 + (0.2 * (diplma(lout).Item("alt") - globaldefinitions.altitude)) ^ 2))
-                        If distance < pvalelev Then
+                        distance = CSng(latFactor * Sqrt((winkel * 6378) ^ 2 + (0.2 * (diplma(lout).Item("alt") - globaldefinitions.altitude)) ^ 2))
+                        If distance < searchRadius Then
                             pvalint = CSng(diplma(lout).Item("rr3"))
                         End If
                     End If
@@ -351,9 +351,9 @@ Partial Module InterPolation
                         ny = 1
                         GoTo 56
                     End If
-                    If distance < pvalelev And pvalint > -990 Then
+                    If distance < searchRadius And pvalint > -990 Then
                         ny = ny + 1
-                        pvalarr(ny - 1) = diplma(lout).Item("wmonr")
+                        wmoarr(ny - 1) = diplma(lout).Item("wmonr")
                         distarr(ny - 1) = distance
                         latarr(ny - 1) = diplma(lout).Item("lat")
                         altarr(ny - 1) = diplma(lout).Item("alt")
@@ -364,7 +364,7 @@ Partial Module InterPolation
             ' Three or more stations end the search. At 200 or 300 km fewer stations lead to the
             ' 500 km stage, and at 500 km to the 1000 km stage.
             If ny >= 3 Then GoTo 44
-            Select Case pvalelev
+            Select Case searchRadius
                 Case 200 To 300
                     GoTo 24
                 Case 500
@@ -419,12 +419,12 @@ Partial Module InterPolation
                 ReDim nnsort(ny - 1)
                 ReDim wmolistal(ny - 1)
                 Array.Copy(distarr, nnsort, ny)
-                Array.Copy(pvalarr, wmolistal, ny)
+                Array.Copy(wmoarr, wmolistal, ny)
                 Array.Sort(nnsort, wmolistal)
                 For m2 = 0 To ny - 1
                     ' Altitudes are found again by station number, which assumes every wmonr
                     ' appears only once among the candidates.
-                    k = CShort(Array.IndexOf(pvalarr, wmolistal(m2)))
+                    k = CShort(Array.IndexOf(wmoarr, wmolistal(m2)))
                     altsort(m2) = altarr(k)
                 Next
                 If ny > 6 Then
@@ -436,7 +436,7 @@ Partial Module InterPolation
                 ' With 1 to 5 stations no sort is done, and the selection order (wmonr DESC) is
                 ' kept.
                 Array.Copy(distarr, distsort, ny)
-                Array.Copy(pvalarr, wmolist, ny)
+                Array.Copy(wmoarr, wmolist, ny)
                 Array.Copy(altarr, altsort, ny)
             End If
             '//             Calculate interpolation values
@@ -457,7 +457,7 @@ Partial Module InterPolation
                         pvaleval(q) = -999
                     End If
                     '//                     Statistical weight
-                    bval = distsort(q) / pvalelev
+                    bval = distsort(q) / searchRadius
                     '//                     Compute sum of valid statistical weights for nearby precipitation stations
                     If pvaleval(q) > -100 And bval > 0 Then
                         ' Weight ((1 - d/R) / (d/R))², which drops to zero at the radius. With R =
@@ -475,7 +475,7 @@ Partial Module InterPolation
                 zaehler = 0
                 nsort = 0
                 For m2 = 0 To ny - 1
-                    bval = distsort(m2) / pvalelev
+                    bval = distsort(m2) / searchRadius
                     If pvaleval(m2) > -100 And bval > 0 Then
                         zaehler = zaehler + pvaleval(m2) * ((1 - bval) ^ 2 / bval ^ 2)
                     End If

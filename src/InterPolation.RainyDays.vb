@@ -10,12 +10,12 @@ Partial Module InterPolation
     ''' </summary>
     Sub RDInterPolGeo()
 
-        Dim k, l, dljavr, disk, f, wn, cos1, rim2, radiavr, sum1, sum2, rim As Single
-        Dim wavenr, wsum As Single
-        Dim numstatb, i0, rd2m, pr, kk, numstatc As Short
+        Dim cosLatStation, cosLonSite, centralAngle, sinLatSite, cosLonStation, cosLatSite, sinLonStation, latFactor, chord, sinLonSite, sinLatStation, rim As Single
+        Dim weightSum, wsum As Single
+        Dim monthIndex, i0, rd2m, pr, kk, numstatc As Short
         Dim ind(120), inde As Short
         Dim d As Short
-        Dim mess As String
+        Dim sqlText As String
         Dim errmess As String
         Dim dranic, drgenc As Single
         Dim lat2, lonr As Single
@@ -69,14 +69,14 @@ Partial Module InterPolation
             '
 
             ' Rainy  days
-            mess = "SELECT * FROM rainydays"
-            wkdb = New OleDb.OleDbDataAdapter(mess, conn)
+            sqlText = "SELECT * FROM rainydays"
+            wkdb = New OleDb.OleDbDataAdapter(sqlText, conn)
             dPwv = New DataTable("data")
             wkdb.Fill(dPwv)
 
             ' Stations
-            mess = "SELECT * FROM mn60_stations"
-            wmonndb = New OleDb.OleDbDataAdapter(mess, conn)
+            sqlText = "SELECT * FROM mn60_stations"
+            wmonndb = New OleDb.OleDbDataAdapter(sqlText, conn)
             mn60_stations = New DataTable("stations")
             wmonndb.Fill(mn60_stations)
 
@@ -295,28 +295,28 @@ Stage2:
                     If Not IsDBNull(wmon(numj)(4)) Then
                         lat2 = DGTORD * CSng(wmon(numj).Item("lat"))
                         lonr = DGTORD * CSng(wmon(numj).Item("lon"))
-                        cos1 = Math.Sin(lonr)
-                        f = Math.Cos(lonr)
-                        sum1 = Math.Sin(lonrad)
-                        l = Math.Cos(lonrad)
-                        sum2 = Math.Sin(lat2)
-                        k = Math.Cos(lat2)
-                        disk = Math.Sin(latrad)
-                        wn = Math.Cos(latrad)
+                        sinLonStation = Math.Sin(lonr)
+                        cosLonStation = Math.Cos(lonr)
+                        sinLonSite = Math.Sin(lonrad)
+                        cosLonSite = Math.Cos(lonrad)
+                        sinLatStation = Math.Sin(lat2)
+                        cosLatStation = Math.Cos(lat2)
+                        sinLatSite = Math.Sin(latrad)
+                        cosLatSite = Math.Cos(latrad)
 
                         ' This is the chord length between the two points on a unit sphere.
                         ' 2*asin(chord/2) turns it into the central angle in radians.
-                        radiavr = Math.Sqrt(Math.Pow((k * cos1 - wn * sum1), 2) + Math.Pow((k * f - wn * l), 2) + Math.Pow((sum2 - disk), 2))
-                        dljavr = 2 * Math.Asin(radiavr / 2)
-                        If dljavr < 0 Then dljavr = -dljavr
-                        If dljavr > Math.PI / 2 Then dljavr = dljavr - Math.PI / 2
+                        chord = Math.Sqrt(Math.Pow((cosLatStation * sinLonStation - cosLatSite * sinLonSite), 2) + Math.Pow((cosLatStation * cosLonStation - cosLatSite * cosLonSite), 2) + Math.Pow((sinLatStation - sinLatSite), 2))
+                        centralAngle = 2 * Math.Asin(chord / 2)
+                        If centralAngle < 0 Then centralAngle = -centralAngle
+                        If centralAngle > Math.PI / 2 Then centralAngle = centralAngle - Math.PI / 2
                         ' This penalty grows with the latitude difference in degrees. Two points
                         ' at the equator 2° apart give 1 + 0.3*2*1 = 1.6.
-                        rim2 = 1 + 0.3 * Math.Abs(latrad - lat2) * RDTODG * (1 + (sum2 + disk) / 2)
+                        latFactor = 1 + 0.3 * Math.Abs(latrad - lat2) * RDTODG * (1 + (sinLatStation + sinLatSite) / 2)
                         ' Arc length uses an Earth radius of 6378 km. The altitude difference is
                         ' scaled by 0.3 and combined with the arc length before the latitude
                         ' penalty is applied.
-                        dranic = rim2 * Math.Sqrt((Math.Pow((dljavr * 6378), 2)) + ((0.3 * (wmon(numj).Item("alt") - altitude)) ^ 2))
+                        dranic = latFactor * Math.Sqrt((Math.Pow((centralAngle * 6378), 2)) + ((0.3 * (wmon(numj).Item("alt") - altitude)) ^ 2))
                         If dranic < rIn Then drgenc = wmon(numj).Item("rd3")
                     End If
 
@@ -398,9 +398,9 @@ Stage2:
                 Array.Copy(templi, numli1, inde)
             End If
 
-            For numstatb = 0 To 11
+            For monthIndex = 0 To 11
                 rd2m = 0
-                wavenr = 0
+                weightSum = 0
 
                 For d = 0 To inde - 1
                     mtab(d) = -999
@@ -411,7 +411,7 @@ Stage2:
                     If dRec.Length > 0 Then
                         ' Arithmetic binds tighter than &, so month index 0 reads column rd1 and
                         ' index 11 reads rd12.
-                        mtab(d) = dRec(0).Item("rd" & numstatb + 1)
+                        mtab(d) = dRec(0).Item("rd" & monthIndex + 1)
                     Else
                         mtab(d) = -999
                     End If
@@ -422,7 +422,7 @@ Stage2:
                     ' Missing values (-999) are excluded by the same test here and in the weighted
                     ' sum, so numerator and denominator cover the same stations.
                     If mtab(d) > -100 And durb > 0 Then
-                        wavenr = wavenr + (1 - durb) ^ 2 / durb ^ 2
+                        weightSum = weightSum + (1 - durb) ^ 2 / durb ^ 2
                     End If
                 Next d
 
@@ -445,8 +445,8 @@ Stage2:
                 If templ1(0) < 1 And mtab(0) > -80 Then
                     drgenc = mtab(0)
                 Else
-                    If wavenr > 0 Then
-                        drgenc = wsum / wavenr
+                    If weightSum > 0 Then
+                        drgenc = wsum / weightSum
                     Else
                         ' When no station has data for the month, -999 is stored, and rdi(12)
                         ' becomes -999 after the loop.
@@ -455,37 +455,37 @@ Stage2:
                 End If
 
 
-                rdi(numstatb) = Math.Round(drgenc, 1)
+                rdi(monthIndex) = Math.Round(drgenc, 1)
 
                 numstatc = inde
-                rdi(12) += rdi(numstatb)
-            Next numstatb
+                rdi(12) += rdi(monthIndex)
+            Next monthIndex
             If Array.IndexOf(rdi, -999S, 0, 12) >= 0 Then rdi(12) = -999
             NStatRDFlag = inde
             Exit Sub
 
 Stage3:
-            For numstatb = 0 To 11
+            For monthIndex = 0 To 11
                 wque = "wmonr = " & tempw1(0)
                 rq = "wmonr DESC"
                 dRec = dPwv.Select(wque, rq, DataViewRowState.CurrentRows)
 
                 If dRec.Length > 0 Then
-                    drgenc = dRec(0).Item("rd" & numstatb + 1)
+                    drgenc = dRec(0).Item("rd" & monthIndex + 1)
                 Else
                     drgenc = -999
                 End If
-                rdi(numstatb) = Math.Round(drgenc, 1)
-                rdi(12) += rdi(numstatb)
-            Next numstatb
+                rdi(monthIndex) = Math.Round(drgenc, 1)
+                rdi(12) += rdi(monthIndex)
+            Next monthIndex
             If Array.IndexOf(rdi, -999S, 0, 12) >= 0 Then rdi(12) = -999
             NStatRDFlag = 99
             Exit Sub
         Catch ex As Exception
             errmess = ex.Message
-            For numstatb = 0 To 12
-                rdi(numstatb) = -999
-            Next numstatb
+            For monthIndex = 0 To 12
+                rdi(monthIndex) = -999
+            Next monthIndex
             NStatRDFlag = 0
             zonalmean_rd()
             Exit Sub
@@ -493,9 +493,9 @@ Stage3:
 ' This label is reached only by the GoTo when the 3000 km search finds nothing. Every other path
 ' leaves the sub before it.
 jatta:
-        For numstatb = 0 To 12
-            rdi(numstatb) = -999
-        Next numstatb
+        For monthIndex = 0 To 12
+            rdi(monthIndex) = -999
+        Next monthIndex
         NStatRDFlag = 0
         zonalmean_rd()
     End Sub
