@@ -520,7 +520,6 @@ Partial Module InterPolation
             ' 99 marks the single-station case.
             globaldefinitions.NStatRRFlag = 99
         Catch RRerror As Exception
-            Dim MessRR As String = RRerror.Message
             '//         Some errors here: precipitation missing
             iav = 0
             Do

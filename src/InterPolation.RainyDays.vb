@@ -16,7 +16,6 @@ Partial Module InterPolation
         Dim ind(120), inde As Short
         Dim d As Short
         Dim sqlText As String
-        Dim errmess As String
         Dim dranic, drgenc As Single
         Dim lat2, lonr As Single
         Dim lon1, lon2 As Short
@@ -482,7 +481,6 @@ Stage3:
             NStatRDFlag = 99
             Exit Sub
         Catch ex As Exception
-            errmess = ex.Message
             For monthIndex = 0 To 12
                 rdi(monthIndex) = -999
             Next monthIndex

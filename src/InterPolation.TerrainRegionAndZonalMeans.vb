@@ -222,9 +222,8 @@ Partial Module InterPolation
 
 	Sub MNRegion()
 
-		Dim I As Short
 		Dim rec, ColumnA, ColumnB, LineNr As Object
-		Dim FileDat, fln As Object
+		Dim FileDat As Object
 		Dim regindex(9) As Short
 		If latitude < 70 And latitude > -70 Then
 
@@ -258,12 +257,11 @@ Partial Module InterPolation
 				FileClose(FileDat)
 
 			Catch e As Exception
-				Dim msg As String = e.Message
 				FileClose(FileDat)
 
 				' Only the message is carried over; the original exception type and stack trace
 				' are not.
-				Throw New Exception(msg)
+				Throw New Exception(e.Message)
 
 			End Try
 
@@ -286,7 +284,7 @@ Partial Module InterPolation
 	'*####################################################
 
 	Public Sub ZonalMean_TT()
-		Dim Datateil, I, J, LineNr, LineFine As Short
+		Dim Datateil, I, J, LineNr As Short
 		Dim NReadOut As Single
 		Datateil = FreeFile()
 
@@ -342,13 +340,12 @@ Partial Module InterPolation
 
 		Catch e As Exception
 
-			Dim msg As String = e.Message
 			FileClose(Datateil)
 			' Months are marked -999 as unavailable before the exception is rethrown.
 			For I = 0 To 11
 				tti(I) = -999
 			Next I
-			Throw New Exception(msg)
+			Throw New Exception(e.Message)
 
 		End Try
 
@@ -363,7 +360,7 @@ Partial Module InterPolation
 	Public Sub ZonalMean_GH()
 		Dim Datateil As Short = CShort(FreeFile())
 		Dim ALI As Single
-		Dim BinE, BinZ, LineNr, LineFine As Short
+		Dim BinE, BinZ, LineNr As Short
 
 		ghi(12) = 0
 
@@ -450,12 +447,11 @@ Partial Module InterPolation
 
 		Catch e As Exception
 
-			Dim msg As String = e.Message
 			FileClose(Datateil)
 			For BinE = 0 To 11
 				ghi(BinE) = -999
 			Next BinE
-			Throw New Exception(msg)
+			Throw New Exception(e.Message)
 
 		End Try
 
