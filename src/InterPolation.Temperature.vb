@@ -29,8 +29,8 @@ Partial Module InterPolation
 
         Dim i, j, k, l As Single
         Dim y, w, u, v As Single
-        Dim CC, d1 As Single
-        Dim dist_temp, CorrTerrain As Single
+        Dim chord, centralAngle As Single
+        Dim dist_temp, latFactor As Single
 
         Dim SmallDistance As Single
         Dim SearchRadius As Single
@@ -55,12 +55,12 @@ Partial Module InterPolation
 
         Dim NotPossTa(11, 10) As Single
         Dim changed As Boolean
-        Dim value, minvalue2, Flocsection As Single
+        Dim statLatRad, statLonRad, distRatio As Single
         Dim TaSmallest(5) As Single
         Dim Sortarraytemp() As Single
 
         Dim localAvgArr(120) As Single
-        Dim modifiedKM As Single
+        Dim lonHalfWidth As Single
 
 
         connectionString2 = datadir & "dat2005pwv.mdb"
@@ -219,14 +219,14 @@ Partial Module InterPolation
 
         NotPossFlag = 0
 
-        Dim myrow As OleDb.OleDbConnection
+        Dim dbConnection As OleDb.OleDbConnection
         Dim querystring As Object
         Dim myDatatable1 As Object
         Dim myDatatableStations As Object
 
-        Dim mySort As String
+        Dim rowFilter As String
         Dim MSSort As String
-        Dim YMonth As String
+        Dim selectSql As String
 
         Dim myDataViewsvar As DataRow()
         Dim myDataViewsvar1 As DataRow()
@@ -237,21 +237,21 @@ Partial Module InterPolation
             changed = False
 
 Rep1:
-            myrow = New OleDb.OleDbConnection(connectionString)
+            dbConnection = New OleDb.OleDbConnection(connectionString)
 
-            myrow.Open()
+            dbConnection.Open()
 
 
-            YMonth = "SELECT * FROM temperature_6190"
+            selectSql = "SELECT * FROM temperature_6190"
 
             ' Any other Period_Adaption value keeps the 6190 table.
             If (Period_Adaption = 0) Then
-                YMonth = "SELECT * FROM temperature_6190"
+                selectSql = "SELECT * FROM temperature_6190"
             ElseIf (Period_Adaption = 1) Then
-                YMonth = "SELECT * FROM temperature_9605"
+                selectSql = "SELECT * FROM temperature_9605"
             End If
 
-            mydataadaptertable = New OleDb.OleDbDataAdapter(YMonth, myrow)
+            mydataadaptertable = New OleDb.OleDbDataAdapter(selectSql, dbConnection)
 
             myDatatable1 = New DataTable("data")
 
@@ -259,14 +259,14 @@ Rep1:
 
             'Read the description of quavato-stations
 
-            YMonth = "SELECT * FROM MN60_stations"
+            selectSql = "SELECT * FROM MN60_stations"
 
-            mydataadapterstations = New OleDb.OleDbDataAdapter(YMonth, myrow)
+            mydataadapterstations = New OleDb.OleDbDataAdapter(selectSql, dbConnection)
             myDatatableStations = New DataTable("stations")
             mydataadapterstations.Fill(myDatatableStations)
 
             ' Both tables are now in memory; every later Select works without the connection.
-            myrow.Close()
+            dbConnection.Close()
 
 
             ' This clears the annual sum, including after a restart through Rep1.
@@ -290,16 +290,16 @@ Rep1:
             NorthLat = CShort(Fix(Round(latitude + 2, 0)))
 
             If (Cos(latrad) > 0.01) Then
-                modifiedKM = Round(2 / Cos(latrad), 0)
-                If (modifiedKM > 179) Then
-                    modifiedKM = 179
+                lonHalfWidth = Round(2 / Cos(latrad), 0)
+                If (lonHalfWidth > 179) Then
+                    lonHalfWidth = 179
                 End If
             Else
-                modifiedKM = 179
+                lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - modifiedKM, 0)))
-            EastLon = CShort(Fix(Round(longitude + modifiedKM, 0)))
+            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
+            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -317,10 +317,10 @@ Rep1:
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and lon > " & WestLon & " and lon < " & EastLon)
             End If
 
-            mySort = querystring
+            rowFilter = querystring
             MSSort = ("wmonr DESC")
 
-            myDataViewsvar = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+            myDataViewsvar = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
             ' One row or fewer skips straight to the 500 km box. More than ten rows accepts the
             ' 200 km box; otherwise each stage falls through to the next wider one.
@@ -334,16 +334,16 @@ ToInt:      SearchRadius = 300
             NorthLat = CShort(Fix(Round(latitude + 3, 0)))
 
             If (Cos(latrad) > 0.01) Then
-                modifiedKM = Round(3 / Cos(latrad), 0)
-                If (modifiedKM > 179) Then
-                    modifiedKM = 179
+                lonHalfWidth = Round(3 / Cos(latrad), 0)
+                If (lonHalfWidth > 179) Then
+                    lonHalfWidth = 179
                 End If
             Else
-                modifiedKM = 179
+                lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - modifiedKM, 0)))
-            EastLon = CShort(Fix(Round(longitude + modifiedKM, 0)))
+            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
+            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -358,10 +358,10 @@ ToInt:      SearchRadius = 300
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and lon > " & WestLon & " and lon < " & EastLon)
             End If
 
-            mySort = querystring
+            rowFilter = querystring
             MSSort = ("wmonr DESC")
 
-            myDataViewsvar = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+            myDataViewsvar = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
 FaktorOkay3: SearchRadius = 500
@@ -370,16 +370,16 @@ FaktorOkay3: SearchRadius = 500
             NorthLat = CShort(Fix(Round(latitude + 5, 0)))
 
             If (Cos(latrad) > 0.01) Then
-                modifiedKM = Round(5 / Cos(latrad), 0)
-                If (modifiedKM > 179) Then
-                    modifiedKM = 179
+                lonHalfWidth = Round(5 / Cos(latrad), 0)
+                If (lonHalfWidth > 179) Then
+                    lonHalfWidth = 179
                 End If
             Else
-                modifiedKM = 179
+                lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - modifiedKM, 0)))
-            EastLon = CShort(Fix(Round(longitude + modifiedKM, 0)))
+            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
+            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -395,10 +395,10 @@ FaktorOkay3: SearchRadius = 500
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and lon > " & WestLon & " and lon < " & EastLon)
             End If
 
-            mySort = querystring
+            rowFilter = querystring
             MSSort = ("wmonr DESC")
 
-            myDataViewsvar = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+            myDataViewsvar = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
 FaktorOkay5: SearchRadius = 1000
@@ -407,16 +407,16 @@ FaktorOkay5: SearchRadius = 1000
             NorthLat = CShort(Fix(Round(latitude + 10, 0)))
 
             If (Cos(latrad) > 0.01) Then
-                modifiedKM = Round(10 / Cos(latrad), 0)
-                If (modifiedKM > 179) Then
-                    modifiedKM = 179
+                lonHalfWidth = Round(10 / Cos(latrad), 0)
+                If (lonHalfWidth > 179) Then
+                    lonHalfWidth = 179
                 End If
             Else
-                modifiedKM = 179
+                lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - modifiedKM, 0)))
-            EastLon = CShort(Fix(Round(longitude + modifiedKM, 0)))
+            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
+            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -431,10 +431,10 @@ FaktorOkay5: SearchRadius = 1000
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and lon > " & WestLon & " and lon < " & EastLon)
             End If
 
-            mySort = querystring
+            rowFilter = querystring
             MSSort = ("wmonr DESC")
 
-            myDataViewsvar = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+            myDataViewsvar = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
 
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
@@ -444,16 +444,16 @@ FaktorOkay10: SearchRadius = 2000
             NorthLat = CShort(Fix(Round(latitude + 20, 0)))
 
             If (Cos(latrad) > 0.01) Then
-                modifiedKM = Round(20 / Cos(latrad), 0)
-                If (modifiedKM > 179) Then
-                    modifiedKM = 179
+                lonHalfWidth = Round(20 / Cos(latrad), 0)
+                If (lonHalfWidth > 179) Then
+                    lonHalfWidth = 179
                 End If
             Else
-                modifiedKM = 179
+                lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - modifiedKM, 0)))
-            EastLon = CShort(Fix(Round(longitude + modifiedKM, 0)))
+            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
+            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -468,10 +468,10 @@ FaktorOkay10: SearchRadius = 2000
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and lon > " & WestLon & " and lon < " & EastLon)
             End If
 
-            mySort = querystring
+            rowFilter = querystring
             MSSort = ("wmonr DESC")
 
-            myDataViewsvar = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+            myDataViewsvar = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
 
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
@@ -481,16 +481,16 @@ FaktorOkay20: SearchRadius = 3000
             NorthLat = CShort(Fix(Round(latitude + 30, 0)))
 
             If (Cos(latrad) > 0.01) Then
-                modifiedKM = Round(30 / Cos(latrad), 0)
-                If (modifiedKM > 179) Then
-                    modifiedKM = 179
+                lonHalfWidth = Round(30 / Cos(latrad), 0)
+                If (lonHalfWidth > 179) Then
+                    lonHalfWidth = 179
                 End If
             Else
-                modifiedKM = 179
+                lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - modifiedKM, 0)))
-            EastLon = CShort(Fix(Round(longitude + modifiedKM, 0)))
+            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
+            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -505,10 +505,10 @@ FaktorOkay20: SearchRadius = 3000
                 querystring = ("lat > " & SouthLat & " and lat < " & NorthLat & " and lon > " & WestLon & " and lon < " & EastLon)
             End If
 
-            mySort = querystring
+            rowFilter = querystring
             MSSort = ("wmonr DESC")
 
-            myDataViewsvar = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+            myDataViewsvar = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
 FaktorOK:
 
@@ -532,42 +532,42 @@ FaktorOK:
                         ''''rechnet den Abstand vom Bodenpunkt zur jeweiligen Station
                         ''''aus und weist ihn zu
 
-                        value = DGTORD * CSng(myDataViewsvar(NrStatFound).Item("lat"))
+                        statLatRad = DGTORD * CSng(myDataViewsvar(NrStatFound).Item("lat"))
 
                         'schon inBogenmaß übergeben
 
-                        minvalue2 = DGTORD * CSng(myDataViewsvar(NrStatFound).Item("lon"))
+                        statLonRad = DGTORD * CSng(myDataViewsvar(NrStatFound).Item("lon"))
 
-                        y = Sin(minvalue2)
-                        i = Cos(minvalue2)
+                        y = Sin(statLonRad)
+                        i = Cos(statLonRad)
                         w = Sin(lonrad)
                         j = Cos(lonrad)
-                        u = Sin(value)
-                        k = Cos(value)
+                        u = Sin(statLatRad)
+                        k = Cos(statLatRad)
                         v = Sin(latrad)
                         l = Cos(latrad)
 
-                        CC = Sqrt((k * y - l * w) ^ 2 + (k * i - l * j) ^ 2 + (u - v) ^ 2)
+                        chord = Sqrt((k * y - l * w) ^ 2 + (k * i - l * j) ^ 2 + (u - v) ^ 2)
 
-                        d1 = 2 * Asin(CC / 2)
-                        If (d1 < 0.0) Then
-                            d1 = -(d1) 'Absolutbetrag
+                        centralAngle = 2 * Asin(chord / 2)
+                        If (centralAngle < 0.0) Then
+                            centralAngle = -(centralAngle) 'Absolutbetrag
                         End If
-                        If (d1 > Pi / 2) Then
-                            d1 = d1 - Pi / 2
+                        If (centralAngle > Pi / 2) Then
+                            centralAngle = centralAngle - Pi / 2
                         End If
 
                         ' This inflates the distance with latitude separation in degrees, more
                         ' strongly at higher latitudes. With both points near 45 degrees (sines
                         ' about 0.707) and 2 degrees apart, the factor is 1 + 0.3 * 2 * 1.707 =
                         ' 2.02.
-                        CorrTerrain = 1 + (0.3 * Abs(latrad - value) * RDTODG * (1 + (u + v) / 2))
+                        latFactor = 1 + (0.3 * Abs(latrad - statLatRad) * RDTODG * (1 + (u + v) / 2))
 
                         ' The distance blends great-circle km (central angle times 6378) with 0.4
-                        ' per unit of height difference, then scales by CorrTerrain. For example,
+                        ' per unit of height difference, then scales by latFactor. For example,
                         ' 100 km apart with 500 m height difference gives sqrt(100^2 + 200^2) =
                         ' 223.6 before scaling, so height can outweigh horizontal distance.
-                        dist_temp = CorrTerrain * Sqrt((d1 * 6378) ^ 2 + (0.4 * (myDataViewsvar(NrStatFound).Item("alt") - altitude)) ^ 2)
+                        dist_temp = latFactor * Sqrt((centralAngle * 6378) ^ 2 + (0.4 * (myDataViewsvar(NrStatFound).Item("alt") - altitude)) ^ 2)
 
 
                         If (dist_temp < SearchRadius) Then
@@ -740,10 +740,10 @@ FaktorOK:
 
                     ' Check, whether station num_nr is
                     'member of field with local influence
-                    mySort = ("wmonr = " & NearestStation(kk))
+                    rowFilter = ("wmonr = " & NearestStation(kk))
                     MSSort = ("wmonr DESC")
 
-                    myDataViewsvar1 = myDatatableStations.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+                    myDataViewsvar1 = myDatatableStations.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
                     If myDataViewsvar1.Length > 0 Then
                         SlocalArr(kk) = CSng(myDataViewsvar1(0).Item("Lokaldb"))
@@ -781,10 +781,10 @@ FaktorOK:
                     ' must stay within 0 to 10.
                     DKLR(ii) = CShort(GetLage(SlocalArr(ii), alt(ii)))
 
-                    mySort = ("wmonr = " & NearestStation(ii))
+                    rowFilter = ("wmonr = " & NearestStation(ii))
                     MSSort = ("wmonr DESC")
 
-                    myDataViewsvar1 = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+                    myDataViewsvar1 = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
                     If (myDataViewsvar1.Length > 0) Then
 
@@ -797,15 +797,15 @@ FaktorOK:
 
                     End If
 
-                    Flocsection = XSmall(ii) / SearchRadius
+                    distRatio = XSmall(ii) / SearchRadius
 
-                    If ((TaSmallest(ii) > -100) And (Flocsection > 0)) Then
+                    If ((TaSmallest(ii) > -100) And (distRatio > 0)) Then
 
                         ' The inverse-distance weight is (1-f)^2/f^2 with f =
                         ' distance/SearchRadius. For f = 0.25 it is 9, for f = 0.5 it is 1, and
                         ' for f = 0.75 it is 0.11. The f > 0 test avoids division by zero, and the
                         ' -100 test drops missing values stored as -999.
-                        SumWeightNear = SumWeightNear + ((1 - Flocsection) ^ 2 / Flocsection ^ 2)
+                        SumWeightNear = SumWeightNear + ((1 - distRatio) ^ 2 / distRatio ^ 2)
 
                     End If
 
@@ -865,7 +865,7 @@ FaktorOK:
 
                 For kk = 0 To nrStationsHU - 1
 
-                    Flocsection = XSmall(kk) / SearchRadius
+                    distRatio = XSmall(kk) / SearchRadius
 
                     If (DKLR(kk) > 0) Then
 
@@ -888,7 +888,7 @@ FaktorOK:
 
                     End If
 
-                    If ((TaSmallest(kk) > -100) And (Flocsection > 0)) Then
+                    If ((TaSmallest(kk) > -100) And (distRatio > 0)) Then
 
                         ' A site that is more than 200 m above every near station uses 0.005 per
                         ' metre for the height adjustment; otherwise it uses 0.001. A station 300
@@ -898,14 +898,14 @@ FaktorOK:
                             SumOfTerms = SumOfTerms _
                                 + ((TaSmallest(kk) _
                                 - NotPossTa(iTimePoint, DKLR(kk)) _
-                                + ((alt(kk) - altitude) * 0.005)) * ((1 - Flocsection) ^ 2 / Flocsection ^ 2))
+                                + ((alt(kk) - altitude) * 0.005)) * ((1 - distRatio) ^ 2 / distRatio ^ 2))
 
                         Else
 
                             SumOfTerms = SumOfTerms _
                                 + ((TaSmallest(kk) _
                                 - NotPossTa(iTimePoint, DKLR(kk)) _
-                                + ((alt(kk) - altitude) * 0.001)) * ((1 - Flocsection) ^ 2 / Flocsection ^ 2))
+                                + ((alt(kk) - altitude) * 0.001)) * ((1 - distRatio) ^ 2 / distRatio ^ 2))
 
                         End If
 
@@ -981,11 +981,11 @@ Ende:
             iTimePoint = 0
             Do
                 ''Temperatur
-                mySort = ("wmonr = " & NearestStation(0))
+                rowFilter = ("wmonr = " & NearestStation(0))
                 MSSort = ("wmonr DESC")
 
 
-                myDataViewsvar1 = myDatatable1.Select(mySort, MSSort, DataViewRowState.CurrentRows)
+                myDataViewsvar1 = myDatatable1.Select(rowFilter, MSSort, DataViewRowState.CurrentRows)
 
                 If (myDataViewsvar1.Length > 0) Then
                     ' + binds tighter than &, so this also builds tt1 to tt12.

@@ -11,9 +11,9 @@ Partial Module InterPolation
 
         Dim dista, crfloat As Single
         Dim j As Short
-        Dim coslon, coslat, cos_lat, ablh As Single
+        Dim coslon, cosSiteLon, cos_lat, cosSiteLat As Single
         Dim m As Short
-        Dim CL, distance, buf5, n2, bft As Single
+        Dim CL, chord, radiusShare, n2, latFactor As Single
         Dim rows() As DataRow, rows1() As DataRow
         Dim loeh, loel As Short
         Dim bulo As Single
@@ -25,7 +25,7 @@ Partial Module InterPolation
         Dim m2, imon, u, ndd As Short
         Dim buf3, radius As Single
         Dim irow As Integer
-        Dim sinlon, sinlat, br1, breitef As Single
+        Dim sinlon, sinSiteLon, br1, breitef As Single
         Dim ka1, sitein1 As String
         Dim altstat(120) As Short
         Dim wmstat(120) As String
@@ -193,7 +193,7 @@ Partial Module InterPolation
         Dim mycon2 As OleDbConnection
         Dim myda2 As OleDbDataAdapter
         Dim dat As Object
-        Dim foldst As Short
+        Dim unsortedIndex As Short
         Dim sortdist() As Single
         Dim sortlist() As String
 
@@ -648,9 +648,9 @@ Partial Module InterPolation
 
                         coslon = Math.Cos(bulo)
 
-                        sinlat = Math.Sin(lonrad)
+                        sinSiteLon = Math.Sin(lonrad)
 
-                        coslat = Math.Cos(lonrad)
+                        cosSiteLon = Math.Cos(lonrad)
 
                         br1 = Math.Sin(bula)
 
@@ -658,16 +658,16 @@ Partial Module InterPolation
 
                         breitef = Math.Sin(latrad)
 
-                        ablh = Math.Cos(latrad)
+                        cosSiteLat = Math.Cos(latrad)
 
                         ' Site and station become unit vectors on the sphere, and this is the
-                        ' straight chord between them. sinlat and coslat hold the sine and cosine
+                        ' straight chord between them. sinSiteLon and cosSiteLon hold the sine and cosine
                         ' of the site's longitude, pairing with sinlon and coslon of the station.
-                        distance = Math.Sqrt((((cos_lat * sinlon) - (ablh * sinlat)) ^ 2) + (((cos_lat * coslon) - (ablh * coslat)) ^ 2) + ((br1 - breitef) ^ 2))
+                        chord = Math.Sqrt((((cos_lat * sinlon) - (cosSiteLat * sinSiteLon)) ^ 2) + (((cos_lat * coslon) - (cosSiteLat * cosSiteLon)) ^ 2) + ((br1 - breitef) ^ 2))
 
                         ' Turns the chord into the central angle in radians. A chord of 0.1 gives
                         ' about 0.10004 rad, roughly 638 km at the 6378 km radius used below.
-                        dist = 2 * Math.Asin(distance / 2)
+                        dist = 2 * Math.Asin(chord / 2)
 
                         If dist < 0 Then
 
@@ -684,12 +684,12 @@ Partial Module InterPolation
                         ' Stretches the distance by latitude difference, more so at high northern
                         ' latitudes. Site at 50 degrees and station at 52: 1 + 0.3 * 2 * (1 +
                         ' (0.766 + 0.788) / 2) = about 2.07.
-                        bft = 1 + ((0.3 * (Math.Abs(latrad - bula) * RDTODG)) * (1 + ((br1 + breitef) / 2)))
+                        latFactor = 1 + ((0.3 * (Math.Abs(latrad - bula) * RDTODG)) * (1 + ((br1 + breitef) / 2)))
 
                         ' Great-circle km combined with 0.4 times the altitude difference, then
-                        ' scaled by bft. Example: 0.01 rad (63.8 km) and 100 altitude units give
+                        ' scaled by latFactor. Example: 0.01 rad (63.8 km) and 100 altitude units give
                         ' sqrt(63.8^2 + 40^2) = 75.3 before scaling.
-                        dista = bft * Math.Sqrt(((dist * 6378) ^ 2) + (0.4 * (rows(irow).Item("alt") - altitude)) ^ 2)
+                        dista = latFactor * Math.Sqrt(((dist * 6378) ^ 2) + (0.4 * (rows(irow).Item("alt") - altitude)) ^ 2)
 
                         If dista < radius Then crfloat = 1
 
@@ -784,11 +784,11 @@ Partial Module InterPolation
 
                     ' Altitudes are matched back by station number. IndexOf returns the first
                     ' match, so a repeated number takes the first altitude.
-                    foldst = Array.IndexOf(wmstat, sortlist(ii))
+                    unsortedIndex = Array.IndexOf(wmstat, sortlist(ii))
 
-                    altista(ii) = allsta(foldst)
+                    altista(ii) = allsta(unsortedIndex)
 
-                    la(ii) = Ylat(foldst)
+                    la(ii) = Ylat(unsortedIndex)
 
                 Next ii
 
@@ -867,14 +867,14 @@ Partial Module InterPolation
 
                     End If
 
-                    buf5 = Abstand(jj) / radius
+                    radiusShare = Abstand(jj) / radius
 
-                    If TaStat(jj) > -100 And buf5 > 0 Then
+                    If TaStat(jj) > -100 And radiusShare > 0 Then
 
                         ' The weight is ((1 - r) / r)^2, with r as the share of the search radius.
                         ' r = 0.25 gives 9, r = 0.5 gives 1 and r = 0.9 about 0.012. A station at
                         ' the radius gets 0. r = 0 is excluded to avoid dividing by zero.
-                        n2 = n2 + ((1 - buf5) ^ 2) / (buf5 ^ 2)
+                        n2 = n2 + ((1 - radiusShare) ^ 2) / (radiusShare ^ 2)
 
                     End If
 
@@ -888,7 +888,7 @@ Partial Module InterPolation
 
                     For ii = 0 To u - 1
 
-                        buf5 = Abstand(ii) / radius
+                        radiusShare = Abstand(ii) / radius
 
                         If vstat(ii) > 0 Then
 
@@ -915,13 +915,13 @@ Partial Module InterPolation
 
                         End If
 
-                        If TaStat(ii) > -100 And buf5 > 0 Then
+                        If TaStat(ii) > -100 And radiusShare > 0 Then
 
                             ' Removes the station's class correction and adds 0.001 per unit of
                             ' height above the site. A station 500 higher adds 0.5. The same
                             ' weight as in n2 is used, so buf3 / n2 is a weighted mean.
                             buf3 = buf3 + (TaStat(ii) - TT_B_Mat(imon, vstat(ii)) _
-                                  + ((altista(ii) - altitude) * 0.001)) * (((1 - buf5) ^ 2) / (buf5 ^ 2))
+                                  + ((altista(ii) - altitude) * 0.001)) * (((1 - radiusShare) ^ 2) / (radiusShare ^ 2))
 
                         End If
 
