@@ -1004,8 +1004,6 @@ Ende:
             NStatTaFlag = 99
 
         Catch e As Exception
-            Dim kkk343 As String
-            kkk343 = e.Message
 
             ' On any failure all thirteen outputs become -999. The rethrown exception carries only
             ' the message, not the original type or stack trace.
@@ -1017,7 +1015,7 @@ Ende:
             Loop Until iTimePoint > 12
 
             NStatTaFlag = 99
-            Throw New Exception(kkk343)
+            Throw New Exception(e.Message)
         End Try
 
         NStatTaFlag = 99

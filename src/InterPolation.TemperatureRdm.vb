@@ -1028,9 +1028,6 @@ Partial Module InterPolation
 
             ' Only the message is carried into the new exception. The type and stack trace of xcp
             ' are not kept.
-            Dim es As String
-
-            es = xcp.Message
 
             imon = 0
 
@@ -1044,7 +1041,7 @@ Partial Module InterPolation
 
             Loop While imon <= 12
 
-            Throw New Exception(es)
+            Throw New Exception(xcp.Message)
 
         End Try
 
