@@ -10,8 +10,8 @@ Module OutPut
     Dim SaveTemp As Boolean
 
     Sub FENNOVO_OutputB(ByVal outname2 As String)
-        Dim vslop, nslop, summ, JahrNeb As Single
-        Dim Nebmon As Single
+        Dim vslop, nslop, summ, daylightHours As Single
+        Dim sunshinePercent As Single
         Dim MyMonth As Short
         Dim handle As Short
         Try
@@ -24,7 +24,7 @@ Module OutPut
                 nslop = 0
                 vslop = 0
                 summ = 0
-                JahrNeb = 0
+                daylightHours = 0
                 For dofm = 0 To (Sonne.DaysPerMonth(MyMonth) - 1)
                     dofy = dofm + tnr(MyMonth + 1, sy(MyMonth + 1))
                     Sonne.SetDay(dofy)
@@ -38,7 +38,7 @@ Module OutPut
                         ' ws is in radians, so ws = π/2 gives 12 hours of possible sunshine.
                         Je = 24 * (ws / Math.PI)
                     End If
-                    JahrNeb += Je
+                    daylightHours += Je
                     For hi = 0 To 23
                         Sonne.SetHour(hi, True)
                         ' Hours 0 to 10 go to nslop and hours 11 to 23 to vslop; they are divided
@@ -55,10 +55,10 @@ Module OutPut
                 vslop /= 13 * dpm
                 ' Sunshine as a percentage of possible daylight hours; a month without daylight
                 ' gives 0.
-                If JahrNeb > 0 Then Nebmon = 100 * sdi(MyMonth) / JahrNeb Else Nebmon = 0
+                If daylightHours > 0 Then sunshinePercent = 100 * sdi(MyMonth) / daylightHours Else sunshinePercent = 0
                 Dim sHeating As String
                 sHeating = Format(TaMaxDm(MyMonth), "0.0") & " " & Format(TaMinDm(MyMonth), "0.0") & " " & Format(MaxTI(MyMonth), "0.0") & " " & _
-                    Format(MinTI(MyMonth), "0.0") & " " & Format(nslop, "0.0") & " " & Format(vslop, "0.0") & " " & Format(Nebmon, "0") & " " & Format(summ, "0")
+                    Format(MinTI(MyMonth), "0.0") & " " & Format(nslop, "0.0") & " " & Format(vslop, "0.0") & " " & Format(sunshinePercent, "0") & " " & Format(summ, "0")
                 PrintLine(handle, sHeating)
             Next
             FileClose(handle)
@@ -117,7 +117,7 @@ Module OutPut
     End Sub
 
     Sub TRYOutput(ByVal HourSaveName As String)
-        Dim temp1, DayMonth, LommeMonat, DayOfYear, JeStun, PrsP, PrsPT, TemP, TemPT, RelP, RelPT, NsfP, ZahTT1, ZahTT2, ZahTT3, ZahTT4 As String
+        Dim temp1, monthText, dayText, hourText, windDirText, windVectorText, windSpeedText, beamText, diffuseText, pressureText, airTempText, precipText, ZahTT1, ZahTT2, dateKey, ZahTT4 As String
         Dim MonthAktu As Short
         Dim handle As Short
         Try
@@ -208,46 +208,46 @@ Module OutPut
                     Sonne.SetDay(dofy)
                     For hi = 0 To 23
                         Sonne.SetHour(hi, True)
-                        ' DayMonth holds the month, LommeMonat the day and DayOfYear the hour,
+                        ' monthText holds the month, dayText the day and hourText the hour,
                         ' each padded to two characters.
-                        DayMonth = MonthAktu + 1
-                        If Len(Trim(DayMonth)) < 2 Then DayMonth = " " & DayMonth
-                        LommeMonat = dofm + 1
-                        If Len(Trim(LommeMonat)) < 2 Then LommeMonat = " " & LommeMonat
-                        DayOfYear = hi + 1
-                        If Len(Trim(DayOfYear)) < 2 Then DayOfYear = " " & DayOfYear
+                        monthText = MonthAktu + 1
+                        If Len(Trim(monthText)) < 2 Then monthText = " " & monthText
+                        dayText = dofm + 1
+                        If Len(Trim(dayText)) < 2 Then dayText = " " & dayText
+                        hourText = hi + 1
+                        If Len(Trim(hourText)) < 2 Then hourText = " " & hourText
                         ' Builds the I1,3I2 key: day 5, month 3, hour 1 gives "0 5 3 1".
-                        ZahTT3 = "0" & LommeMonat & DayMonth & DayOfYear
-                        JeStun = Format(dd(dofy, hi), "0")
-                        If Len(JeStun) < 2 Then JeStun = "  " & JeStun
-                        If Len(JeStun) < 3 Then JeStun = " " & JeStun
-                        PrsPT = KoTrm(ff(dofy, hi), 1)
-                        If Len(PrsPT) < 4 Then PrsPT = " " & PrsPT
+                        dateKey = "0" & dayText & monthText & hourText
+                        windDirText = Format(dd(dofy, hi), "0")
+                        If Len(windDirText) < 2 Then windDirText = "  " & windDirText
+                        If Len(windDirText) < 3 Then windDirText = " " & windDirText
+                        windSpeedText = KoTrm(ff(dofy, hi), 1)
+                        If Len(windSpeedText) < 4 Then windSpeedText = " " & windSpeedText
                         ' The vector mean is not computed: it is written as 0.97 times the scalar
                         ' speed.
-                        PrsP = KoTrm(ff(dofy, hi) * 0.97, 1)
-                        If Len(PrsP) < 4 Then PrsP = " " & PrsP
-                        NsfP = KoTrm(ppt(dofy, hi), 1)
-                        If Len(NsfP) < 4 Then NsfP = " " & NsfP
-                        RelP = KoTrm(prs(dofy, hi), 1)
-                        If Len(RelP) < 6 Then RelP = " " & RelP
-                        RelPT = KoTrm(ta(dofy, hi), 1)
+                        windVectorText = KoTrm(ff(dofy, hi) * 0.97, 1)
+                        If Len(windVectorText) < 4 Then windVectorText = " " & windVectorText
+                        precipText = KoTrm(ppt(dofy, hi), 1)
+                        If Len(precipText) < 4 Then precipText = " " & precipText
+                        pressureText = KoTrm(prs(dofy, hi), 1)
+                        If Len(pressureText) < 6 Then pressureText = " " & pressureText
+                        airTempText = KoTrm(ta(dofy, hi), 1)
                         ' Pads temperature to 5 characters: "2.5" becomes "  2.5" and "-2.5"
                         ' becomes " -2.5".
-                        If Len(RelPT) < 4 Then RelPT = "  " & RelPT
-                        If Len(RelPT) < 5 Then RelPT = " " & RelPT
-                        TemP = Format(bkz(dofy, hi), "0")
-                        If Len(TemP) < 2 Then TemP = "   " & TemP
-                        If Len(TemP) < 3 Then TemP = "  " & TemP
-                        If Len(TemP) < 4 Then TemP = " " & TemP
+                        If Len(airTempText) < 4 Then airTempText = "  " & airTempText
+                        If Len(airTempText) < 5 Then airTempText = " " & airTempText
+                        beamText = Format(bkz(dofy, hi), "0")
+                        If Len(beamText) < 2 Then beamText = "   " & beamText
+                        If Len(beamText) < 3 Then beamText = "  " & beamText
+                        If Len(beamText) < 4 Then beamText = " " & beamText
                         If SHF Then
-                            TemPT = Format(Dkh(dofy, hi), "0")
+                            diffuseText = Format(Dkh(dofy, hi), "0")
                         Else
-                            TemPT = Format(dh(dofy, hi), "0")
+                            diffuseText = Format(dh(dofy, hi), "0")
                         End If
-                        If Len(TemPT) < 2 Then TemPT = "   " & TemPT
-                        If Len(TemPT) < 3 Then TemPT = "  " & TemPT
-                        If Len(TemPT) < 4 Then TemPT = " " & TemPT
+                        If Len(diffuseText) < 2 Then diffuseText = "   " & diffuseText
+                        If Len(diffuseText) < 3 Then diffuseText = "  " & diffuseText
+                        If Len(diffuseText) < 4 Then diffuseText = " " & diffuseText
                         ZahTT1 = Format(ghlum(dofy, hi), "0")
                         ' The chained checks right-align the value to 7 characters whatever its
                         ' length; shorter fields use the same pattern.
@@ -268,8 +268,8 @@ Module OutPut
                         If Len(ZahTT4) < 4 Then ZahTT4 = " " & ZahTT4
                         ' Cloud cover is written as eighths over 8 (4 becomes 0.50), and rh as a
                         ' fraction (65 becomes 0.65).
-                        PrintLine(handle, TAB(0), ZahTT3, TAB(9), KoTrm(bew(dofy, hi) / 8, 2), TAB(14), JeStun, TAB(18), PrsPT, TAB(23), PrsP, TAB(31), NsfP, TAB(36), _
-                        RelP, TAB(43), RelPT, TAB(49), KoTrm(rh(dofy, hi) / 100, 2), TAB(54), TemP, TAB(59), TemPT, TAB(64), ZahTT1, TAB(72), ZahTT2, TAB(77), ZahTT4)
+                        PrintLine(handle, TAB(0), dateKey, TAB(9), KoTrm(bew(dofy, hi) / 8, 2), TAB(14), windDirText, TAB(18), windSpeedText, TAB(23), windVectorText, TAB(31), precipText, TAB(36), _
+                        pressureText, TAB(43), airTempText, TAB(49), KoTrm(rh(dofy, hi) / 100, 2), TAB(54), beamText, TAB(59), diffuseText, TAB(64), ZahTT1, TAB(72), ZahTT2, TAB(77), ZahTT4)
                     Next
                 Next
             Next
@@ -330,10 +330,10 @@ Module OutPut
 
     Sub output_minu(ByVal savename As String)
         Dim strDummy As String
-        Dim minTaO, minTaU As Single
+        Dim minTaO, minFF As Single
         Dim TaO, TaU, ffO, ffU As Single
-        Dim hSave, I0Value As Single
-        Dim dofm_t, l_sy_best, hi_l1 As Short
+        Dim minBn, I0Value As Single
+        Dim dofm_t, monat_t, hi_l1 As Short
         Dim monat, minu, dofy_t, mi_l1 As Short
         Dim fs As FileStream = Nothing
         Try
@@ -390,9 +390,9 @@ Module OutPut
                             ' is 0 whenever global is 0 or sinhs is not positive, so there is
                             ' never a division by zero.
                             If ghmi(dofy, hi * 60 + minu) > 0 And sinhs > 0 Then
-                                hSave = (ghmi(dofy, hi * 60 + minu) - dhmi(dofy, hi * 60 + minu)) / sinhs
+                                minBn = (ghmi(dofy, hi * 60 + minu) - dhmi(dofy, hi * 60 + minu)) / sinhs
                             Else
-                                hSave = 0
+                                minBn = 0
                             End If
                             ' Each hourly value is treated as the value at minute 30 and joined
                             ' linearly to the neighbouring hour. With ta 10 and 12 in the next
@@ -400,14 +400,14 @@ Module OutPut
                             ' gives 9.
                             If minu >= 30 Then
                                 minTaO = ((minu - 30) / 60) * (TaO - ta(dofy, hi)) + ta(dofy, hi)
-                                ' minTaU carries wind speed, not temperature, and is written as
+                                ' minFF carries wind speed, not temperature, and is written as
                                 ' the last column under FF.
-                                minTaU = ((minu - 30) / 60) * (ffO - ff(dofy, hi)) + ff(dofy, hi)
+                                minFF = ((minu - 30) / 60) * (ffO - ff(dofy, hi)) + ff(dofy, hi)
                             Else
                                 minTaO = ((minu - 30) / 60) * (ta(dofy, hi) - TaU) + ta(dofy, hi)
-                                minTaU = ((minu - 30) / 60) * (ff(dofy, hi) - ffU) + ff(dofy, hi)
+                                minFF = ((minu - 30) / 60) * (ff(dofy, hi) - ffU) + ff(dofy, hi)
                             End If
-                            l_sy_best = monat + 1
+                            monat_t = monat + 1
                             dofm_t = dofm + 1
                             dofy_t = dofy + 1
                             hi_l1 = hi
@@ -432,16 +432,16 @@ Module OutPut
                                         mi_l1 = 0
                                     ElseIf dofm_t > dpm Then
                                         dofm_t = 1
-                                        l_sy_best = l_sy_best + 1
+                                        monat_t = monat_t + 1
                                     End If
                                 End If
                             End If
                             ' hs is in radians; RDTODG converts it to degrees. The hourly Gh
                             ' value is repeated on all 60 minute rows.
-                            strDummy = Format(l_sy_best, "0") & Chr(9) & Format(dofm_t, "0") & Chr(9) & Format(dofy_t, "0") & Chr(9) & Format(hi_l1, "0") & Chr(9) & Format(mi_l1, "0") & Chr(9) & Format(ghmi(dofy, hi * 60 + minu), "0") & Chr(9) & _
+                            strDummy = Format(monat_t, "0") & Chr(9) & Format(dofm_t, "0") & Chr(9) & Format(dofy_t, "0") & Chr(9) & Format(hi_l1, "0") & Chr(9) & Format(mi_l1, "0") & Chr(9) & Format(ghmi(dofy, hi * 60 + minu), "0") & Chr(9) & _
                                 KoTrm(hs * RDTODG, 1) & Chr(9) & Format(I0Value * sinhs * sunpart, "0") & Chr(9) & Format(Gh(dofy, hi), "0") & Chr(9) & Format(dhmi(dofy, hi * 60 + minu), "0") & Chr(9) & _
-                                Format(gkmi(dofy, hi * 60 + minu), "0") & Chr(9) & Format(dkmi(dofy, hi * 60 + minu), "0") & Chr(9) & Format(hSave, "0") & Chr(9) & KoTrm(minTaO, 1) & Chr(9) & _
-                                KoTrm(minTaU, 1)
+                                Format(gkmi(dofy, hi * 60 + minu), "0") & Chr(9) & Format(dkmi(dofy, hi * 60 + minu), "0") & Chr(9) & Format(minBn, "0") & Chr(9) & KoTrm(minTaO, 1) & Chr(9) & _
+                                KoTrm(minFF, 1)
                             sw.WriteLine(strDummy)
                         Next
                     Next
@@ -464,8 +464,8 @@ Module OutPut
     End Sub
 
     Sub FENNOVO_OutputA(ByVal outname2 As String)
-        Dim TRYmonth2, TRYday, TRYday1 As String
-        Dim Qdiff, Qdirc, Qdirv, QLuxD, QLuxC, QLLC, QLLV, Wind, Regn, Druck1, Druck, TAkt As String
+        Dim TRYmonth2, TRYday, TRYhour As String
+        Dim globalHoriz, extraHoriz, extraNormal, diffuseHoriz, beamNormal, QLLC, QLLV, Wind, cloudCover, weatherFields, Druck, TAkt As String
         Dim Summe, SummeAnfang, SummeEnde, Gg6 As String
         Dim Gg8 As Short
         Dim FuchtTemp(12) As Single
@@ -530,7 +530,7 @@ Module OutPut
             Summe = "DATA PERIODS,1,1,Data,Sunday,1/1,12/31"
             sw.WriteLine(Summe)
             ' Fixed source-flag field, written unchanged on every row.
-            Dim UTEEF As String = "*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?,"
+            Dim sourceFlags As String = "*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?,"
             For MyMonth As Short = 0 To 11
                 For dofm = 0 To (Sonne.DaysPerMonth(MyMonth) - 1)
                     dofy = dofm + tnr(MyMonth + 1, sy(MyMonth + 1))
@@ -542,17 +542,17 @@ Module OutPut
                         TRYday = dofm + 1
                         If Len(Trim(TRYday)) < 2 Then TRYday = "0" & TRYday
                         ' Hours are written 1 to 24, two digits with a leading zero.
-                        TRYday1 = hi + 1
-                        If Len(Trim(TRYday1)) < 2 Then TRYday1 = "0" & TRYday1
-                        SummeEnde = yearx & "," & TRYmonth2 & "," & TRYday & "," & TRYday1 & ",60,"
+                        TRYhour = hi + 1
+                        If Len(Trim(TRYhour)) < 2 Then TRYhour = "0" & TRYhour
+                        SummeEnde = yearx & "," & TRYmonth2 & "," & TRYday & "," & TRYhour & ",60,"
                         TAkt = KoTrm(ta(dofy, hi), 1) & "," & KoTrm(tatp(dofy, hi), 1) & "," & Format(rh(dofy, hi), "0") & ","
                         ' Both extraterrestrial values are 0 while the sun is at or below the
                         ' horizon.
-                        If hs > 0 Then Qdirc = Format(Sonne.I0(dofy) * sinhs, "0") : Qdirv = Format(Sonne.I0(dofy), "0") Else Qdirc = "0" : Qdirv = "0"
+                        If hs > 0 Then extraHoriz = Format(Sonne.I0(dofy) * sinhs, "0") : extraNormal = Format(Sonne.I0(dofy), "0") Else extraHoriz = "0" : extraNormal = "0"
                         ' prs is multiplied by 100, so 1013.2 becomes 101320.
-                        Druck = Format(prs(dofy, hi) * 100, "0") & "," & Qdirc & "," & Qdirv & "," & Format(ird(dofy, hi), "0") & ","
-                        If SHF Then Qdiff = Format(Gkh(dofy, hi), "0") : QLuxC = Format(BMh(dofy, hi), "0") : QLuxD = Format(Dkh(dofy, hi), "0") Else Qdiff = Format(Gh(dofy, hi), "0") : QLuxC = Format(Bm(dofy, hi), "0") : QLuxD = Format(dh(dofy, hi), "0")
-                        Qdiff = Qdiff & "," & QLuxC & "," & QLuxD & ","
+                        Druck = Format(prs(dofy, hi) * 100, "0") & "," & extraHoriz & "," & extraNormal & "," & Format(ird(dofy, hi), "0") & ","
+                        If SHF Then globalHoriz = Format(Gkh(dofy, hi), "0") : beamNormal = Format(BMh(dofy, hi), "0") : diffuseHoriz = Format(Dkh(dofy, hi), "0") Else globalHoriz = Format(Gh(dofy, hi), "0") : beamNormal = Format(Bm(dofy, hi), "0") : diffuseHoriz = Format(dh(dofy, hi), "0")
+                        globalHoriz = globalHoriz & "," & beamNormal & "," & diffuseHoriz & ","
                         If hs > 0 Then
                             ' Direct illuminance is written only when global exceeds diffuse and
                             ' the sun is up; otherwise it is 0.
@@ -564,21 +564,21 @@ Module OutPut
                         Wind = Format(dd(dofy, hi), "0") & "," & KoTrm(ff(dofy, hi), 1) & ","
                         ' Cloud cover in octas is scaled to tenths, so 8 becomes 10 total and 5
                         ' opaque.
-                        Regn = Format(bew(dofy, hi) * 1.25, "0") & "," & Format(bew(dofy, hi) * 0.625, "0") & ",9999,99999,"
+                        cloudCover = Format(bew(dofy, hi) * 1.25, "0") & "," & Format(bew(dofy, hi) * 0.625, "0") & ",9999,99999,"
                         ' The precipitation class (none, under 0.27, under 0.76, above) goes into
                         ' a different digit of the code depending on whether the dew point is
                         ' above 0.
                         If tatp(dofy, hi) > 0 Then
-                            If ppt(dofy, hi) = 0 Then Druck1 = "9,999999999," Else If ppt(dofy, hi) < 0.27 Then Druck1 = "9,909999999," Else If ppt(dofy, hi) < 0.76 Then Druck1 = "9,919999999," Else Druck1 = "9,929999999,"
+                            If ppt(dofy, hi) = 0 Then weatherFields = "9,999999999," Else If ppt(dofy, hi) < 0.27 Then weatherFields = "9,909999999," Else If ppt(dofy, hi) < 0.76 Then weatherFields = "9,919999999," Else weatherFields = "9,929999999,"
                         Else
-                            If ppt(dofy, hi) = 0 Then Druck1 = "9,999999999," Else If ppt(dofy, hi) < 0.27 Then Druck1 = "9,999099999," Else If ppt(dofy, hi) < 0.76 Then Druck1 = "9,999199999," Else Druck1 = "9,999299999,"
+                            If ppt(dofy, hi) = 0 Then weatherFields = "9,999999999," Else If ppt(dofy, hi) < 0.27 Then weatherFields = "9,999099999," Else If ppt(dofy, hi) < 0.76 Then weatherFields = "9,999199999," Else weatherFields = "9,999299999,"
                         End If
                         ' For example, a dew point of 10 gives 10·exp(0.625) ≈ 19.
-                        Druck1 &= Format(10 * (Math.Exp(-0.075 + 0.07 * tatp(dofy, hi))), "0") & ","
+                        weatherFields &= Format(10 * (Math.Exp(-0.075 + 0.07 * tatp(dofy, hi))), "0") & ","
                         ' Cirle is reused for the fixed tail. Its station value was already
                         ' written to the LOCATION line.
                         Cirle = "999,999,99"
-                        Summe = SummeEnde & UTEEF & TAkt & Druck & Qdiff & QLLV & Wind & Regn & Druck1 & Cirle
+                        Summe = SummeEnde & sourceFlags & TAkt & Druck & globalHoriz & QLLV & Wind & cloudCover & weatherFields & Cirle
                         sw.WriteLine(Summe)
                     Next
                 Next

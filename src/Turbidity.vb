@@ -6,10 +6,10 @@ Module Turbidity
     ''' because the grid is scaled from cell height to site height.
     ''' </summary>
     Function TLxx(ByVal month, ByVal Lat, ByVal Lon) As Single
-        Dim z, z0, zi, tl_file, i, j, k, TL_data(), tldata9() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, j, k, terrainRow(), tldata9() As Short, ERRMSG As String, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
-        ReDim TL_data(4319) 'the number of points, from -90 to 90 with 1/12 degrees = 2160, from -180 to 180 with 1/12 degrees = 4320
+        ReDim terrainRow(4319) 'the number of points, from -90 to 90 with 1/12 degrees = 2160, from -180 to 180 with 1/12 degrees = 4320
         ReDim tldata9(4319)
 
         'reads height from the terrain datafile
@@ -36,7 +36,7 @@ Module Turbidity
 
             ' A record is 8640 bytes, which is 4320 Shorts: one latitude row with one height per
             ' 1/12 degree of longitude.
-            FileGet(tl_file, TL_data, zi)
+            FileGet(tl_file, terrainRow, zi)
             'FileGet gets the specificed record from the random access file and reads is into a specified 
             'variable. Here it reads zi into terr_zone and converts it to the variables type.
 
@@ -52,7 +52,7 @@ Module Turbidity
 
         End Try
 
-        z = TL_data(z0 - 1)
+        z = terrainRow(z0 - 1)
         If z < 0 Then z = 0
         zi = CShort(System.Math.Round(altitude))
         ' Scale-height correction from the cell height to the site height. For a cell at 500 and a
@@ -321,10 +321,10 @@ Module Turbidity
 
     Function TLxx_mr(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, j, k, TL_data() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, j, k, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
-        ReDim TL_data(719)
+        ReDim terrainRow(719)
 
         'reads height from the terrain datafile
         tl_file = FreeFile()
@@ -346,7 +346,7 @@ Module Turbidity
             If z0 > 720 Then z0 = z0 - 720
             If zi > 360 Then zi = 360
 
-            FileGet(tl_file, TL_data, zi)
+            FileGet(tl_file, terrainRow, zi)
             'FileGet gets the specificed record from the random access file and reads is into a specified 
             'variable. Here it reads zi into terr_zone and converts it to the variables type.
 
@@ -361,7 +361,7 @@ Module Turbidity
 
         End Try
 
-        z = TL_data(z0 - 1)
+        z = terrainRow(z0 - 1)
         If z < 0 Then z = 0
         zi = CShort(System.Math.Round(altitude))
         TLa = System.Math.Exp(CShort(z - zi) / 8435.2)
@@ -427,10 +427,10 @@ Module Turbidity
 
     Function TLxx_lr(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, j, k, TL_data() As Short, ERRMSG As String, TL As Single, TLa As Single, TLm As Single
+        Dim z, z0, zi, tl_file, i, j, k, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single, TLm As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
-        ReDim TL_data(360 - 1)
+        ReDim terrainRow(360 - 1)
 
         'reads height from the terrain datafile
         tl_file = FreeFile()
@@ -447,7 +447,7 @@ Module Turbidity
             If z0 > 360 Then z0 = z0 - 360
             If zi > 180 Then zi = 180
 
-            FileGet(tl_file, TL_data, zi)
+            FileGet(tl_file, terrainRow, zi)
             FileClose(tl_file)
 
         Catch ex As Exception
@@ -458,7 +458,7 @@ Module Turbidity
 
         End Try
 
-        z = TL_data(z0 - 1)
+        z = terrainRow(z0 - 1)
         If z < 0 Then z = 0
         zi = CShort(System.Math.Round(altitude))
         ' This version uses a 6000 scale height, unlike the 8435.2 used by the other turbidity
@@ -604,10 +604,10 @@ Module Turbidity
 
     Function aotxx(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, j, k, TL_data() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, j, k, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
-        ReDim TL_data(360 - 1)
+        ReDim terrainRow(360 - 1)
 
         'reads height from the terrain datafile
         tl_file = FreeFile()
@@ -622,7 +622,7 @@ Module Turbidity
             If z0 > 360 Then z0 = z0 - 360
             If zi > 180 Then zi = 180
 
-            FileGet(tl_file, TL_data, zi)
+            FileGet(tl_file, terrainRow, zi)
             FileClose(tl_file)
 
         Catch ex As Exception
@@ -633,7 +633,7 @@ Module Turbidity
 
         End Try
 
-        z = TL_data(z0 - 1)
+        z = terrainRow(z0 - 1)
         If z < 0 Then z = 0
         zi = CShort(System.Math.Round(altitude))
         TLa = System.Math.Exp(CShort(z - zi) / 8435.2)
