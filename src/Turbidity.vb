@@ -6,7 +6,7 @@ Module Turbidity
     ''' because the grid is scaled from cell height to site height.
     ''' </summary>
     Function TLxx(ByVal month, ByVal Lat, ByVal Lon) As Single
-        Dim z, z0, zi, tl_file, i, j, k, terrainRow(), tldata9() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, terrainRow(), tldata9() As Short, ERRMSG As String, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(4319) 'the number of points, from -90 to 90 with 1/12 degrees = 2160, from -180 to 180 with 1/12 degrees = 4320
@@ -122,7 +122,7 @@ Module Turbidity
 
     Function O3X(ByVal month, ByVal Lat, ByVal Lon) As Integer
 
-        Dim z, z0, i, o3data_file As Short, ERRMSG As String, o3data(359) As Short, O3 As Integer, zi As Short
+        Dim z0, i, o3data_file As Short, ERRMSG As String, o3data(359) As Short, O3 As Integer, zi As Short
         o3data_file = FreeFile()
         Try
             FileOpen(o3data_file, datadir & "o3data.rdm", OpenMode.Random, OpenAccess.Read, , 720)
@@ -172,8 +172,8 @@ Module Turbidity
 
     Function WvX(ByVal month, ByVal Lat, ByVal Lon) As Integer
 
-        Dim Wv As Integer, Wv1, z, z0, zi, Wv_file, i, h As Short, ERRMSG As String
-        Dim Wvdata(359) As Short, wvslope As Single, wvfac As Single, wvav As Single, wvc As Object
+        Dim Wv As Integer, z, z0, zi, i, h As Short, ERRMSG As String
+        Dim Wvdata(359) As Short, wvc As Object
         'Adjust altitude map if you want to use WV turbidity model
 
         Dim topo_100_file As Int16
@@ -321,7 +321,7 @@ Module Turbidity
 
     Function TLxx_mr(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, j, k, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(719)
@@ -427,7 +427,7 @@ Module Turbidity
 
     Function TLxx_lr(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, j, k, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single, TLm As Single
+        Dim z, z0, zi, tl_file, i, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single, TLm As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(360 - 1)
@@ -533,7 +533,7 @@ Module Turbidity
 
     Function Get_Altitude(ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, Terrain_file, i, terr_zone() As Short, ERRMSG As String, Altitude As Single
+        Dim z, z0, zi, Terrain_file, terr_zone() As Short, ERRMSG As String, Altitude As Single
 
         'reads the terrain data from a random access file and selects the corresponding
         'zone buffer for the longitude-latitude pair
@@ -604,7 +604,7 @@ Module Turbidity
 
     Function aotxx(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, j, k, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(360 - 1)
