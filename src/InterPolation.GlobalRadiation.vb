@@ -24,9 +24,9 @@ Partial Module InterPolation
         Dim sinlatk, coslatk, sinlonk, coslonk As Single
         Dim dista As Single
         Dim nstat As Short
-        Dim latwidth As Single
+        Dim lonHalfWidth As Single
         Dim dist_limit As Single
-        Dim filein As Short
+        Dim stationIndex As Short
         Dim count As Short, ghexit As Short
         Dim jstat As Short, nsum As Short
         Dim strIDX() As DataRow
@@ -56,7 +56,7 @@ Partial Module InterPolation
         Dim ghinGHz As Single
         Dim ghinGHzlow, ghinGHzup, ghinGHzlon As Single
         Dim ghinGHzint, ghinGHzmix As Single
-        Dim ghsathr As Single
+        Dim weightSum As Single
         Dim ghinGHface As Single
         Dim wmofile As Double
         Dim testnorth As Single
@@ -103,13 +103,13 @@ Partial Module InterPolation
                 ' The longitude half-width is scaled by 1/cos(lat) so the box spans a similar
                 ' east-west ground distance. At 60 degrees, 2/0.5 gives 4 degrees. Near the poles,
                 ' where cos <= 0.01, it is capped at 179.
-                latwidth = System.Math.Round(2.0 / System.Math.Cos(latrad), 0)
-                If latwidth > 179 Then latwidth = 179
+                lonHalfWidth = System.Math.Round(2.0 / System.Math.Cos(latrad), 0)
+                If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
-                latwidth = 179
+                lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - latwidth, 0))
-            rown = Fix(System.Math.Round(longitude + latwidth, 0))
+            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
+            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -142,13 +142,13 @@ Partial Module InterPolation
             irow = Fix(System.Math.Round(latitude - 3, 0))
             colk = Fix(System.Math.Round(latitude + 3, 0))
             If System.Math.Cos(latrad) > 0.01 Then
-                latwidth = System.Math.Round(3.0 / System.Math.Cos(latrad), 0)
-                If latwidth > 179 Then latwidth = 179
+                lonHalfWidth = System.Math.Round(3.0 / System.Math.Cos(latrad), 0)
+                If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
-                latwidth = 179
+                lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - latwidth, 0))
-            rown = Fix(System.Math.Round(longitude + latwidth, 0))
+            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
+            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -172,13 +172,13 @@ Partial Module InterPolation
             irow = Fix(System.Math.Round(latitude - 5, 0))
             colk = Fix(System.Math.Round(latitude + 5, 0))
             If System.Math.Cos(latrad) > 0.01 Then
-                latwidth = System.Math.Round(5.0 / System.Math.Cos(latrad), 0)
-                If latwidth > 179 Then latwidth = 179
+                lonHalfWidth = System.Math.Round(5.0 / System.Math.Cos(latrad), 0)
+                If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
-                latwidth = 179
+                lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - latwidth, 0))
-            rown = Fix(System.Math.Round(longitude + latwidth, 0))
+            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
+            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -201,13 +201,13 @@ Partial Module InterPolation
             irow = Fix(System.Math.Round(latitude - 10, 0))
             colk = Fix(System.Math.Round(latitude + 10, 0))
             If System.Math.Cos(latrad) > 0.01 Then
-                latwidth = System.Math.Round(10.0 / System.Math.Cos(latrad), 0)
-                If latwidth > 179 Then latwidth = 179
+                lonHalfWidth = System.Math.Round(10.0 / System.Math.Cos(latrad), 0)
+                If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
-                latwidth = 179
+                lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - latwidth, 0))
-            rown = Fix(System.Math.Round(longitude + latwidth, 0))
+            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
+            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -230,13 +230,13 @@ Partial Module InterPolation
             irow = Fix(System.Math.Round(latitude - 20, 0))
             colk = Fix(System.Math.Round(latitude + 20, 0))
             If System.Math.Cos(latrad) > 0.01 Then
-                latwidth = System.Math.Round(20.0 / System.Math.Cos(latrad), 0)
-                If latwidth > 179 Then latwidth = 179
+                lonHalfWidth = System.Math.Round(20.0 / System.Math.Cos(latrad), 0)
+                If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
-                latwidth = 179
+                lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - latwidth, 0))
-            rown = Fix(System.Math.Round(longitude + latwidth, 0))
+            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
+            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -371,11 +371,11 @@ Partial Module InterPolation
                 Array.Sort(Sortdist, Sortnam)
 
                 For j = 0 To nstat - 1
-                    filein = Array.IndexOf(wmonrgh, Sortnam(j))
-                    altsort0(j) = altgh(filein)
-                    flaggh0(j) = flaggh(filein)
-                    latsort0(j) = latgh(filein)
-                    lonsort0(j) = longh(filein)
+                    stationIndex = Array.IndexOf(wmonrgh, Sortnam(j))
+                    altsort0(j) = altgh(stationIndex)
+                    flaggh0(j) = flaggh(stationIndex)
+                    latsort0(j) = latgh(stationIndex)
+                    lonsort0(j) = longh(stationIndex)
 
                 Next
                 ' Six is the capacity of flinGHz0 and ghinGHz0.
@@ -434,7 +434,7 @@ Partial Module InterPolation
 
             For imon = 0 To 11
                 jstat = 0
-                ghsathr = 0
+                weightSum = 0
                 For k = 0 To nstat - 1
                     flinGHz0(k) = -999.0
 
@@ -474,7 +474,7 @@ Partial Module InterPolation
                     ' distance of zero is excluded, because its weight would be infinite.
                     intpolfact = sort_dist0(k) / dist_limit
                     If flinGHz0(k) > -100 And intpolfact > 0 Then
-                        ghsathr = ghsathr + (1 - intpolfact) ^ 2 / intpolfact ^ 2
+                        weightSum = weightSum + (1 - intpolfact) ^ 2 / intpolfact ^ 2
                     End If
                 Next k
 
@@ -517,8 +517,8 @@ Partial Module InterPolation
                     ' A station closer than 1 km is taken directly, without weighting.
                     If sort_dist0(0) < 1 And flinGHz0(0) > -100 Then
                         ghinGHz = flinGHz0(0) * ghinGHz0(0)
-                    ElseIf ghsathr > 0 Then
-                        ghinGHz = (ghinGHface / ghsathr) * Sonne.GetGhex(imon, latitude, longitude)
+                    ElseIf weightSum > 0 Then
+                        ghinGHz = (ghinGHface / weightSum) * Sonne.GetGhex(imon, latitude, longitude)
                     Else
                         ghinGHz = -999.0
                     End If

@@ -16,7 +16,7 @@ Partial Module InterPolation
     Dim alt(120) As Short
     Dim dist(120), lonr(120) As Single
     Dim stn_ghi(120) As String
-    Dim az(120), Dialat(120) As Single
+    Dim dist_stn(120), Dialat(120) As Single
     Dim alt_stn(120) As Short
     Dim lam(6), GHi_sat(6), gewicht(120), lon(120) As Single
     Dim dist_sphere As Single
@@ -29,7 +29,7 @@ Partial Module InterPolation
     Dim lat_stw, lon_stw As Single
     Dim alt_diff As Single
     Dim INEW, Bla, Bla4, intdiass, in_inter, imon, gsum As Short
-    Dim faktor_lon, hor_fac_sat As Single
+    Dim faktor_lon, chord As Single
     Dim dist_faktor As Object
     Dim DBstas_n As Short
     Dim latmin, latmax, lonmin, lonmax As Short
@@ -39,8 +39,8 @@ Partial Module InterPolation
     Dim dumd As Double
     Dim Fila2, Filb As Short
     Dim Dateidesc_2, dumstr_2 As String
-    Dim term1, term2, term3, AR, AR2, RI_DI, SWV4_de, SWV4_at_ist As Single
-    Dim Meanvalue, interpw, summeee, gesamt, gewicht_point, disti, GHi_sat_2, GHi_me, GHi_mix As Single
+    Dim coslon_stw, sinlon_stw, sinlon_site, coslon_site, sinlat_stw, coslat_stw, sinlat_site, coslat_site As Single
+    Dim usableFlag, interpw, summeee, gesamt, gewicht_point, disti, GHi_sat_2, GHi_me, GHi_mix As Single
 
     Dim DB As OleDbConnection
     Dim AdAdapter2 As OleDbDataAdapter
@@ -222,37 +222,37 @@ dist50:
       If ADResult.Length > 0 Then
         Dim dist3 As Integer
         For dist3 = 0 To ADResult.Length - 1
-          ' A row with a null in column 4 keeps Meanvalue at -999, so neither test below takes it.
-          Meanvalue = -999
+          ' A row with a null in column 4 keeps usableFlag at -999, so neither test below takes it.
+          usableFlag = -999
           If (IsDBNull(ADResult(dist3).Item(4))) Then GoTo adr_out
 
           lat_stw = CSng(ADResult(dist3).Item("lat")) * DGTORD
           lon_stw = CSng(ADResult(dist3).Item("lon")) * DGTORD
 
-          term2 = Sin(lon_stw)
-          term1 = Cos(lon_stw)
-          term3 = Sin(lonrad)
-          AR = Cos(lonrad)
+          sinlon_stw = Sin(lon_stw)
+          coslon_stw = Cos(lon_stw)
+          sinlon_site = Sin(lonrad)
+          coslon_site = Cos(lonrad)
 
-          AR2 = Sin(lat_stw)
-          RI_DI = Cos(lat_stw)
+          sinlat_stw = Sin(lat_stw)
+          coslat_stw = Cos(lat_stw)
 
-          SWV4_de = Sin(latrad)
-          SWV4_at_ist = Cos(latrad)
+          sinlat_site = Sin(latrad)
+          coslat_site = Cos(latrad)
 
           ' Chord length between the unit vectors of site and station. 2 * Asin(chord / 2) turns
           ' it into the central angle in radians.
-          hor_fac_sat = Sqrt((RI_DI * term2 - SWV4_at_ist * term3) ^ 2 +
-                                      (RI_DI * term1 - SWV4_at_ist * AR) ^ 2 +
-                                      (AR2 - SWV4_de) ^ 2)
+          chord = Sqrt((coslat_stw * sinlon_stw - coslat_site * sinlon_site) ^ 2 +
+                                      (coslat_stw * coslon_stw - coslat_site * coslon_site) ^ 2 +
+                                      (sinlat_stw - sinlat_site) ^ 2)
 
-          dist_sphere = 2 * Asin(hor_fac_sat / 2)
+          dist_sphere = 2 * Asin(chord / 2)
           If dist_sphere < 0 Then dist_sphere = -dist_sphere
           If dist_sphere > PI / 2 Then dist_sphere = dist_sphere - PI / 2
 
           ' Penalises latitude offset: 1 + 0.3 per degree of latitude difference times (1 + mean
           ' sine of both latitudes). At the equator a 1 degree offset gives 1.3.
-          dist_faktor = 1 + 0.3 * (Abs(latrad - lat_stw)) * RDTODG * (1 + (AR2 + SWV4_de) / 2)
+          dist_faktor = 1 + 0.3 * (Abs(latrad - lat_stw)) * RDTODG * (1 + (sinlat_stw + sinlat_site) / 2)
 
           ' Effective distance in km: the horizontal distance combined with 0.15 times the
           ' height difference, then scaled by dist_faktor. For example, 100 km and a height
@@ -261,28 +261,28 @@ dist50:
 
           If dist_alt_2 < dist_alt Then
             readsta_gh(1, ADResult(dist3).Item("wmonr"), "", "", "", "", "")
-            ' Only months 0 to 5 of this station are checked, and Meanvalue becomes -999 if any
+            ' Only months 0 to 5 of this station are checked, and usableFlag becomes -999 if any
             ' of them is negative.
             If GHi2(0, 0) >= 0 And GHi2(1, 0) >= 0 And GHi2(2, 0) >= 0 And GHi2(3, 0) >= 0 And
             GHi2(4, 0) >= 0 And GHi2(5, 0) >= 0 Then
-              Meanvalue = 1
+              usableFlag = 1
             Else
-              Meanvalue = -999
+              usableFlag = -999
             End If
           End If
 
 adr_out:
           ' An effective distance of at most 1 km makes this station stand for the site, and its
           ' data are used without interpolation.
-          If (dist_alt_2 <= 1 And Meanvalue > -990) Then
+          If (dist_alt_2 <= 1 And usableFlag > -990) Then
             stn_ghi(0) = ADResult(dist3).Item("wmonr")
-            az(0) = dist_alt_2
+            dist_stn(0) = dist_alt_2
             Dialat(0) = ADResult(dist3).Item("lat")
             alt_stn(0) = ADResult(dist3).Item("alt")
             lam(0) = ADResult(dist3).Item("lon")
             DBstas_n = 1
             GoTo dist50_2
-          ElseIf (dist_alt_2 < dist_alt And Meanvalue > -990 And DBstas_n < 121) Then
+          ElseIf (dist_alt_2 < dist_alt And usableFlag > -990 And DBstas_n < 121) Then
             DBstas_n = DBstas_n + 1
             stn(DBstas_n - 1) = ADResult(dist3).Item("wmonr")
             dist(DBstas_n - 1) = dist_alt_2
@@ -308,24 +308,24 @@ adr_out:
       End If
 
       If DBstas_n > 5 Then
-        Dim az_sele(), diststa_sele(), lonsta_sele() As Single
-        Dim latsta_sele() As String
-        ReDim az_sele(DBstas_n - 1), diststa_sele(DBstas_n - 1), lonsta_sele(DBstas_n - 1)
-        ReDim latsta_sele(DBstas_n - 1)
-        Array.Copy(dist, az_sele, DBstas_n)
-        Array.Copy(stn, latsta_sele, DBstas_n)
-        Array.Copy(latr, diststa_sele, DBstas_n)
+        Dim dist_sele(), lat_sele(), lonsta_sele() As Single
+        Dim stn_sele() As String
+        ReDim dist_sele(DBstas_n - 1), lat_sele(DBstas_n - 1), lonsta_sele(DBstas_n - 1)
+        ReDim stn_sele(DBstas_n - 1)
+        Array.Copy(dist, dist_sele, DBstas_n)
+        Array.Copy(stn, stn_sele, DBstas_n)
+        Array.Copy(latr, lat_sele, DBstas_n)
         Array.Copy(lonr, lonsta_sele, DBstas_n)
         ' Sorting the distances carries the station numbers along, so the nearest stations come
         ' first.
-        Array.Sort(az_sele, latsta_sele)
+        Array.Sort(dist_sele, stn_sele)
 
         For Bla = 0 To DBstas_n - 1
           ' The other attributes are looked up again by station number, and with a repeated
           ' number the first match wins.
-          INEW = Array.IndexOf(stn, latsta_sele(Bla))
+          INEW = Array.IndexOf(stn, stn_sele(Bla))
           alt_stn(Bla) = alt(INEW)
-          diststa_sele(Bla) = latr(INEW)
+          lat_sele(Bla) = latr(INEW)
           lonsta_sele(Bla) = lonr(INEW)
         Next
 
@@ -335,13 +335,13 @@ adr_out:
           DBstas_n = 6
         End If
 
-        Array.Copy(az_sele, az, DBstas_n)
-        Array.Copy(latsta_sele, stn_ghi, DBstas_n)
-        Array.Copy(diststa_sele, Dialat, DBstas_n)
+        Array.Copy(dist_sele, dist_stn, DBstas_n)
+        Array.Copy(stn_sele, stn_ghi, DBstas_n)
+        Array.Copy(lat_sele, Dialat, DBstas_n)
         Array.Copy(lonsta_sele, lam, DBstas_n)
 
       ElseIf (DBstas_n > 0) Then
-        Array.Copy(dist, az, DBstas_n)
+        Array.Copy(dist, dist_stn, DBstas_n)
         Array.Copy(stn, stn_ghi, DBstas_n)
         Array.Copy(alt, alt_stn, DBstas_n)
         Array.Copy(latr, Dialat, DBstas_n)
@@ -404,7 +404,7 @@ adr_out:
           ' Weight is ((1 - p) / p)^2 with p = distance / cutoff, so p = 0.25 gives 9, p = 0.5
           ' gives 1 and p = 0.9 about 0.012. p = 0 is skipped to avoid dividing by zero, and
           ' -999 station values are dropped by the > -100 test.
-          gewicht_point = az(in_inter) / dist_alt
+          gewicht_point = dist_stn(in_inter) / dist_alt
           If (GHi_stn(in_inter) > -100 And gewicht_point > 0) Then summeee = summeee + (1 - gewicht_point) ^ 2 / gewicht_point ^ 2
 
         Next
@@ -414,7 +414,7 @@ adr_out:
         disti = 10000
 
         For intdiass = 0 To DBstas_n - 1
-          If (az(intdiass) > 0 And az(intdiass) < disti) Then disti = az(intdiass)
+          If (dist_stn(intdiass) > 0 And dist_stn(intdiass) < disti) Then disti = dist_stn(intdiass)
           'Finding of the nearest station
         Next
 
@@ -428,12 +428,12 @@ adr_out:
           INEW = 0
 
           For in_inter = 0 To DBstas_n - 1
-            gewicht_point = az(in_inter) / dist_alt
+            gewicht_point = dist_stn(in_inter) / dist_alt
             If (GHi_stn(in_inter) > -100 And gewicht_point > 0) Then gesamt = gesamt + GHi_stn(in_inter) * ((1 - gewicht_point) ^ 2 / gewicht_point ^ 2)
           Next
 
           'estimation interpolated ghi value
-          If (az(0) < 1 And GHi_stn(0) > -80) Then
+          If (dist_stn(0) < 1 And GHi_stn(0) > -80) Then
             interpw = GHi_stn(0)
           ElseIf (summeee > 0) Then
             interpw = (gesamt / summeee) * GetGhex(imon, latitude, longitude)
