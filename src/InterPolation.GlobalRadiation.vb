@@ -426,7 +426,6 @@ Partial Module InterPolation
 
 
             Catch ex As Exception
-                Dim sError As String = ex.Message
                 FileClose(ghexit)
                 ' Rethrown to the outer handler, which sets every ghi to -999.
                 Throw New Exception(ex.Message)
@@ -684,7 +683,6 @@ Partial Module InterPolation
 
 
             Catch ex As Exception
-                Dim sError As String = ex.Message
                 FileClose(ghexit)
                 Throw New Exception(ex.Message)
             End Try
@@ -721,13 +719,12 @@ Partial Module InterPolation
             NStatGhFlag = 99
 
         Catch ex As Exception
-            Dim sError As String = ex.Message
             For imon = 0 To 12
                 ghi(imon) = -999.0
             Next imon
 
             NStatGhFlag = 0
-            Throw New Exception(sError)
+            Throw New Exception(ex.Message)
         End Try
 
         ' A failed annual value of -999, or a raised NotPossFlag, replaces the result with the

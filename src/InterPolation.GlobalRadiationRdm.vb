@@ -33,12 +33,11 @@ Partial Module InterPolation
     Dim dist_faktor As Object
     Dim DBstas_n As Short
     Dim latmin, latmax, lonmin, lonmax As Short
-    Dim DB_sta, sqldummy, tmp1, tmp2, tmp4 As String
+    Dim DB_sta, sqldummy, tmp1, tmp2 As String
     Dim dist_alt, dist_alt_2 As Single
     Dim Dat_Bed As Boolean
     Dim dumd As Double
     Dim Fila2, Filb As Short
-    Dim Dateidesc_2, dumstr_2 As String
     Dim coslon_stw, sinlon_stw, sinlon_site, coslon_site, sinlat_stw, coslat_stw, sinlat_site, coslat_site As Single
     Dim usableFlag, interpw, summeee, gesamt, gewicht_point, disti, GHi_sat_2, GHi_me, GHi_mix As Single
 
@@ -372,7 +371,6 @@ adr_out:
         FileClose(Fila2)
       Catch ex As Exception
         'Zugriff nicht moeglich
-        Dateidesc_2 = ex.Message
         FileClose(Fila2) 'schliesse Datei falls noch geoeffnet
         Throw New Exception(ex.Message)
       End Try
@@ -541,7 +539,6 @@ dist50_2:
         Loop
         FileClose(Filb)
       Catch ex As Exception
-        dumstr_2 = ex.Message
         FileClose(Filb)
         Throw New Exception(ex.Message)
       End Try
@@ -562,11 +559,10 @@ dist50_2:
       If ghi(12) > -999 Then ghi(12) = ghi(12) / 12
 
     Catch ex As Exception
-      tmp4 = ex.Message
       For imon = 0 To 12
         ghi(12) = -999
       Next imon
-      Throw New Exception(tmp4)
+      Throw New Exception(ex.Message)
     End Try
 
     ' NotPossFlag is -1 when no station was found, which counts as True here.

@@ -129,10 +129,9 @@ Partial Module InterPolation
         Catch ex As Exception
             ' The file is closed first, and the caller receives a new exception carrying only the
             ' message.
-            Dim errormessage As String = ex.Message
             FileClose(Dt)
             pint = -999
-            Throw New Exception(errormessage)
+            Throw New Exception(ex.Message)
         End Try
         Return pint
     End Function
