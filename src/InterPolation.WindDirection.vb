@@ -28,14 +28,14 @@ Partial Module InterPolation
         Dim vrad As Single
         Dim sdf1, cdf1, pldr, pltr As Single
         Dim sjf, cjf, sjf1, cjf1 As Single
-        Dim sdf, cdf, xd, hd, dhrm, qto, qo As Single
+        Dim sdf, cdf, chord, centralAngle, latFactor, stationDistance, qo As Single
         Dim ft(5) As Single
         Dim i0, wmos, pls, dda, ddc As Single
         Dim l, km, k, j, m, d As Short
-        Dim dvyc2, dvxc2, dvxc0, dvxc1 As Short
+        Dim latSouth, latNorth, dvxc0, dvxc1 As Short
         Dim nk As Integer
         Dim npa As Short
-        Dim cnt_alt As Object
+        Dim stationTable As Object
         Dim con_string As String
         Dim conna0 As System.Data.OleDb.OleDbConnection
         Dim qr2005dd As System.Data.OleDb.OleDbDataAdapter
@@ -45,10 +45,10 @@ Partial Module InterPolation
         Dim sortcolr2005dd As String
         Dim selectr2005dd() As DataRow
 
-        Dim dbDating As String
+        Dim dbPath As String
 
-        dbDating = DataDir & "dat2005pwv.mdb"
-        con_string = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & dbDating & ";Jet OLEDB:Database Password=<database-password>;"
+        dbPath = DataDir & "dat2005pwv.mdb"
+        con_string = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & dbPath & ";Jet OLEDB:Database Password=<database-password>;"
 
         Try
 
@@ -64,8 +64,8 @@ Partial Module InterPolation
             'Station data from mn60_stations
             selstringr2005dd = "SELECT * FROM mn60_stations"
             qr2005dd = New System.Data.OleDb.OleDbDataAdapter(selstringr2005dd, conna0)
-            cnt_alt = New DataTable("stations")
-            qr2005dd.Fill(cnt_alt)
+            stationTable = New DataTable("stations")
+            qr2005dd.Fill(stationTable)
 
             conna0.Close()
 
@@ -75,8 +75,8 @@ Partial Module InterPolation
             ' ±4° of longitude.
             ddi(12) = 0
             vrad = 200
-            dvyc2 = Fix(Round(latitude - 2, 0))
-            dvxc2 = Fix(Round(latitude + 2, 0))
+            latSouth = Fix(Round(latitude - 2, 0))
+            latNorth = Fix(Round(latitude + 2, 0))
             ' Near the poles cos(latitude) tends to zero; the 179 cap keeps the longitude span
             ' within one turn.
             If Cos(latrad) > 0.01 Then
@@ -102,10 +102,10 @@ Partial Module InterPolation
             End If
 
             If dvxc0 > dvxc1 Then
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
             Else
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and lon > " & CStr(dvxc0) & " and lon < " & CStr(dvxc1)
             End If
             sqlstring = CStr(filterr2005dd)
@@ -122,8 +122,8 @@ Partial Module InterPolation
                 '   of stations
 1:
                 vrad = 300
-                dvyc2 = Fix(Round(latitude - 3, 0))
-                dvxc2 = Fix(Round(latitude + 3, 0))
+                latSouth = Fix(Round(latitude - 3, 0))
+                latNorth = Fix(Round(latitude + 3, 0))
                 If Cos(latrad) > 0.01 Then
                     vinc = Round(3 / Cos(latrad), 0)
                     If vinc > 179 Then
@@ -141,10 +141,10 @@ Partial Module InterPolation
                     dvxc0 = dvxc0 + 360
                 End If
                 If dvxc0 > dvxc1 Then
-                    filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                    filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                         & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
                 Else
-                    filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                    filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                         & " and lon > " & CStr(dvxc0) & " and lon < " & CStr(dvxc1)
                 End If
                 sqlstring = CStr(filterr2005dd)
@@ -159,8 +159,8 @@ Partial Module InterPolation
             ' third trial, after second trial failed to find sufficient number
             '   of stations
             vrad = 500
-            dvyc2 = Fix(Round(latitude - 5, 0))
-            dvxc2 = Fix(Round(latitude + 5, 0))
+            latSouth = Fix(Round(latitude - 5, 0))
+            latNorth = Fix(Round(latitude + 5, 0))
             If Cos(latrad) > 0.01 Then
                 vinc = Round(5 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -178,10 +178,10 @@ Partial Module InterPolation
                 dvxc0 = dvxc0 + 360
             End If
             If dvxc0 > dvxc1 Then
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
             Else
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and lon > " & CStr(dvxc0) & " and lon < " & CStr(dvxc1)
             End If
             sqlstring = CStr(filterr2005dd)
@@ -194,8 +194,8 @@ Partial Module InterPolation
 3:
             'fourth trial, after third trial failed to find sufficient stations.
             vrad = 1000
-            dvyc2 = Fix(Round(latitude - 10, 0))
-            dvxc2 = Fix(Round(latitude + 10, 0))
+            latSouth = Fix(Round(latitude - 10, 0))
+            latNorth = Fix(Round(latitude + 10, 0))
             If Cos(latrad) > 0.01 Then
                 vinc = Round(10 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -213,10 +213,10 @@ Partial Module InterPolation
                 dvxc0 = dvxc0 + 360
             End If
             If dvxc0 > dvxc1 Then
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
             Else
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and lon > " & CStr(dvxc0) & " and lon < " & CStr(dvxc1)
             End If
             sqlstring = CStr(filterr2005dd)
@@ -229,8 +229,8 @@ Partial Module InterPolation
 4:
             ' Fifth trial, after fourth trial failed to find sufficient stations.
             vrad = 2000
-            dvyc2 = Fix(Round(latitude - 20, 0))
-            dvxc2 = Fix(Round(latitude + 20, 0))
+            latSouth = Fix(Round(latitude - 20, 0))
+            latNorth = Fix(Round(latitude + 20, 0))
             If Cos(latrad) > 0.01 Then
                 vinc = Round(20 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -248,10 +248,10 @@ Partial Module InterPolation
                 dvxc0 = dvxc0 + 360
             End If
             If dvxc0 > dvxc1 Then
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
             Else
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and lon > " & CStr(dvxc0) & " and lon < " & CStr(dvxc1)
             End If
             sqlstring = CStr(filterr2005dd)
@@ -261,8 +261,8 @@ Partial Module InterPolation
 
 klar1:      'Sixth trial, after fifth trial failed to find sufficient stations.
             vrad = 3000
-            dvyc2 = Fix(Round(latitude - 30, 0))
-            dvxc2 = Fix(Round(latitude + 30, 0))
+            latSouth = Fix(Round(latitude - 30, 0))
+            latNorth = Fix(Round(latitude + 30, 0))
             If Cos(latrad) > 0.01 Then
                 vinc = Round(30 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -280,10 +280,10 @@ klar1:      'Sixth trial, after fifth trial failed to find sufficient stations.
                 dvxc0 = dvxc0 + 360
             End If
             If dvxc0 > dvxc1 Then
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and (lon > " & CStr(dvxc0) & " or lon < " & CStr(dvxc1) & ")"
             Else
-                filterr2005dd = "lat > " & CStr(dvyc2) & " and lat < " & CStr(dvxc2) _
+                filterr2005dd = "lat > " & CStr(latSouth) & " and lat < " & CStr(latNorth) _
                     & " and lon > " & CStr(dvxc0) & " and lon < " & CStr(dvxc1)
             End If
             sqlstring = CStr(filterr2005dd)
@@ -317,30 +317,30 @@ klar:
                         ' Chord length between the two points on the unit sphere; 2·asin(chord/2)
                         ' turns it into the central angle in radians, which is scaled by 6378 km
                         ' below.
-                        xd = Sqrt((cdf1 * sdf - cjf1 * sjf) ^ 2 + (cdf1 * cdf - cjf1 * cjf) ^ 2 + (sdf1 - sjf1) ^ 2)
-                        hd = 2 * Asin(xd / 2)
-                        If hd < 0 Then hd = -hd
-                        If hd > (PI / 2) Then
-                            hd = hd - (PI / 2)
+                        chord = Sqrt((cdf1 * sdf - cjf1 * sjf) ^ 2 + (cdf1 * cdf - cjf1 * cjf) ^ 2 + (sdf1 - sjf1) ^ 2)
+                        centralAngle = 2 * Asin(chord / 2)
+                        If centralAngle < 0 Then centralAngle = -centralAngle
+                        If centralAngle > (PI / 2) Then
+                            centralAngle = centralAngle - (PI / 2)
                         End If
 
                         ' Each degree of latitude difference adds 0.3 to a distance factor, scaled
                         ' by 1 plus the mean sine of the two latitudes. Example: site and station
                         ' near 30° and 1° apart give about 1 + 0.3·1·1.5 = 1.45.
-                        dhrm = 1 + 0.3 * Abs((latrad - pltr)) * RDTODG * (1 + (sdf1 + sjf1) / 2)
+                        latFactor = 1 + 0.3 * Abs((latrad - pltr)) * RDTODG * (1 + (sdf1 + sjf1) / 2)
                         ' The altitude difference counts one tenth as a vertical leg beside the
                         ' surface distance, so a difference of 500 adds 50 under the root.
-                        qto = dhrm * Sqrt(((hd * 6378) ^ 2 + (0.1 * (selectr2005dd(nk)("alt") - altitude)) ^ 2))
-                        If (qto < vrad) Then ' this to select only stations within the limiting radius
+                        stationDistance = latFactor * Sqrt(((centralAngle * 6378) ^ 2 + (0.1 * (selectr2005dd(nk)("alt") - altitude)) ^ 2))
+                        If (stationDistance < vrad) Then ' this to select only stations within the limiting radius
                             i0 = selectr2005dd(nk)("dd3")
                         End If
                     End If
 
                     ' A station within 1 km with a usable direction stands in for the site: only
                     ' it is used, from label 680. Values at or below -990 mark missing data.
-                    If qto <= 1 And i0 > -990 Then
+                    If stationDistance <= 1 And i0 > -990 Then
                         pld(0) = selectr2005dd(nk)("wmonr")
-                        dfc(0) = qto
+                        dfc(0) = stationDistance
                         plt(0) = selectr2005dd(nk)("lat")
                         alt(0) = selectr2005dd(nk)("alt")
                         plo(0) = selectr2005dd(nk)("lon")
@@ -348,10 +348,10 @@ klar:
                         GoTo 680
                     End If
 
-                    If qto < vrad And i0 > -990 Then
+                    If stationDistance < vrad And i0 > -990 Then
                         km += 1
                         wmonr(km - 1) = selectr2005dd(nk)("wmonr")
-                        dfm(km - 1) = qto
+                        dfm(km - 1) = stationDistance
                         pla(km - 1) = selectr2005dd(nk)("lat")
                         alm(km - 1) = selectr2005dd(nk)("alt")
                         pln(km - 1) = selectr2005dd(nk)("lon")

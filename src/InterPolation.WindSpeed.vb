@@ -16,15 +16,15 @@ Partial Module InterPolation
         Dim sFFAMIS As Single
         Dim bFlagPeriodChanged As Boolean
         Dim sFFAMSW As Single
-        Dim Gradlimit As Single
+        Dim nearestDistance As Single
         Dim Abstand As Single
 
         Dim iLo1, iLo2, iLa1, iLa2 As Short
-        Dim cTemp As Object
+        Dim boxFilter As Object
         Dim Stationsanzahl, iEr, iIndex, iI As Short
-        Dim sTemp As Single
+        Dim searchRadius As Single
         Dim iFaktor As Short
-        Dim sqrt1 As Single
+        Dim chord As Single
         Dim sST(6), sLo(120), sLa(120), Distance(120) As Single
         Dim NUMM(120) As String
         Dim sAbstword(120) As String
@@ -35,7 +35,7 @@ Partial Module InterPolation
         Dim sLat(120), sLon(120), sLaV(6), sLoV(6) As Single
         Dim Faktor2 As Single
         ' Database path
-        Dim cDataBase, cConnection, cPath As String
+        Dim sqlQuery, cConnection, cPath As String
         Dim expression, sortOrder As String
 
         Dim adap, adap2 As OleDbDataAdapter
@@ -47,8 +47,8 @@ Partial Module InterPolation
         Dim iFF2(6) As Short
         Dim sFF7(5) As Single
         Dim sFaktor1 As Single
-        Dim sVAR As Single
-        Dim sPhi, sLimit2, sLo1, sLo2, sLo3, sLO4, sLa1, sLa2, sLa3, sLa4, sLa6, sLa7 As Single
+        Dim weightSum As Single
+        Dim sPhi, sLimit2, sLo1, sLo2, sLo3, sLO4, sLa1, cosSiteLon, sLa3, sLa4, sLa6, sLa7 As Single
         Dim iFormula, iFF, iMonat, i As Short
 
         cPath = datadir & "dat2005pwv.mdb"
@@ -72,18 +72,18 @@ CENTER:
             myConnection.Open()
 
             If Period_Adaption = 1 Then
-                cDataBase = "SELECT * FROM windspeed_9605"
+                sqlQuery = "SELECT * FROM windspeed_9605"
             Else
-                cDataBase = "SELECT * FROM windspeed_6190"
+                sqlQuery = "SELECT * FROM windspeed_6190"
             End If
 
-            adap = New OleDbDataAdapter(cDataBase, myConnection)
+            adap = New OleDbDataAdapter(sqlQuery, myConnection)
             data = New DataTable("data")
             adap.Fill(data)
 
-            cDataBase = "SELECT * FROM mn60_stations"
+            sqlQuery = "SELECT * FROM mn60_stations"
 
-            adap2 = New OleDbDataAdapter(cDataBase, myConnection)
+            adap2 = New OleDbDataAdapter(sqlQuery, myConnection)
             station = New DataTable("stations")
             adap2.Fill(station)
 
@@ -91,7 +91,7 @@ CENTER:
 
             ' ffi(12) accumulates the monthly values and is divided by 12 at the end.
             ffi(12) = 0
-            sTemp = 200
+            searchRadius = 200
             '------------------------------------------------------------------------------------------
             '                               Ausfiltern der gewünschten Stationen 
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 2, 0)))
@@ -116,11 +116,11 @@ CENTER:
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
             End If
-            expression = cTemp
+            expression = boxFilter
             sortOrder = "wmonr DESC"
             rows1 = data.Select(expression, sortOrder, _
                                    DataViewRowState.CurrentRows)
@@ -137,7 +137,7 @@ CENTER:
             '-------------------------------------------------------------------------------------------
             '---------------Wiederholung der Selektion bei größerem Stationsdreieck--------------------
 
-            sTemp = 300
+            searchRadius = 300
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 3, 0)))
             iLa2 = CShort(Fix(System.Math.Round(Latitude + 3, 0)))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
@@ -154,11 +154,11 @@ CENTER:
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
             End If
-            expression = cTemp
+            expression = boxFilter
             sortOrder = "wmonr DESC"
             rows1 = data.Select(expression, sortOrder, _
                                    DataViewRowState.CurrentRows)
@@ -169,7 +169,7 @@ CENTER:
             '------------------------Selektion bei 500 km Stationsdreieck-------------------------------
 
 weiterrechnen1:
-            sTemp = 500
+            searchRadius = 500
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 5, 0)))
             iLa2 = CShort(Fix(System.Math.Round(Latitude + 5, 0)))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
@@ -186,11 +186,11 @@ weiterrechnen1:
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
             End If
-            expression = cTemp
+            expression = boxFilter
             sortOrder = "wmonr DESC"
             rows1 = data.Select(expression, sortOrder, _
                                    DataViewRowState.CurrentRows)
@@ -202,7 +202,7 @@ jumpmehr1:
             '-------------------------------------------------------------------------------------------
             '--------------------------------1000 km -----------------------------------------------------
             '-------------------------------------------------------------------------------------------
-            sTemp = 1000
+            searchRadius = 1000
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 10, 0)))
             iLa2 = CShort(Fix(System.Math.Round(Latitude + 10, 0)))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
@@ -219,11 +219,11 @@ jumpmehr1:
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
             End If
-            expression = cTemp
+            expression = boxFilter
             sortOrder = "wmonr DESC"
             rows1 = data.Select(expression, sortOrder, _
                                    DataViewRowState.CurrentRows)
@@ -236,7 +236,7 @@ jumpmehr1:
             '------------------------Selektion bei 2000 km Stationsdreieck-------------------------------
             '----------------------------------------------------------------------------------------
 dritte:
-            sTemp = 2000
+            searchRadius = 2000
 
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 20, 0)))
             iLa2 = CShort(Fix(System.Math.Round(Latitude + 20, 0)))
@@ -254,11 +254,11 @@ dritte:
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
             End If
-            expression = cTemp
+            expression = boxFilter
             sortOrder = "wmonr DESC"
             rows1 = data.Select(expression, sortOrder, _
                                    DataViewRowState.CurrentRows)
@@ -272,7 +272,7 @@ dritte:
             '---- alle stationen werden automatisch genommen 
             '----------------------------------------------------------------------------------------
 vierte:
-            sTemp = 3000
+            searchRadius = 3000
             iLa1 = CShort(Fix(System.Math.Round(Latitude - 30, 0)))
             iLa2 = CShort(Fix(System.Math.Round(Latitude + 30, 0)))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
@@ -289,11 +289,11 @@ vierte:
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and (lon > " & iLo1 & " or lon < " & iLo2 & ")"
             Else
-                cTemp = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
+                boxFilter = "lat > " & iLa1 & " and lat < " & iLa2 & " and lon > " & iLo1 & " and lon < " & iLo2
             End If
-            expression = cTemp
+            expression = boxFilter
             sortOrder = "wmonr DESC"
             rows1 = data.Select(expression, sortOrder, _
                                    DataViewRowState.CurrentRows)
@@ -320,7 +320,7 @@ jumpfurt:
                         sLo2 = CSng(Cos(sLo1))
 
                         sLO4 = CSng(Sin(lonrad))
-                        sLa2 = CSng(Cos(lonrad))
+                        cosSiteLon = CSng(Cos(lonrad))
                         sLa3 = CSng(Sin(sLa1))
                         sLa4 = CSng(Cos(sLa1))
                         sLa6 = CSng(Sin(latrad))
@@ -330,10 +330,10 @@ jumpfurt:
                         ' lat·sin lon, cos lat·cos lon, sin lat). The central angle is then
                         ' 2·asin(chord/2). Example: two points 1 degree apart on the equator give
                         ' about 0.01745 rad, and 0.01745 × 6378 is about 111 km.
-                        sqrt1 = CSng(Sqrt((sLa4 * sLo3 - sLa7 * sLO4) ^ 2 + (sLa4 * sLo2 - sLa7 * sLa2) ^ 2 + (sLa3 - sLa6) ^ 2))
+                        chord = CSng(Sqrt((sLa4 * sLo3 - sLa7 * sLO4) ^ 2 + (sLa4 * sLo2 - sLa7 * cosSiteLon) ^ 2 + (sLa3 - sLa6) ^ 2))
 
                         ' distance in rad
-                        sPhi = CSng(2 * Asin((sqrt1 / 2)))
+                        sPhi = CSng(2 * Asin((chord / 2)))
                         If sPhi < 0 Then sPhi = -sPhi
                         If sPhi > 1.5707963267948966 Then sPhi = CSng(sPhi - 1.5707963267948966)
 
@@ -343,7 +343,7 @@ jumpfurt:
                         ' Abstand zwischen Station und Rasterpunkt in km
                         Abstand = CSng(Faktor2 * Sqrt((sPhi * 6378) ^ 2 + (0.3 * (rows1(g).Item("alt") - Altitude)) ^ 2))
 
-                        If Abstand < sTemp Then
+                        If Abstand < searchRadius Then
                             sFFAMIS = CSng(rows1(g).Item("ff3"))
                         End If
                     End If 'NOT DBNULL 
@@ -360,7 +360,7 @@ jumpfurt:
                         GoTo FF3
                     End If
 
-                    If Abstand < sTemp And sFFAMIS > -990 Then
+                    If Abstand < searchRadius And sFFAMIS > -990 Then
                         iEr = CShort(iEr + 1)
                         NUMM(iEr - 1) = CStr(rows1(g).Item("wmonr"))
                         Distance(iEr - 1) = Abstand
@@ -385,7 +385,7 @@ jumpfurt:
             '----------------------------------------------------------------------------
 
             If iEr < 3 Then
-                Select Case sTemp
+                Select Case searchRadius
                     Case 200 To 300
                         GoTo weiterrechnen1
                     Case 500
@@ -481,7 +481,7 @@ mittellabel:
             '------------------------------------------------------------------------------------
 
             iI = 0
-            sVAR = 0
+            weightSum = 0
             For iFF = 0 To iEr - 1
                 sFF7(iFF) = -999
                 iFF2(iFF) = GetLageF(sST(iFF), iStaVerw(iFF))
@@ -502,19 +502,19 @@ mittellabel:
                 ' Weight is ((R − d)/d)², with R the current search radius. Example: with R = 500,
                 ' d = 100 gives 16 and d = 250 gives 1. Stations with d = 0 or with a value of
                 ' −100 or below add no weight.
-                sFaktor1 = sAbst(iFF) / sTemp
+                sFaktor1 = sAbst(iFF) / searchRadius
                 If sFF7(iFF) > -100 And sFaktor1 > 0 Then
-                    sVAR = CSng(sVAR + (1 - sFaktor1) ^ 2 / sFaktor1 ^ 2)
+                    weightSum = CSng(weightSum + (1 - sFaktor1) ^ 2 / sFaktor1 ^ 2)
 
                 End If
             Next
 
 
             '------------------Ermitteln der kleinsten Streuung-----------------------------
-            Gradlimit = 10000
+            nearestDistance = 10000
             For i = 0 To iEr - 1
-                If sAbst(i) > 0 And sAbst(i) < Gradlimit Then
-                    Gradlimit = sAbst(i)
+                If sAbst(i) > 0 And sAbst(i) < nearestDistance Then
+                    nearestDistance = sAbst(i)
                 End If
             Next
 
@@ -524,7 +524,7 @@ mittellabel:
             sFFAMSW = 0
             iFaktor = 0
             For i = 0 To iEr - 1
-                sFaktor1 = sAbst(i) / sTemp
+                sFaktor1 = sAbst(i) / searchRadius
 
                 ' Each station value is first reduced by the offset for its own terrain class. The
                 ' site's class offset is added back below.
@@ -537,10 +537,10 @@ mittellabel:
             If sAbst(0) < 1 And sFF7(0) > -80 Then
                 ' wenn Sta auf Rasereckpunkt: Wert von Sta ist 800 hPa wert
                 sFFAMIS = sFF7(0) + cLoga(iFormula)
-            ElseIf sVAR > 0 Then
+            ElseIf weightSum > 0 Then
                 ' Weighted mean of the corrected station values. Example: weights 16 and 1 on
                 ' corrected values 5 and 3 give 83/17 ≈ 4.88, plus the site offset.
-                sFFAMIS = CSng(sFFAMSW / sVAR + cLoga(iFormula))
+                sFFAMIS = CSng(sFFAMSW / weightSum + cLoga(iFormula))
             Else
                 sFFAMIS = -999
             End If
