@@ -23,8 +23,6 @@ Partial Module InterPolation
         Dim Reader As OleDbDataReader
         Static p(12) As Single
         Dim SP As String
-        Dim temp As Single
-        Dim C As Single
         Dim X(12) As Single
         Dim Y(12) As Single
         Dim A(12) As Single

@@ -542,8 +542,6 @@ klar:
             End If
             If Array.IndexOf(ddi, -999S, 0, 12) >= 0 Or Array.IndexOf(ffi, -999.0F, 0, 12) >= 0 Then ddi(12) = -999
         Catch ex As Exception
-            Dim error_str As String
-            error_str = ex.Message
             ' Any failure while opening, filling or reading the tables leaves every hour and the
             ' overall direction at -999.
             l = 0

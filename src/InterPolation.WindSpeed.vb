@@ -42,7 +42,6 @@ Partial Module InterPolation
         Dim data, station As Object
         Dim rows1(), rows2() As DataRow
         Dim ex1 As Exception
-        Dim cEx1 As String
 
         Dim iFF2(6) As Short
         Dim sFF7(5) As Single
@@ -599,7 +598,6 @@ FF7:
 
             ' Any failure (opening the database, converting a null field, an out-of-range index)
             ' sets all 13 values to −999 and uses the zonal mean.
-            cEx1 = ex1.Message
             For iMonat = 0 To 12
                 ffi(iMonat) = -999
             Next
