@@ -46,7 +46,7 @@ Partial Module InterPolation
 		Dim dSip As Single
 		Dim Wstation As Single
 		Dim Wtot As Single
-		Dim taLDBComp As Single
+		Dim latFactor As Single
 		Dim resultrows() As DataRow
 		Dim queryrows() As DataRow
 		Dim elon As Short
@@ -60,7 +60,7 @@ Partial Module InterPolation
 		Dim sqlquerystring As String
 		Dim currentMonth As Short
 		Dim NStatDFlag As Short
-		Dim MaxTDiff As Single
+		Dim nearestDist As Single
 		Dim NCOUNT As Short
 		Dim WSUM As Single
 		Dim searchleveldist As Single
@@ -96,9 +96,9 @@ Partial Module InterPolation
 		Dim stationcommand As OleDb.OleDbDataAdapter
 		Dim dewpointdataset As Object
 		Dim stationdataset As Object
-		Dim jinc As Short
-		Dim indexarray() As Single
-		Dim strindexarray2() As String
+		Dim stationIndex As Short
+		Dim sortedDist() As Single
+		Dim sortedNames() As String
 		Dim errormessage As String
 
 		'----------------------------------------------------------------------------------------------
@@ -356,12 +356,12 @@ block_end:
 						If dGCPoint > System.Math.PI / 2 Then dGCPoint = dGCPoint - System.Math.PI / 2
 
 						'Berücksichtigung des Höhenunterschieds
-						taLDBComp = 1 + 0.3 * System.Math.Abs(latrad - LatRad2) * RDTODG * (1 + (slat2 + slatgc) / 2)
+						latFactor = 1 + 0.3 * System.Math.Abs(latrad - LatRad2) * RDTODG * (1 + (slat2 + slatgc) / 2)
 						' The altitude difference times 0.4 enters as a further distance component
 						' before the latitude factor is applied. For example, a station at 0 km
 						' ground distance but 500 higher counts as 200, and stations beyond the
 						' search radius are dropped.
-						k_RaobToKd = taLDBComp * System.Math.Sqrt(System.Math.Pow(dGCPoint * 6378, 2) + (0.4 * (queryrows(KCOUNT).Item("alt") - altitude)) ^ 2)
+						k_RaobToKd = latFactor * System.Math.Sqrt(System.Math.Pow(dGCPoint * 6378, 2) + (0.4 * (queryrows(KCOUNT).Item("alt") - altitude)) ^ 2)
 
 						If k_RaobToKd < searchleveldist Then
 							' td3 is used only to screen the station. A value of -990 or less
@@ -424,21 +424,21 @@ block_end:
 			If NStatDFlag > 5 Then
 				' Array.Sort carries only one companion array. The heights are therefore looked up
 				' again by station name after sorting. Only the nearest 6 are then kept.
-				ReDim indexarray(NStatDFlag - 1)
-				ReDim strindexarray2(NStatDFlag - 1)
-				Array.Copy(distarr, indexarray, NStatDFlag)
-				Array.Copy(nameSip, strindexarray2, NStatDFlag)
-				Array.Sort(indexarray, strindexarray2)
+				ReDim sortedDist(NStatDFlag - 1)
+				ReDim sortedNames(NStatDFlag - 1)
+				Array.Copy(distarr, sortedDist, NStatDFlag)
+				Array.Copy(nameSip, sortedNames, NStatDFlag)
+				Array.Sort(sortedDist, sortedNames)
 
 				For KK = 0 To NStatDFlag - 1
-					jinc = Array.IndexOf(nameSip, strindexarray2(KK))
-					ClimAlti(KK) = altraob2(jinc)
+					stationIndex = Array.IndexOf(nameSip, sortedNames(KK))
+					ClimAlti(KK) = altraob2(stationIndex)
 				Next KK
 				If NStatDFlag > 6 Then
 					NStatDFlag = 6
 				End If
-				Array.Copy(indexarray, dN2, NStatDFlag)
-				Array.Copy(strindexarray2, nameN2, NStatDFlag)
+				Array.Copy(sortedDist, dN2, NStatDFlag)
+				Array.Copy(sortedNames, nameN2, NStatDFlag)
 			ElseIf NStatDFlag > 0 Then
 				Array.Copy(distarr, dN2, NStatDFlag)
 				Array.Copy(nameSip, nameN2, NStatDFlag)
@@ -489,21 +489,21 @@ block3030:
 
 			'smallest height difference among the nearest stations
 			dminstat = 2000
-			MaxTDiff = 10000
+			nearestDist = 10000
 			For KK = 0 To NStatDFlag - 1
 				' NearestStationTa(KK) is written only when station KK is nearer than all stations
-				' before it. MaxTDiff ends as the smallest positive distance.
-				If dN2(KK) > 0 And dN2(KK) < MaxTDiff Then
-					MaxTDiff = dN2(KK)
+				' before it. nearestDist ends as the smallest positive distance.
+				If dN2(KK) > 0 And dN2(KK) < nearestDist Then
+					nearestDist = dN2(KK)
 					globaldefinitions.NearestStationTa(KK) = nameN2(KK)
 				End If
 			Next KK
-			globaldefinitions.nearestTa = MaxTDiff
+			globaldefinitions.nearestTa = nearestDist
 
 			For KK = 0 To NStatDFlag - 1
 				' dminstat starts at 2000 and ends as the smallest site-minus-station height among
 				' stations no farther than 1.5 times the nearest.
-				If dN2(KK) < MaxTDiff * 1.5 AndAlso altitude - ClimAlti(KK) < dminstat Then
+				If dN2(KK) < nearestDist * 1.5 AndAlso altitude - ClimAlti(KK) < dminstat Then
 					dminstat = altitude - ClimAlti(KK)
 				End If
 			Next KK

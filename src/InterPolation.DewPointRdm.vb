@@ -11,12 +11,12 @@ Partial Module InterPolation
     Public Sub TdInterPolGeo_rdm()
 
         Dim dist As Single, i As Short
-        Dim laenge1 As Single
+        Dim stationLatRad As Single
         Dim t_pot_interpol As Single
         Dim j, k, z As Short
         Dim y1, y2, y3, xud As Single
-        Dim l_dist As Single
-        Dim xte As Object
+        Dim chord As Single
+        Dim latFactor As Object
         Dim d1() As DataRow, drstn() As DataRow
         Dim ii As Integer
         Dim d_ts As Single, d_max As Single
@@ -42,7 +42,7 @@ Partial Module InterPolation
         Dim LokStn(120) As Single
         Dim LonAngleGeo As Single
         Dim ORT As String
-        Dim interpol_err(5) As Single
+        Dim stationTd(5) As Single
 
         Md_Path = datadir & "stn2005v.mdb"
         ORT = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & Md_Path & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;"
@@ -324,7 +324,7 @@ l_110:
                     t_pot_interpol = -999
                     If Not IsDBNull(drstn(ii)(4)) Then
 
-                        laenge1 = DGTORD * CSng(drstn(ii)("lat"))
+                        stationLatRad = DGTORD * CSng(drstn(ii)("lat"))
                         LonAngleGeo = DGTORD * CSng(drstn(ii)("lon"))
 
                         c2 = CSng(System.Math.Sin(LonAngleGeo))
@@ -333,31 +333,31 @@ l_110:
                         k5 = CSng(System.Math.Sin(lonrad))
                         k6 = CSng(System.Math.Cos(lonrad))
 
-                        k3 = CSng(System.Math.Sin(laenge1))
-                        k4 = CSng(System.Math.Cos(laenge1))
+                        k3 = CSng(System.Math.Sin(stationLatRad))
+                        k4 = CSng(System.Math.Cos(stationLatRad))
 
                         lhy = CSng(System.Math.Sin(latrad))
                         xud = CSng(System.Math.Cos(latrad))
 
                         ' This is the straight-line chord between site and station on a unit
                         ' sphere, built from their 3-D Cartesian coordinates.
-                        l_dist = CSng(System.Math.Sqrt(System.Math.Pow((k4 * c2 - xud * k5), 2) _
+                        chord = CSng(System.Math.Sqrt(System.Math.Pow((k4 * c2 - xud * k5), 2) _
                             + System.Math.Pow((k4 * c1 - xud * k6), 2) + System.Math.Pow((k3 - lhy), 2)))
 
                         ' Turns the chord into the central angle in radians, 2*asin(c/2).
                         ' Multiplied by 6378 km (Earth radius), it gives the ground distance.
-                        dist = CSng(2 * System.Math.Asin(l_dist / 2))
+                        dist = CSng(2 * System.Math.Asin(chord / 2))
                         If dist < 0 Then dist = -dist
 
                         If dist > 1.5707963267948966 Then dist = CSng(dist - 1.5707963267948966)
 
                         ' Stretches the distance by the latitude difference in degrees. For two
                         ' points on the equator 1° apart, the factor is 1 + 0.3*1*1 = 1.3.
-                        xte = 1 + 0.3 * System.Math.Abs(latrad - laenge1) * RDTODG * (1 + (k3 + lhy) / 2)
+                        latFactor = 1 + 0.3 * System.Math.Abs(latrad - stationLatRad) * RDTODG * (1 + (k3 + lhy) / 2)
 
                         ' Combines ground km with 0.4 times the altitude difference. For 10 km
-                        ' apart and 100 higher: sqrt(100 + 1600) ≈ 41.2, then times xte.
-                        d_ts = CSng(xte * System.Math.Sqrt(System.Math.Pow(dist * 6378, 2) + (0.4 * (drstn(ii)("alt") - altitude)) ^ 2))
+                        ' apart and 100 higher: sqrt(100 + 1600) ≈ 41.2, then times latFactor.
+                        d_ts = CSng(latFactor * System.Math.Sqrt(System.Math.Pow(dist * 6378, 2) + (0.4 * (drstn(ii)("alt") - altitude)) ^ 2))
 
                         If d_ts < d_max Then
                             t_pot_interpol = 1
@@ -457,17 +457,17 @@ l_110:
                 ipi = 0
                 y2 = 0
                 For j = 0 To nsta - 1
-                    interpol_err(j) = -999
+                    stationTd(j) = -999
                     ' Values at or below -100 are treated as missing.
                     If Tdi2(i, j) > -100 Then
-                        interpol_err(j) = Tdi2(i, j)
+                        stationTd(j) = Tdi2(i, j)
                     Else
-                        interpol_err(j) = -999
+                        stationTd(j) = -999
                     End If
                     ' Distances are scaled by the same d_max that bounded the search, so r stays
                     ' below 1 for every accepted station.
                     y3 = DistStnarea(j) / d_max
-                    If interpol_err(j) > -100 And y3 > 0 Then
+                    If stationTd(j) > -100 And y3 > 0 Then
                         ' Weight is (1-r)²/r² with r = distance/d_max. At d_max 200: 50 km gives r
                         ' 0.25 and weight 9, while 100 km gives weight 1. A station at zero
                         ' distance or with a missing value is excluded.
@@ -475,10 +475,10 @@ l_110:
                     End If
                 Next j
 
-                Dim lat_r As Single
-                lat_r = 10000
+                Dim nearestDist As Single
+                nearestDist = 10000
                 For k = 0 To nsta - 1
-                    If DistStnarea(k) > 0 And DistStnarea(k) < lat_r Then lat_r = DistStnarea(k)
+                    If DistStnarea(k) > 0 And DistStnarea(k) < nearestDist Then nearestDist = DistStnarea(k)
                 Next k
 
                 y1 = 0
@@ -486,18 +486,18 @@ l_110:
 
                 For k = 0 To nsta - 1
                     y3 = DistStnarea(k) / d_max
-                    If interpol_err(k) > -100 And y3 > 0 Then
+                    If stationTd(k) > -100 And y3 > 0 Then
                         ' Elevation correction of 0.002 per unit of altitude difference. A station
                         ' 500 above the site adds 1.0 to its dew point before weighting.
-                        y1 = y1 + (interpol_err(k) + (CSng(AltStnarea(k)) - altitude) * 0.002) * (((1 - y3) ^ 2) / (y3 ^ 2))
+                        y1 = y1 + (stationTd(k) + (CSng(AltStnarea(k)) - altitude) * 0.002) * (((1 - y3) ^ 2) / (y3 ^ 2))
                     End If
                 Next k
 
                 ' DistStnarea(0) is the nearest station only when the list was sorted, which
                 ' happens with more than five stations. Otherwise it is the first station in wmonr
                 ' order.
-                If DistStnarea(0) < 1 And interpol_err(0) > -80 Then
-                    t_pot_interpol = interpol_err(0)
+                If DistStnarea(0) < 1 And stationTd(0) > -80 Then
+                    t_pot_interpol = stationTd(0)
                 ElseIf y2 > 0 Then
                     t_pot_interpol = y1 / y2
                 Else

@@ -3,19 +3,19 @@ Partial Module InterPolation
     Sub SdInterPolGeo()
 
         Dim i, j, m As Int16
-        Dim o, am, latrad, lonrad, lat As Single
+        Dim o, am, stationLatRad, stationLonRad, distRatio As Single
         Dim sdsum As Single
 
         Dim readsdi As Boolean
 
-        Dim raki, fioff, vrad, fistrad As Single
-        Dim avl As Single
-        Dim wlat As Double
+        Dim centralAngle, latFactor, sinStationLat, sinStationLon As Single
+        Dim chord As Single
+        Dim corrStationId As Double
 
         Dim objconnection As OleDb.OleDbConnection
         Dim raadata, raadata2 As OleDb.OleDbDataAdapter
         Dim mdsunshine, stations As Object
-        Dim connokaand As String
+        Dim dbConnString As String
         Dim latx0, latx, lonx0, lonx As Int16
 
         Dim dbname, StrSQL, kaand1, kaand2 As String
@@ -23,12 +23,12 @@ Partial Module InterPolation
 
         Dim rows(), rowsd() As DataRow
         Dim kkf As Short
-        Dim asemaindex As Short
-        Dim lm() As Single
-        Dim maxl() As String
+        Dim stationIndex As Short
+        Dim sortedDist() As Single
+        Dim sortedIds() As String
         Dim kierr As Single
 
-        Dim sd3 As Single
+        Dim stationDist As Single
         Dim rad1!
 
         Dim nstat As Int16
@@ -37,7 +37,7 @@ Partial Module InterPolation
         Dim filenr As Int16
         Dim sumdis, distmin As Single
 
-        Dim lonc, latradc, lonradc, wlatradc, htotrad, wlonradc As Single
+        Dim cosStationLon, sinSiteLon, cosSiteLon, cosStationLat, sinSiteLat, cosSiteLat As Single
 
         Dim altsel() As Int16 = New Int16(120) {}
         Dim wmostat2() As String = New String(120) {}
@@ -53,7 +53,7 @@ Partial Module InterPolation
         Dim samplehigh() As Single = New Single(5) {}
 
         dbname = globaldefinitions.datadir & "dat2005pwv.mdb"
-        connokaand = "Provider=Microsoft.Jet.OleDb.4.0;" & _
+        dbConnString = "Provider=Microsoft.Jet.OleDb.4.0;" & _
             "Data Source=" & dbname & ";" & _
              "Jet OLEDB:Database Password=DB_PASSWORD;"
 
@@ -61,7 +61,7 @@ Partial Module InterPolation
 
         Try
             'connection
-            objconnection = New OleDb.OleDbConnection(connokaand)
+            objconnection = New OleDb.OleDbConnection(dbConnString)
             objconnection.Open()
 
             'open tables
@@ -80,7 +80,7 @@ Partial Module InterPolation
 
             globaldefinitions.sdi(12) = 0
 
-            ' rad1 is the search radius in the same units as sd3, and the Select Case jumps below
+            ' rad1 is the search radius in the same units as stationDist, and the Select Case jumps below
             ' rely on its exact values.
             rad1 = 200
 
@@ -272,57 +272,57 @@ kundi:
                     kierr = -999
                     If Not IsDBNull(rows(ii)(4)) Then
 
-                        latrad = DGTORD * CSng(rows(ii)("lat"))
-                        lonrad = DGTORD * CSng(rows(ii)("lon"))
+                        stationLatRad = DGTORD * CSng(rows(ii)("lat"))
+                        stationLonRad = DGTORD * CSng(rows(ii)("lon"))
 
-                        fistrad = Math.Sin(lonrad)
-                        lonc = Math.Cos(lonrad)
+                        sinStationLon = Math.Sin(stationLonRad)
+                        cosStationLon = Math.Cos(stationLonRad)
 
-                        latradc = Math.Sin(globaldefinitions.lonrad)
-                        lonradc = Math.Cos(globaldefinitions.lonrad)
+                        sinSiteLon = Math.Sin(globaldefinitions.lonrad)
+                        cosSiteLon = Math.Cos(globaldefinitions.lonrad)
 
-                        vrad = Math.Sin(latrad)
-                        wlatradc = Math.Cos(latrad)
+                        sinStationLat = Math.Sin(stationLatRad)
+                        cosStationLat = Math.Cos(stationLatRad)
 
-                        htotrad = Math.Sin(globaldefinitions.latrad)
-                        wlonradc = Math.Cos(globaldefinitions.latrad)
+                        sinSiteLat = Math.Sin(globaldefinitions.latrad)
+                        cosSiteLat = Math.Cos(globaldefinitions.latrad)
 
                         ' Chord length between the two points on a unit sphere; the next line
                         ' turns it into the central angle in radians, so one degree of separation
                         ' gives about 0.01745 rad, or roughly 111 after scaling by 6378.
-                        avl = Math.Sqrt(((wlatradc * fistrad - wlonradc * latradc) ^ 2) + ((wlatradc * lonc - wlonradc * lonradc) ^ 2) + (vrad - htotrad) ^ 2)
+                        chord = Math.Sqrt(((cosStationLat * sinStationLon - cosSiteLat * sinSiteLon) ^ 2) + ((cosStationLat * cosStationLon - cosSiteLat * cosSiteLon) ^ 2) + (sinStationLat - sinSiteLat) ^ 2)
 
-                        raki = 2 * Math.Asin(avl / 2)
+                        centralAngle = 2 * Math.Asin(chord / 2)
 
-                        If raki < 0 Then raki = -raki
-                        If raki > Math.PI / 2 Then raki = raki - Math.PI / 2
+                        If centralAngle < 0 Then centralAngle = -centralAngle
+                        If centralAngle > Math.PI / 2 Then centralAngle = centralAngle - Math.PI / 2
 
                         ' Latitude penalty that stretches distance when the station lies north or
                         ' south of the site. At the equator a 2 degree difference gives 1 + 0.3 *
                         ' 2 * 1 = 1.6.
-                        fioff = 1 + 0.3 * Math.Abs(globaldefinitions.latrad - latrad) * RDTODG * (1 + (vrad + htotrad) / 2)
+                        latFactor = 1 + 0.3 * Math.Abs(globaldefinitions.latrad - stationLatRad) * RDTODG * (1 + (sinStationLat + sinSiteLat) / 2)
 
                         ' Height difference is added in quadrature at 0.4 per unit, so a 500
                         ' height difference alone counts as 200 of distance.
-                        sd3 = fioff * Math.Sqrt(((raki * 6378) ^ 2) + (0.4 * (rows(ii)("alt") - globaldefinitions.altitude)) ^ 2)
+                        stationDist = latFactor * Math.Sqrt(((centralAngle * 6378) ^ 2) + (0.4 * (rows(ii)("alt") - globaldefinitions.altitude)) ^ 2)
 
-                        If sd3 < rad1 Then kierr = rows(ii)("sd3")
+                        If stationDist < rad1 Then kierr = rows(ii)("sd3")
                     End If
 
                     ' A station within 1 distance unit is used on its own through skip1. The kierr
                     ' test drops stations whose sd3 column is at or below -990.
-                    If sd3 <= 1 And kierr > -990 Then
+                    If stationDist <= 1 And kierr > -990 Then
                         wmostat(0) = rows(ii)("wmonr")
-                        dist(0) = sd3
+                        dist(0) = stationDist
                         latsel(0) = rows(ii)("lat")
                         altsel(0) = rows(ii)("alt")
                         lonsel(0) = rows(ii)("lon")
                         kkf = 1
                         GoTo skip1
-                    ElseIf sd3 < rad1 And kierr > -990 Then
+                    ElseIf stationDist < rad1 And kierr > -990 Then
                         kkf = kkf + 1
                         wmostat2(kkf - 1) = rows(ii)("wmonr")
-                        sdnstat(kkf - 1) = sd3
+                        sdnstat(kkf - 1) = stationDist
                         latind(kkf - 1) = rows(ii)("lat")
                         altind(kkf - 1) = rows(ii)("alt")
                         lonind(kkf - 1) = rows(ii)("lon")
@@ -359,25 +359,25 @@ kundi:
             End If
 
             If kkf > 5 Then
-                ReDim lm(kkf - 1)
-                ReDim maxl(kkf - 1)
-                Array.Copy(sdnstat, lm, kkf)
-                Array.Copy(wmostat2, maxl, kkf)
+                ReDim sortedDist(kkf - 1)
+                ReDim sortedIds(kkf - 1)
+                Array.Copy(sdnstat, sortedDist, kkf)
+                Array.Copy(wmostat2, sortedIds, kkf)
                 ' Sorts distances ascending and reorders station ids in parallel, so that only the
                 ' six nearest are kept below.
-                Array.Sort(lm, maxl)
+                Array.Sort(sortedDist, sortedIds)
 
                 For i = 0 To kkf - 1
                     ' Heights are found again by station id. A duplicate id would return the
                     ' height of its first occurrence.
-                    asemaindex = Array.IndexOf(wmostat2, maxl(i))
-                    altsel(i) = altind(asemaindex)
+                    stationIndex = Array.IndexOf(wmostat2, sortedIds(i))
+                    altsel(i) = altind(stationIndex)
                 Next i
 
                 If kkf > 6 Then kkf = 6
 
-                Array.Copy(lm, dist, kkf)
-                Array.Copy(maxl, wmostat, kkf)
+                Array.Copy(sortedDist, dist, kkf)
+                Array.Copy(sortedIds, wmostat, kkf)
 
             ElseIf kkf > 0 Then
                 Array.Copy(sdnstat, dist, kkf)
@@ -395,7 +395,7 @@ kundi:
                 ' Each record is a station id followed by twelve monthly corrections.
                 Do Until EOF(filenr)
                     i = i + 1
-                    Input(filenr, wlat)
+                    Input(filenr, corrStationId)
                     For j = 0 To 11
                         Input(filenr, dskor(j))
                     Next j
@@ -403,7 +403,7 @@ kundi:
                     ' yy is still 0 here, so the correction row searched for is the one for
                     ' wmostat(0). If no row matches, readsdi stays False and the values read into
                     ' dskor are not applied.
-                    If wlat = wmostat(yy) Then
+                    If corrStationId = wmostat(yy) Then
                         readsdi = True
                         Exit Do
                     End If
@@ -444,13 +444,13 @@ kundi:
                         samplehigh(yy) = -999
                     End If
 
-                    lat = dist(yy) / rad1
+                    distRatio = dist(yy) / rad1
                     ' Values at or below -100 count as missing and get no weight.
-                    If samplehigh(yy) > -100 And lat > 0 Then
+                    If samplehigh(yy) > -100 And distRatio > 0 Then
                         ' Inverse-distance weight (1 - d/R)^2 / (d/R)^2 with R = rad1. With R =
                         ' 500, d = 100 gives 16 and d = 250 gives 1. Only stations with d < R were
                         ' kept, so weights stay positive, and d/R > 0 avoids division by zero.
-                        sumdis = sumdis + ((1 - lat) ^ 2 / lat ^ 2)
+                        sumdis = sumdis + ((1 - distRatio) ^ 2 / distRatio ^ 2)
                     End If
 
                 Next yy
@@ -466,12 +466,12 @@ kundi:
 
                 For i = 0 To kkf - 1
 
-                    lat = dist(i) / rad1
-                    If samplehigh(i) > -100 And lat > 0 Then
+                    distRatio = dist(i) / rad1
+                    If samplehigh(i) > -100 And distRatio > 0 Then
                         ' Each station value is raised by 0.001 per unit the station sits above
                         ' the site, so a station 500 higher adds 0.5. The weights match those
                         ' summed into sumdis, so sdsum / sumdis is a weighted mean.
-                        sdsum = sdsum + (samplehigh(i) + (altsel(i) - globaldefinitions.altitude) * 0.001) * ((1 - lat) ^ 2 / lat ^ 2)
+                        sdsum = sdsum + (samplehigh(i) + (altsel(i) - globaldefinitions.altitude) * 0.001) * ((1 - distRatio) ^ 2 / distRatio ^ 2)
                     End If
                 Next i
 
@@ -511,12 +511,12 @@ skip1:
                 i = 0
                 Do Until EOF(filenr)
                     i = i + 1
-                    Input(filenr, wlat)
+                    Input(filenr, corrStationId)
                     For j = 0 To 11
                         Input(filenr, dskor(j))
                     Next j
 
-                    If wlat = wmostat(yy) Then
+                    If corrStationId = wmostat(yy) Then
                         readsdi = True
                         Exit Do
                     End If
