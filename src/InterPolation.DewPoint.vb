@@ -99,7 +99,6 @@ Partial Module InterPolation
 		Dim stationIndex As Short
 		Dim sortedDist() As Single
 		Dim sortedNames() As String
-		Dim errormessage As String
 
 		'----------------------------------------------------------------------------------------------
 
@@ -569,7 +568,6 @@ block_choose:
 			' 99 marks that one station closer than 1 km supplied all values.
 			NStatTdFlag = 99
 		Catch err As Exception
-			errormessage = err.Message
 			' Any exception sets all 13 entries to missing before falling back to zonal means.
 			For currentMonth = 0 To 12
 				tdi(currentMonth) = -999

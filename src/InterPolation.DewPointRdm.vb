@@ -24,7 +24,6 @@ Partial Module InterPolation
         Dim ipi, ind1, j1, j2, npi As Short
         Dim larad, c1, c2 As Single
         Dim lhy, k3, k4, k5, k6 As Single
-        Dim f_name As String
         Dim num As Short
         Dim Md_Path, sqlstring As String
         Dim SQLstring1, Functionreturnvalue As String
@@ -550,8 +549,7 @@ l_100:
 
         Catch e As Exception
 
-            ' The exception text is kept in f_name, and every output is marked missing.
-            f_name = e.Message
+            ' Every output is marked missing.
 
             For i = 0 To 12
                 tdi(i) = -999

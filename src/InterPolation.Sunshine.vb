@@ -3,7 +3,7 @@ Partial Module InterPolation
     Sub SdInterPolGeo()
 
         Dim i, j, m As Int16
-        Dim o, am, stationLatRad, stationLonRad, distRatio As Single
+        Dim o, stationLatRad, stationLonRad, distRatio As Single
         Dim sdsum As Single
 
         Dim readsdi As Boolean
@@ -411,7 +411,6 @@ kundi:
                 Loop
                 FileClose(filenr)
             Catch ex As Exception
-                Dim fnimi As String = ex.Message
                 FileClose(filenr)
                 Throw New Exception(ex.Message)
             End Try
@@ -525,7 +524,6 @@ skip1:
                 FileClose(filenr)
 
             Catch ex As Exception
-                Dim fnimi As String = ex.Message
                 FileClose(filenr)
 
                 globaldefinitions.NStatSDFlag = 0
@@ -557,7 +555,6 @@ skip1:
         Catch ex As Exception
             ' Any failure, including a missing or malformed correction file, sets all thirteen
             ' outputs to -999 and the flag to 0.
-            Dim fnimi As String = ex.Message
             For vdj = 0 To 12
                 globaldefinitions.sdi(vdj) = -999
                 globaldefinitions.sdi(12) = -999
