@@ -11,12 +11,12 @@ Partial Module InterPolation
         Dim i As Short, j As Short, iname As Short
         Dim LON_in As Single, LAT_in As Single, ALT_in As Single             'geographic location of measurement used for interpolation
         Dim c_del_phi As Single, s_del_phi As Single, c_del_lamb As Single, s_del_lamb As Single, s_del_psi As Single, c_del_psi As Single, chord As Single, rho As Single
-        Dim del_Psi1 As Single
-        Dim Ino As Short, latweight As Single, weightGh As Single, weightTt As Single
+        Dim centralAngle As Single
+        Dim Ino As Short, latweight As Single, minRhoGh As Single, minRhoTt As Single
         Dim Array1(57) As Single, Array2(12) As Single
         Dim SUMA As Single, st As Single
         Dim Center As Short, Region As Short, RegionEx As Short, MN_in As Short, strstation As String, Station As String
-        Dim ITI10 As Single, IGH10 As Single, IGH10n As Single, IGH10x As Single
+        Dim ITI10n As Single, ITI10x As Single, IGH10n As Single, IGH10x As Single
         Dim FileExtreme As String
         If Param = 1 Then GoTo readradiation
         'Read temperature
@@ -24,7 +24,7 @@ Partial Module InterPolation
             filenum = FreeFile()
             FileOpen(filenum, datadir & "tt_smm.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Default, 232)      'Array1: first register = unit, then lon, lat, alt and monthly values
             Ino = 1
-            weightTt = 2000.0
+            minRhoTt = 2000.0
             TOPOstart1 = 0
             rho = 1000.0
             Records = 0
@@ -51,9 +51,9 @@ Partial Module InterPolation
                     ' (cos lat sin lon, cos lat cos lon, sin lat). The arc follows as
                     ' 2*asin(chord/2), so chord 0.1 gives 0.1000 rad, about 638 km.
                     chord = Math.Sqrt((c_del_psi * s_del_phi - cosHs * s_del_lamb) ^ 2 + (c_del_psi * c_del_phi - cosHs * c_del_lamb) ^ 2 + (s_del_psi - sinHs) ^ 2)                'chord length of remaining arc (unit circle)
-                    del_Psi1 = 2 * Math.Asin(chord / 2)                         'arc distance between interpolation points
-                    If del_Psi1 < 0 Then del_Psi1 = -del_Psi1                   'make positive
-                    If del_Psi1 > Math.PI / 2 Then del_Psi1 = del_Psi1 - Math.PI / 2      'smaller than half hemisphere 
+                    centralAngle = 2 * Math.Asin(chord / 2)                         'arc distance between interpolation points
+                    If centralAngle < 0 Then centralAngle = -centralAngle                   'make positive
+                    If centralAngle > Math.PI / 2 Then centralAngle = centralAngle - Math.PI / 2      'smaller than half hemisphere 
                     ' Latitude offsets cost more in the north. A site at 0 and a station at 10
                     ' give 1 + 0.3 * 10 * (1 + 0.087) = 4.26. Near the south pole the sine term
                     ' approaches -1 and the factor approaches 1.
@@ -61,9 +61,9 @@ Partial Module InterPolation
                     ' rho is a weighted distance in km: arc angle times 6378 km, plus 0.1 per unit
                     ' of altitude difference, scaled by latweight. Example: 50 km apart, 300
                     ' higher and latweight 1.2 give 1.2 * sqrt(50^2 + 30^2) = 70.
-                    rho = latweight * Math.Sqrt((del_Psi1 * 6378.0F) ^ 2 + (0.1 * (ALT_in - altitude)) ^ 2)                         'Combine latitude and altitude differences
-                    If rho < weightTt Then                 'Find minimum distance
-                        weightTt = rho
+                    rho = latweight * Math.Sqrt((centralAngle * 6378.0F) ^ 2 + (0.1 * (ALT_in - altitude)) ^ 2)                         'Combine latitude and altitude differences
+                    If rho < minRhoTt Then                 'Find minimum distance
+                        minRhoTt = rho
                         TOPOstart1 = Ino
                         Records = Array1(0)
                     End If
@@ -71,7 +71,7 @@ Partial Module InterPolation
                 Ino = Ino + 1
             Loop
             ' Array1 holds the last record read, so the best match is read again before its values
-            ' are used. With no match, Array1 keeps the last record and weightTt stays 2000.
+            ' are used. With no match, Array1 keeps the last record and minRhoTt stays 2000.
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
         Catch ex As Exception
@@ -80,7 +80,7 @@ Partial Module InterPolation
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
         End Try
-        If weightTt <= 200 Then                                               'Write actual data if these are representative for location
+        If minRhoTt <= 200 Then                                               'Write actual data if these are representative for location
             ti10x(12) = 0.0 : ti10n(12) = 0.0
             For i = 0 To 11
                 ' Station layout used here: monthly means at 10..21, standard deviations at
@@ -88,18 +88,18 @@ Partial Module InterPolation
                 ' quantile, so mean 15 with deviation 2 gives 12.44 to 17.56.
                 ti10n(i) = ttiori(i) - 1.282 * Array1(i + 12 + 10) : ti10x(i) = ttiori(i) + 1.282 * Array1(i + 12 + 10)                      '1.282ss is the same as the 10% probability
                 ' The station minimum and maximum are moved by the difference between site and
-                ' station mean. Site 15, station mean 14 and minimum 9 give 10. IGH10 holds the
+                ' station mean. Site 15, station mean 14 and minimum 9 give 10. ITI10x holds the
                 ' shifted maximum.
-                ITI10 = ttiori(i) - (Array1(i + 10) - Array1(i + 24 + 10)) : IGH10 = ttiori(i) - (Array1(i + 10) - Array1(i + 36 + 10))
+                ITI10n = ttiori(i) - (Array1(i + 10) - Array1(i + 24 + 10)) : ITI10x = ttiori(i) - (Array1(i + 10) - Array1(i + 36 + 10))
                 Center = Array1(4) : Region = Array1(5)                   'If it is a regional average, do not use the min and max value
                 ' A Region minus Center gap of 9 to 12 marks a regional average record, whose
                 ' bounds come straight from the shifted minimum and maximum. Otherwise the normal
                 ' bounds are clipped so they never pass beyond the shifted extremes.
                 If Region - Center > 8 And Region - Center < 13 Then
-                    ti10n(i) = ITI10 : ti10x(i) = IGH10
+                    ti10n(i) = ITI10n : ti10x(i) = ITI10x
                 Else
-                    If ti10n(i) < ITI10 Then ti10n(i) = ITI10                       'If measurement ittself has a more extreme value, write this value
-                    If ti10x(i) > IGH10 Then ti10x(i) = IGH10
+                    If ti10n(i) < ITI10n Then ti10n(i) = ITI10n                       'If measurement ittself has a more extreme value, write this value
+                    If ti10x(i) > ITI10x Then ti10x(i) = ITI10x
                 End If
                 ti10x(12) += ti10x(i) : ti10n(12) += ti10n(i)                       'Sum to create annual values
             Next i
@@ -126,7 +126,7 @@ readradiation: 'Read solar radiation
             filenum = FreeFile()
             FileOpen(filenum, datadir & "gh_smm.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Default, 232)      'Array1: first register = unit, then lon, lat, alt and monthly values
             Ino = 1
-            weightGh = 2000.0
+            minRhoGh = 2000.0
             TOPOstart1 = 0
             rho = 1000.0
             Records = 0
@@ -135,18 +135,18 @@ readradiation: 'Read solar radiation
                 LON_in = Array1(1)              'Longitude of point used for interpolation
                 LAT_in = Array1(2)              'Latitude of point used for interpolation
                 ALT_in = Array1(3)              'Altitude of point used for interpolation
-                Dim LowLimit As Boolean = True
+                Dim dataComplete As Boolean = True
                 ' Values below -900 mark missing data. With Gh_year <> 1 only the annual mean (54)
                 ' and annual minimum (57) must be present; otherwise every monthly mean and
                 ' deviation must be.
                 If Gh_year <> 1 Then            'Climate approach, exclude sites with clouds all month
-                    If Array1(12 + 45) < -900 Or Array1(12 + 42) < -900 Then LowLimit = False
+                    If Array1(12 + 45) < -900 Or Array1(12 + 42) < -900 Then dataComplete = False
                 Else                            'Climate approach, exclude sites with clouds at least one month 
                     For i = 0 To 11
-                        If Array1(i + 12 + 6) < -900 Or Array1(i + 6) < -900 Then LowLimit = False : Exit For
+                        If Array1(i + 12 + 6) < -900 Or Array1(i + 6) < -900 Then dataComplete = False : Exit For
                     Next i
                 End If
-                If Math.Abs(LON_in - longitude) < 20.0 And Math.Abs(LAT_in - latitude) < 20.0 And LowLimit = True Then
+                If Math.Abs(LON_in - longitude) < 20.0 And Math.Abs(LAT_in - latitude) < 20.0 And dataComplete = True Then
                     s_del_phi = Math.Sin(LON_in * DGTORD)                   'arcodistance calculations with weighting of altitude and latitude in the south
                     c_del_phi = Math.Cos(LON_in * DGTORD)
                     s_del_lamb = Math.Sin(lonrad)                               'constant terms 
@@ -156,13 +156,13 @@ readradiation: 'Read solar radiation
                     sinHs = Math.Sin(latrad)
                     cosHs = Math.Cos(latrad)
                     chord = Math.Sqrt((c_del_psi * s_del_phi - cosHs * s_del_lamb) ^ 2 + (c_del_psi * c_del_phi - cosHs * c_del_lamb) ^ 2 + (s_del_psi - sinHs) ^ 2)                'chord length of remaining arc (unit circle)
-                    del_Psi1 = 2 * Math.Asin(chord / 2)                         'arc distance between interpolation points
-                    If del_Psi1 < 0 Then del_Psi1 = -del_Psi1                   'make positive
-                    If del_Psi1 > Math.PI / 2 Then del_Psi1 = del_Psi1 - Math.PI / 2      'smaller than half hemisphere 
+                    centralAngle = 2 * Math.Asin(chord / 2)                         'arc distance between interpolation points
+                    If centralAngle < 0 Then centralAngle = -centralAngle                   'make positive
+                    If centralAngle > Math.PI / 2 Then centralAngle = centralAngle - Math.PI / 2      'smaller than half hemisphere 
                     latweight = 1.0 + 0.3 * Math.Abs(latitude - LAT_in) * (1 + (s_del_psi + sinHs) / 2)                          'weighting by latitude difference
-                    rho = latweight * Math.Sqrt((del_Psi1 * 6378.0F) ^ 2 + (0.1 * (ALT_in - altitude)) ^ 2)                         'Combine latitude and altitude differences
-                    If rho < weightGh Then                 'Find minimum distance
-                        weightGh = rho
+                    rho = latweight * Math.Sqrt((centralAngle * 6378.0F) ^ 2 + (0.1 * (ALT_in - altitude)) ^ 2)                         'Combine latitude and altitude differences
+                    If rho < minRhoGh Then                 'Find minimum distance
+                        minRhoGh = rho
                         TOPOstart1 = Ino
                         Records = Array1(0)
                     End If
@@ -176,7 +176,7 @@ readradiation: 'Read solar radiation
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
         End Try
-        If weightGh <= 200 Then                                               'Write actual data if these are representative for location
+        If minRhoGh <= 200 Then                                               'Write actual data if these are representative for location
             gh10x(12) = 0.0 : gh10n(12) = 0.0
             For i = 0 To 11
                 ' Radiation is scaled relatively: monthly means at 6..17, deviations at 18..29,
@@ -233,7 +233,7 @@ readradiation: 'Read solar radiation
         'end of read radiation
 AllDone:    'Read extreme for meteorological regions
         ' The regional table is used wherever the nearest station lies beyond 200.
-        If Param = 1 And weightGh > 200 Or Param = 2 And weightTt > 200 Then            'If no nearby measurements, read arrays for meteorological region
+        If Param = 1 And minRhoGh > 200 Or Param = 2 And minRhoTt > 200 Then            'If no nearby measurements, read arrays for meteorological region
             filenum = FreeFile()
             ' Radiation records start at 1 and temperature records at 32. Field 0 is the region
             ' code and fields 1..12 the monthly spreads, in percent for radiation.

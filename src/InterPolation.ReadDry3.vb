@@ -2,7 +2,7 @@ Partial Module InterPolation
 
     Sub ReadDry3(ByVal Filenamein As String)
         Static wrec(161) As Short
-        Dim intph As Single, tzex As Single
+        Dim cpAir As Single, cpVapour As Single
         Dim mnm(13) As Short, mntag(13) As Short
         Dim nra As Short, k As Short, i As Short, j As Short, mona As Short
 
@@ -153,11 +153,11 @@ Partial Module InterPolation
                     ' present.
                     If epy(i, nreinlsg) < -990 Then
                         If ta(i, hi) > -900 And mx(i, hi) > -900 Then
-                            intph = 5.240699000000001E-13 * ta(i, hi) ^ 4 - _
+                            cpAir = 5.240699000000001E-13 * ta(i, hi) ^ 4 - _
                             0.0000000002979734 * ta(i, hi) ^ 3 + 0.000000172963 * ta(i, hi) ^ 2 + _
                             0.0000101051 * ta(i, hi) + 1.066156
-                            tzex = 0.00000008402695100000001 * ta(i, hi) ^ 2 + 0.00022325979000000003 * ta(i, hi) + 1.8369061
-                            epy(i, nreinlsg) = intph * ta(i, hi) + mx(i, hi) / 1000 * (2500.5 + tzex * ta(i, hi))
+                            cpVapour = 0.00000008402695100000001 * ta(i, hi) ^ 2 + 0.00022325979000000003 * ta(i, hi) + 1.8369061
+                            epy(i, nreinlsg) = cpAir * ta(i, hi) + mx(i, hi) / 1000 * (2500.5 + cpVapour * ta(i, hi))
                         End If
                     End If
                     If nreinlsg = 12 And (i - tnr(mona + 1, sy(mona + 1))) = 1 Then ydry(mona) = wrec(26 + k * 27 - 1)

@@ -17,9 +17,9 @@ Partial Module InterPolation
         Svarstnuser = outputdir & "stnuser2005.mdb"
         Dim connectionStrSTNU As String = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & Svarstnuser
         Dim connectionSTNU As New OleDbConnection(connectionStrSTNU)
-        Dim temp As Object
+        Dim sqlText As Object
         ' # # # # # # # # # # # # # # # # # # # # # # #
-        temp = "INSERT INTO KS_USER(STypdb,SNamedb,SKuerzeldb,lat,lon,lakoxdb,lakoydb,alt,mnregdb,grossregiondb,telagdb,lokaldb,izzonedb,izrmdb) VALUES(" & STyp & ",?,?," & Str(latitude) & "," & Str(longitude) & "," & Str(LaKoX) & "," & Str(LaKoY) & "," & Str(altitude) & "," & MNReg & ",0,0," & lokalProv & "," & IZZone & ",-30)"
+        sqlText = "INSERT INTO KS_USER(STypdb,SNamedb,SKuerzeldb,lat,lon,lakoxdb,lakoydb,alt,mnregdb,grossregiondb,telagdb,lokaldb,izzonedb,izrmdb) VALUES(" & STyp & ",?,?," & Str(latitude) & "," & Str(longitude) & "," & Str(LaKoX) & "," & Str(LaKoY) & "," & Str(altitude) & "," & MNReg & ",0,0," & lokalProv & "," & IZZone & ",-30)"
         ' # # # # # # # # # # # # # # # # # # # # # # #
 
         Dim READcmdSTNU As OleDbCommand
@@ -27,7 +27,7 @@ Partial Module InterPolation
             connectionSTNU.Open()
             ' Jet matches the ? markers by position, not by name, so the AddWithValue calls must
             ' follow the order of the ? markers in the SQL.
-            READcmdSTNU = New OleDbCommand(temp, connectionSTNU)
+            READcmdSTNU = New OleDbCommand(sqlText, connectionSTNU)
             READcmdSTNU.Parameters.AddWithValue("@SName", If(SName, ""))
             READcmdSTNU.Parameters.AddWithValue("@SKuerzel", If(SKuerzel, ""))
             READcmdSTNU.ExecuteNonQuery()
@@ -43,15 +43,15 @@ Partial Module InterPolation
         Svarstnuser = outputdir & "stnuser2005.mdb"
         Dim connectionStrSTNU As String = "Provider=Microsoft.Jet.OleDb.4.0;Data Source=" & Svarstnuser
         Dim connectionSTNU As New OleDbConnection(connectionStrSTNU)
-        Dim temp As String
+        Dim sqlText As String
         ' # # # # # # # # # # # # # # # # # # # # # # #
-        temp = "UPDATE KS_USER SET STypdb=" & STyp & ", SNamedb=?, alt=" & Str(altitude) & ", lat=" & Str(latitude) & ", lon=" & Str(longitude) & ", Izzonedb=" & Str(IZZone) & ", IZRMdb=" & IZRM & ", Lokaldb=" & lokalProv & " WHERE Snamedb=?"
+        sqlText = "UPDATE KS_USER SET STypdb=" & STyp & ", SNamedb=?, alt=" & Str(altitude) & ", lat=" & Str(latitude) & ", lon=" & Str(longitude) & ", Izzonedb=" & Str(IZZone) & ", IZRMdb=" & IZRM & ", Lokaldb=" & lokalProv & " WHERE Snamedb=?"
         ' # # # # # # # # # # # # # # # # # # # # # # #
         Dim READcmdSTNU As OleDbCommand
         Dim sqlResult As Short
         Try
             connectionSTNU.Open()
-            READcmdSTNU = New OleDbCommand(temp, connectionSTNU)
+            READcmdSTNU = New OleDbCommand(sqlText, connectionSTNU)
             ' These calls must stay in this order, because the parameters bind by position: the
             ' new name first, then Snameprov for the WHERE clause.
             READcmdSTNU.Parameters.AddWithValue("@SName", If(SName, ""))

@@ -273,7 +273,7 @@ Partial Module InterPolation
         Dim s2, sdum As String
         Dim ftr As Single
         Dim Filenum, istax, jstax As Short
-        Dim ttmo(359) As Single
+        Dim gridRow(359) As Single
         tt2100(12) = 0
 
         For cc_mon = 0 To 11
@@ -289,15 +289,15 @@ Partial Module InterPolation
                 'get index for latitude
                 istax = CShort(Int(90 + latitude) + 1)
                 ' Longitude index wraps into 1..360. Example: longitude 8.5 gives Int(188.5)+1 =
-                ' 189, read from ttmo(188).
+                ' 189, read from gridRow(188).
                 If jstax < 1 Then jstax = jstax + 360
                 If jstax > 360 Then jstax = jstax - 360
                 ' Latitude 90 would give 181, so it is clamped to the last row. Latitude 47.3
                 ' gives record 138.
                 If istax > 180 Then istax = 180
                 ' read from file
-                FileGet(Filenum, ttmo, istax)
-                ftr = Round(ttmo(jstax - 1), 3)
+                FileGet(Filenum, gridRow, istax)
+                ftr = Round(gridRow(jstax - 1), 3)
 
                 ' The grid value is a change that is added to the saved present-day monthly mean.
                 tt2100(cc_mon) = ftr + tt90(cc_mon)
@@ -352,8 +352,8 @@ Partial Module InterPolation
                 If jstax > 360 Then jstax = jstax - 360
                 If istax > 180 Then istax = 180
                 ' read from file
-                FileGet(Filenum, ttmo, istax)
-                ftr = Round(ttmo(jstax - 1), 3)
+                FileGet(Filenum, gridRow, istax)
+                ftr = Round(gridRow(jstax - 1), 3)
 
                 ' The grid value is multiplied by the days in the month to give a monthly change.
                 ' A negative result is clipped to 0 below.
@@ -383,13 +383,13 @@ Partial Module InterPolation
         ' Nun werden aufgrund der Extrem-Angaben
         ' jeweils Tmin BZW Tmax verwendet
         Dim g As Short
-        Dim oldhx(12) As Single
+        Dim oldTti(12) As Single
 
         ' Temperatur
         If Ta_extr > 0 Then
             ' The previous temperatures are kept so that dew point is recomputed only for months
             ' whose value changed.
-            Array.Copy(tti, oldhx, 13)
+            Array.Copy(tti, oldTti, 13)
             ReadExtreme(2) ' temperature
 
             ' Ta_year 0 takes the whole ti10n pattern and 2 takes ti10x, including the annual
@@ -454,7 +454,7 @@ Partial Module InterPolation
             For g = 0 To 11
                 ' Unchanged months keep their earlier dew point, and the annual mean is still
                 ' rebuilt from all 12.
-                If (oldhx(g) <> tti(g)) Then tdi(g) = TdfRH(tti(g), rhi(g))
+                If (oldTti(g) <> tti(g)) Then tdi(g) = TdfRH(tti(g), rhi(g))
                 tdi(12) = tdi(12) + tdi(g)
             Next g
             tdi(12) = tdi(12) / 12

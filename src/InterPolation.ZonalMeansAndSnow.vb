@@ -13,7 +13,7 @@ Partial Module InterPolation
 		reader = FreeFile
 
 		Dim monthi, i, k, f, m As Short
-		Dim tempio As Single
+		Dim zonalValue As Single
 
         sdi(12) = 0
 
@@ -23,7 +23,7 @@ Partial Module InterPolation
                 For k = 0 To 30
                     Input(reader, f)
                     Input(reader, m)
-                    Input(reader, tempio)
+                    Input(reader, zonalValue)
                     ' Regions 102 and 104 have no rows of their own and take the rows of 101 and
                     ' 103.
                     If MNReg = 102 Then
@@ -32,12 +32,12 @@ Partial Module InterPolation
                             ' A latitude of exactly 0 counts as southern. Southern sites shift by
                             ' six months, so file month 8 lands in index 2 (8 + 6 = 14, minus 12).
                             If latitude > 0.0# Then
-                                sdi(monthi) = tempio
+                                sdi(monthi) = zonalValue
                                 sdi(12) = sdi(12) + sdi(monthi)
                             Else
                                 i = monthi + 6
                                 If i > 11 Then i = i - 12
-                                sdi(i) = tempio
+                                sdi(i) = zonalValue
                                 sdi(12) = sdi(12) + sdi(i)
                             End If
 
@@ -45,24 +45,24 @@ Partial Module InterPolation
                     ElseIf MNReg = 104 Then
                         If m = 103 Then
                             If latitude > 0.0# Then
-                                sdi(monthi) = tempio
+                                sdi(monthi) = zonalValue
                                 sdi(12) = sdi(12) + sdi(monthi)
                             Else
                                 i = monthi + 6
                                 If i > 11 Then i = i - 12
-                                sdi(i) = tempio
+                                sdi(i) = zonalValue
                                 sdi(12) = sdi(12) + sdi(i)
                             End If
                         End If
                     Else
                         If m = MNReg Then
                             If latitude > 0.0# Then
-                                sdi(monthi) = tempio
+                                sdi(monthi) = zonalValue
                                 sdi(12) = sdi(12) + sdi(monthi)
                             Else
                                 i = monthi + 6
                                 If i > 11 Then i = i - 12
-                                sdi(i) = tempio
+                                sdi(i) = zonalValue
                                 sdi(12) = sdi(12) + sdi(i)
                             End If
                         End If
@@ -108,7 +108,7 @@ Partial Module InterPolation
         reader = FreeFile
 
         Dim monthi, i, k, f, m As Short
-        Dim tempio As Single
+        Dim zonalValue As Single
 
         tdi(12) = 0.0#
 
@@ -118,11 +118,11 @@ Partial Module InterPolation
                 For k = 0 To 30
                     Input(reader, f)
                     Input(reader, m)
-                    Input(reader, tempio)
+                    Input(reader, zonalValue)
                     If MNReg = 102 Then
                         If m = 101 Then
                             If latitude > 0.0# Then
-                                tdi(monthi) = tempio
+                                tdi(monthi) = zonalValue
                                 ' Above 200 m the dew point drops 0.004 per metre, so 1200 m
                                 ' lowers it by 4.0. The cap is applied after this correction, so
                                 ' the result always stays at least 1 below tti.
@@ -134,7 +134,7 @@ Partial Module InterPolation
                             Else
                                 i = monthi + 6
                                 If i > 11 Then i = i - 12
-                                tdi(i) = tempio
+                                tdi(i) = zonalValue
                                 If altitude > 200.0# Then _
                                     tdi(i) = tdi(i) - ((altitude - 200.0!) * 0.004)
                                 If tdi(i) > tti(i) - 1.0! Then
@@ -146,7 +146,7 @@ Partial Module InterPolation
                     Else
                         If m = MNReg Then
                             If latitude > 0.0# Then
-                                tdi(monthi) = tempio
+                                tdi(monthi) = zonalValue
                                 If altitude > 200.0# Then _
                                     tdi(monthi) = tdi(monthi) - ((altitude - 200.0!) * 0.004)
                                 If tdi(monthi) > tti(monthi) - 1.0! Then _
@@ -155,7 +155,7 @@ Partial Module InterPolation
                             Else
                                 i = monthi + 6
                                 If i > 11 Then i = i - 12
-                                tdi(i) = tempio
+                                tdi(i) = zonalValue
                                 If altitude > 200.0# Then _
                                     tdi(i) = tdi(i) - ((altitude - 200.0!) * 0.004)
                                 If tdi(i) > tti(i) - 1.0! Then
@@ -199,7 +199,7 @@ Partial Module InterPolation
 
         Dim reader As Short
         Dim os As Single
-        Dim nulldieci(1092) As Short
+        Dim snowZoneRow(1092) As Short
 
         os = 0
 
@@ -222,11 +222,11 @@ Partial Module InterPolation
 
             If y > 689 Then y = 689
 
-            FileGet(reader, nulldieci, y)
+            FileGet(reader, snowZoneRow, y)
 
             FileClose(reader)
 
-            os = nulldieci(x)
+            os = snowZoneRow(x)
             ' Zone codes 1 to 3 map to 200, 400 and 500. Any other cell value is used as it is.
             Select Case os
                 Case 1.0#
