@@ -75,7 +75,6 @@ Partial Module InterPolation
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
             ' Read errors are not passed on, and the best record found so far is still loaded.
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
@@ -172,7 +171,6 @@ readradiation: 'Read solar radiation
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
             If TOPOstart1 > 0 Then FileGet(filenum, Array1, TOPOstart1)
             FileClose(filenum)
         End Try
@@ -378,14 +376,13 @@ AllDone:    'Read extreme for meteorological regions
                 Next i
             End If
         Catch ex As Exception
-            Dim Temp As String = ex.Message
             FileClose(filenum)
             For i = 0 To 11
                 ffi(i) = -999      'initial definition
             Next i
             ' After the months are set to -999, the error is rethrown as a plain Exception
             ' carrying only the message.
-            Throw New System.Exception(Temp)
+            Throw New System.Exception(ex.Message)
         End Try
     End Sub
 
@@ -422,12 +419,11 @@ AllDone:    'Read extreme for meteorological regions
                 Next i
             End If
         Catch ex As Exception
-            Dim Temp As String = ex.Message
             FileClose(filenum)
             For i = 0 To 11
                 rri(i) = -999       'initial definition
             Next i
-            Throw New System.Exception(Temp)
+            Throw New System.Exception(ex.Message)
         End Try
     End Sub
 
@@ -472,12 +468,11 @@ AllDone:    'Read extreme for meteorological regions
                 Next i
             End If
         Catch ex As Exception
-            Dim Temp As String = ex.Message
             FileClose(filenum)
             For i = 0 To 11
                 rdi(i) = -999       'initial definition
             Next i
-            Throw New System.Exception(Temp)
+            Throw New System.Exception(ex.Message)
         End Try
     End Sub
 

@@ -198,7 +198,6 @@ Partial Module InterPolation
             If dsum > 10 Then rdi(mona) = rdi(mona) + 1
             FileClose(nra)
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(nra)
             Throw New Exception(ex.Message)
         End Try

@@ -33,7 +33,6 @@ Partial Module InterPolation
             READcmdSTNU.ExecuteNonQuery()
             connectionSTNU.Close()
         Catch ex As Exception
-            Dim myerror As String = ex.Message
             Throw New Exception("-1")
         End Try
     End Sub
@@ -61,7 +60,6 @@ Partial Module InterPolation
             sqlResult = CShort(READcmdSTNU.ExecuteNonQuery())
             connectionSTNU.Close()
         Catch ex As Exception
-            Dim myerror As String = ex.Message
             connectionSTNU.Close()
             Throw New Exception("-1")
         End Try
@@ -253,7 +251,6 @@ Partial Module InterPolation
             End If
             FileClose(MyId)
         Catch exc As Exception
-            Dim myerror As String = exc.Message
             FileClose(MyId)
             Throw New Exception(exc.Message)
         End Try

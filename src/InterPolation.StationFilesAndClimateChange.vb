@@ -62,7 +62,6 @@ Partial Module InterPolation
             FileClose(Filenum)
 
         Catch e As Exception
-            Dim stest As String = e.Message
             FileClose(Filenum)
 
             ' Any read error is swallowed, and all stations are marked missing instead.
@@ -132,7 +131,6 @@ Partial Module InterPolation
             FileClose(Filenum)
 
         Catch e As Exception
-            Dim stest As String = e.Message
             FileClose(Filenum)
 
             For imon = 0 To 12
@@ -199,7 +197,6 @@ Partial Module InterPolation
 
 
         Catch e As Exception
-            Dim stest As String = e.Message
             FileClose(Filenum)
 
             For imon = 0 To 12
@@ -270,7 +267,7 @@ Partial Module InterPolation
 
         ' TT, Eingabewert fuer Abschaetzung der tdfRh fuer 2100 kalkulieren
         '-------------------------------------------------------------------------
-        Dim s2, sdum As String
+        Dim s2 As String
         Dim ftr As Single
         Dim Filenum, istax, jstax As Short
         Dim gridRow(359) As Single
@@ -307,11 +304,10 @@ Partial Module InterPolation
 
 
             Catch Except As Exception
-                sdum = Except.Message
                 FileClose(Filenum)
                 ' The file is closed first, and then the error is rethrown with only its message
                 ' text.
-                Throw New Exception(sdum)
+                Throw New Exception(Except.Message)
 
             End Try
 
@@ -363,9 +359,8 @@ Partial Module InterPolation
                 FileClose(Filenum)
 
             Catch Except As Exception
-                sdum = Except.Message
                 FileClose(Filenum)
-                Throw New Exception(sdum)
+                Throw New Exception(Except.Message)
 
             End Try
         Next cc_mon

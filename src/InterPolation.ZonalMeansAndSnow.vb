@@ -85,14 +85,12 @@ Partial Module InterPolation
 
             ' On any failure all 12 months become -999. Only the message is passed on to the
             ' caller.
-            Dim mesa As String
-            mesa = ex.Message
             FileClose(reader)
 
             For monthi = 0 To 11
                 sdi(monthi) = -999.0#
             Next monthi
-            Throw (New Exception(mesa))
+            Throw (New Exception(ex.Message))
 
         End Try
 	End Sub
@@ -182,14 +180,12 @@ Partial Module InterPolation
 
         Catch ex As Exception
 
-            Dim mesa As String
-            mesa = ex.Message
             FileClose(reader)
 
             For monthi = 0 To 11
                tdi(monthi) = -999.0#
             Next monthi
-            Throw (New Exception(mesa))
+            Throw (New Exception(ex.Message))
 
         End Try
 
