@@ -141,8 +141,8 @@ Partial Module InterPolation
 			'Radius for searching stations in first instance
 			searchleveldist = 200
 			'Region for selection of potential stations
-			slat = Fix(System.Math.Round(latitude - 2, 0))
-			nlat = Fix(System.Math.Round(latitude + 2, 0))
+			slat = System.Math.Round(latitude - 2, 0)
+			nlat = System.Math.Round(latitude + 2, 0)
 
 			If System.Math.Cos(latrad) > 0.01 Then
 				' The longitude half-width grows as 1 / cos(latitude) to cover a similar ground
@@ -154,8 +154,8 @@ Partial Module InterPolation
 				LonLimmit = 179
 			End If
 
-			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
-			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
+			wlon = System.Math.Round(longitude - LonLimmit, 0)
+			elon = System.Math.Round(longitude + LonLimmit, 0)
 			If elon > 180 Then elon = elon - 360
 			If wlon < -180 Then wlon = wlon + 360
 
@@ -179,8 +179,8 @@ Partial Module InterPolation
 block300:
 			'------------------------------------------------------------------------------------------
 			searchleveldist = 300
-			slat = Fix(System.Math.Round(latitude - 3, 0))
-			nlat = Fix(System.Math.Round(latitude + 3, 0))
+			slat = System.Math.Round(latitude - 3, 0)
+			nlat = System.Math.Round(latitude + 3, 0)
 
 			If System.Math.Cos(latrad) > 0.01 Then
 				LonLimmit = System.Math.Round(3 / System.Math.Cos(latrad), 0)
@@ -189,8 +189,8 @@ block300:
 				LonLimmit = 179
 			End If
 
-			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
-			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
+			wlon = System.Math.Round(longitude - LonLimmit, 0)
+			elon = System.Math.Round(longitude + LonLimmit, 0)
 			If elon > 180 Then elon = elon - 360
 			If wlon < -180 Then wlon = wlon + 360
 
@@ -208,8 +208,8 @@ block300:
 block500:
 			'------------------------------------------------------------------------------------------
 			searchleveldist = 500
-			slat = Fix(System.Math.Round(latitude - 5, 0))
-			nlat = Fix(System.Math.Round(latitude + 5, 0))
+			slat = System.Math.Round(latitude - 5, 0)
+			nlat = System.Math.Round(latitude + 5, 0)
 
 			If System.Math.Cos(latrad) > 0.01 Then
 				LonLimmit = System.Math.Round(5 / System.Math.Cos(latrad), 0)
@@ -218,8 +218,8 @@ block500:
 				LonLimmit = 179
 			End If
 
-			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
-			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
+			wlon = System.Math.Round(longitude - LonLimmit, 0)
+			elon = System.Math.Round(longitude + LonLimmit, 0)
 			If elon > 180 Then elon = elon - 360
 			If wlon < -180 Then wlon = wlon + 360
 
@@ -237,8 +237,8 @@ block500:
 block1000:
 			'------------------------------------------------------------------------------------------
 			searchleveldist = 1000
-			slat = Fix(System.Math.Round(latitude - 10, 0))
-			nlat = Fix(System.Math.Round(latitude + 10, 0))
+			slat = System.Math.Round(latitude - 10, 0)
+			nlat = System.Math.Round(latitude + 10, 0)
 
 			If System.Math.Cos(latrad) > 0.01 Then
 				LonLimmit = System.Math.Round(10 / System.Math.Cos(latrad), 0)
@@ -247,8 +247,8 @@ block1000:
 				LonLimmit = 179
 			End If
 
-			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
-			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
+			wlon = System.Math.Round(longitude - LonLimmit, 0)
+			elon = System.Math.Round(longitude + LonLimmit, 0)
 			If elon > 180 Then elon = elon - 360
 			If wlon < -180 Then wlon = wlon + 360
 
@@ -266,8 +266,8 @@ block1000:
 block2000:
 			'------------------------------------------------------------------------------------------
 			searchleveldist = 2000
-			slat = Fix(System.Math.Round(latitude - 20, 0))
-			nlat = Fix(System.Math.Round(latitude + 20, 0))
+			slat = System.Math.Round(latitude - 20, 0)
+			nlat = System.Math.Round(latitude + 20, 0)
 
 			If System.Math.Cos(latrad) > 0.01 Then
 				LonLimmit = System.Math.Round(20 / System.Math.Cos(latrad), 0)
@@ -276,8 +276,8 @@ block2000:
 				LonLimmit = 179
 			End If
 
-			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
-			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
+			wlon = System.Math.Round(longitude - LonLimmit, 0)
+			elon = System.Math.Round(longitude + LonLimmit, 0)
 			If elon > 180 Then elon = elon - 360
 			If wlon < -180 Then wlon = wlon + 360
 
@@ -295,8 +295,8 @@ block2000:
 block3000:
 			'------------------------------------------------------------------------------------------
 			searchleveldist = 3000
-			slat = Fix(System.Math.Round(latitude - 30, 0))
-			nlat = Fix(System.Math.Round(latitude + 30, 0))
+			slat = System.Math.Round(latitude - 30, 0)
+			nlat = System.Math.Round(latitude + 30, 0)
 
 			If System.Math.Cos(latrad) > 0.01 Then
 				LonLimmit = System.Math.Round(30 / System.Math.Cos(latrad), 0)
@@ -305,8 +305,8 @@ block3000:
 				LonLimmit = 179
 			End If
 
-			wlon = Fix(System.Math.Round(longitude - LonLimmit, 0))
-			elon = Fix(System.Math.Round(longitude + LonLimmit, 0))
+			wlon = System.Math.Round(longitude - LonLimmit, 0)
+			elon = System.Math.Round(longitude + LonLimmit, 0)
 			If elon > 180 Then elon = elon - 360
 			If wlon < -180 Then wlon = wlon + 360
 

@@ -69,8 +69,8 @@ Partial Module InterPolation
             ' Each search step pairs a distance limit in km with a degree box. Here it is 200 km
             ' with ±2°.
             d_max = 200
-            ind1 = CShort(Fix(System.Math.Round(latitude - 2, 0)))
-            j2 = CShort(Fix(System.Math.Round(latitude + 2, 0)))
+            ind1 = CShort(System.Math.Round(latitude - 2, 0))
+            j2 = CShort(System.Math.Round(latitude + 2, 0))
 
             ' The longitude half-width is scaled by 1/cos(latitude) so the box covers about the
             ' same ground width as the latitude band. At 60° it is 2/0.5 = 4 degrees. Near the
@@ -82,8 +82,8 @@ Partial Module InterPolation
                 larad = 180 - 1
             End If
 
-            j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
-            z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
+            j1 = CShort(System.Math.Round(longitude - larad, 0))
+            z = CShort(System.Math.Round(longitude + larad, 0))
 
             ' Wraps the east and west edges. For longitude 178 and larad 4, z = 182 becomes -178 and
             ' j1 = 174; for longitude -178, j1 = -182 becomes 178.
@@ -120,8 +120,8 @@ Partial Module InterPolation
 l_111:
 
             d_max = 300
-            ind1 = CShort(Fix(System.Math.Round(latitude - 3, 0)))
-            j2 = CShort(Fix(System.Math.Round(latitude + 3, 0)))
+            ind1 = CShort(System.Math.Round(latitude - 3, 0))
+            j2 = CShort(System.Math.Round(latitude + 3, 0))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
                 larad = CSng(System.Math.Round(3 / System.Math.Cos(CDbl(latrad)), 0))
@@ -130,8 +130,8 @@ l_111:
                 larad = 180 - 1
             End If
 
-            j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
-            z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
+            j1 = CShort(System.Math.Round(longitude - larad, 0))
+            z = CShort(System.Math.Round(longitude + larad, 0))
 
             If (z > 180) Then z = z - 360
             If (j1 < -180) Then j1 = j1 + 360
@@ -159,8 +159,8 @@ l_111:
 l_112:
 
             d_max = 500
-            ind1 = CShort(Fix(System.Math.Round(latitude - 5, 0)))
-            j2 = CShort(Fix(System.Math.Round(latitude + 5, 0)))
+            ind1 = CShort(System.Math.Round(latitude - 5, 0))
+            j2 = CShort(System.Math.Round(latitude + 5, 0))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
                 larad = CSng(System.Math.Round(5 / System.Math.Cos(CDbl(latrad)), 0))
@@ -169,8 +169,8 @@ l_112:
                 larad = 180 - 1
             End If
 
-            j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
-            z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
+            j1 = CShort(System.Math.Round(longitude - larad, 0))
+            z = CShort(System.Math.Round(longitude + larad, 0))
 
             If (z > 180) Then z = z - 360
             If (j1 < -180) Then j1 = j1 + 360
@@ -196,8 +196,8 @@ l_112:
 l_113:
 
             d_max = 1000
-            ind1 = CShort(Fix(System.Math.Round(latitude - 10, 0)))
-            j2 = CShort(Fix(System.Math.Round(latitude + 10, 0)))
+            ind1 = CShort(System.Math.Round(latitude - 10, 0))
+            j2 = CShort(System.Math.Round(latitude + 10, 0))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
                 larad = CSng(System.Math.Round(10 / System.Math.Cos(CDbl(latrad)), 0))
@@ -206,8 +206,8 @@ l_113:
                 larad = 180 - 1
             End If
 
-            j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
-            z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
+            j1 = CShort(System.Math.Round(longitude - larad, 0))
+            z = CShort(System.Math.Round(longitude + larad, 0))
 
             If (z > 180) Then z = z - 360
             If (j1 < -180) Then j1 = j1 + 360
@@ -235,8 +235,8 @@ l_114:
 
 
             d_max = 2000
-            ind1 = CShort(Fix(System.Math.Round(latitude - 20, 0)))
-            j2 = CShort(Fix(System.Math.Round(latitude + 20, 0)))
+            ind1 = CShort(System.Math.Round(latitude - 20, 0))
+            j2 = CShort(System.Math.Round(latitude + 20, 0))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
                 larad = CSng(System.Math.Round(20 / System.Math.Cos(CDbl(latrad)), 0))
@@ -245,8 +245,8 @@ l_114:
                 larad = 180 - 1
             End If
 
-            j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
-            z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
+            j1 = CShort(System.Math.Round(longitude - larad, 0))
+            z = CShort(System.Math.Round(longitude + larad, 0))
 
             If (z > 180) Then z = z - 360
             If (j1 < -180) Then j1 = j1 + 360
@@ -273,8 +273,8 @@ l_114:
 l_115:
 
             d_max = 3000
-            ind1 = CShort(Fix(System.Math.Round(latitude - 30, 0)))
-            j2 = CShort(Fix(System.Math.Round(latitude + 30, 0)))
+            ind1 = CShort(System.Math.Round(latitude - 30, 0))
+            j2 = CShort(System.Math.Round(latitude + 30, 0))
 
             If System.Math.Cos(CDbl(latrad)) > 0.01 Then
                 larad = CSng(System.Math.Round(30 / System.Math.Cos(CDbl(latrad)), 0))
@@ -283,8 +283,8 @@ l_115:
                 larad = 180 - 1
             End If
 
-            j1 = CShort(Fix(System.Math.Round(longitude - larad, 0)))
-            z = CShort(Fix(System.Math.Round(longitude + larad, 0)))
+            j1 = CShort(System.Math.Round(longitude - larad, 0))
+            z = CShort(System.Math.Round(longitude + larad, 0))
 
             If (z > 180) Then z = z - 360
             If (j1 < -180) Then j1 = j1 + 360

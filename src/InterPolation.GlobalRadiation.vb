@@ -97,8 +97,8 @@ Partial Module InterPolation
 
             ' dist_limit is both the acceptance radius and the normaliser of the distance weights.
             dist_limit = 200
-            irow = Fix(System.Math.Round(latitude - 2, 0))
-            colk = Fix(System.Math.Round(latitude + 2, 0))
+            irow = System.Math.Round(latitude - 2, 0)
+            colk = System.Math.Round(latitude + 2, 0)
             If System.Math.Cos(latrad) > 0.01 Then
                 ' The longitude half-width is scaled by 1/cos(lat) so the box spans a similar
                 ' east-west ground distance. At 60 degrees, 2/0.5 gives 4 degrees. Near the poles,
@@ -108,8 +108,8 @@ Partial Module InterPolation
             Else
                 lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
-            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
+            icol = System.Math.Round(longitude - lonHalfWidth, 0)
+            rown = System.Math.Round(longitude + lonHalfWidth, 0)
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -139,16 +139,16 @@ Partial Module InterPolation
 
 100:
             dist_limit = 300
-            irow = Fix(System.Math.Round(latitude - 3, 0))
-            colk = Fix(System.Math.Round(latitude + 3, 0))
+            irow = System.Math.Round(latitude - 3, 0)
+            colk = System.Math.Round(latitude + 3, 0)
             If System.Math.Cos(latrad) > 0.01 Then
                 lonHalfWidth = System.Math.Round(3.0 / System.Math.Cos(latrad), 0)
                 If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
                 lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
-            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
+            icol = System.Math.Round(longitude - lonHalfWidth, 0)
+            rown = System.Math.Round(longitude + lonHalfWidth, 0)
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -169,16 +169,16 @@ Partial Module InterPolation
 
 200:
             dist_limit = 500
-            irow = Fix(System.Math.Round(latitude - 5, 0))
-            colk = Fix(System.Math.Round(latitude + 5, 0))
+            irow = System.Math.Round(latitude - 5, 0)
+            colk = System.Math.Round(latitude + 5, 0)
             If System.Math.Cos(latrad) > 0.01 Then
                 lonHalfWidth = System.Math.Round(5.0 / System.Math.Cos(latrad), 0)
                 If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
                 lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
-            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
+            icol = System.Math.Round(longitude - lonHalfWidth, 0)
+            rown = System.Math.Round(longitude + lonHalfWidth, 0)
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -198,16 +198,16 @@ Partial Module InterPolation
             End If
 210:
             dist_limit = 1000
-            irow = Fix(System.Math.Round(latitude - 10, 0))
-            colk = Fix(System.Math.Round(latitude + 10, 0))
+            irow = System.Math.Round(latitude - 10, 0)
+            colk = System.Math.Round(latitude + 10, 0)
             If System.Math.Cos(latrad) > 0.01 Then
                 lonHalfWidth = System.Math.Round(10.0 / System.Math.Cos(latrad), 0)
                 If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
                 lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
-            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
+            icol = System.Math.Round(longitude - lonHalfWidth, 0)
+            rown = System.Math.Round(longitude + lonHalfWidth, 0)
             If rown > 180 Then
                 rown = rown - 360
             End If
@@ -227,16 +227,16 @@ Partial Module InterPolation
             End If
 215:
             dist_limit = 2000
-            irow = Fix(System.Math.Round(latitude - 20, 0))
-            colk = Fix(System.Math.Round(latitude + 20, 0))
+            irow = System.Math.Round(latitude - 20, 0)
+            colk = System.Math.Round(latitude + 20, 0)
             If System.Math.Cos(latrad) > 0.01 Then
                 lonHalfWidth = System.Math.Round(20.0 / System.Math.Cos(latrad), 0)
                 If lonHalfWidth > 179 Then lonHalfWidth = 179
             Else
                 lonHalfWidth = 179
             End If
-            icol = Fix(System.Math.Round(longitude - lonHalfWidth, 0))
-            rown = Fix(System.Math.Round(longitude + lonHalfWidth, 0))
+            icol = System.Math.Round(longitude - lonHalfWidth, 0)
+            rown = System.Math.Round(longitude + lonHalfWidth, 0)
             If rown > 180 Then
                 rown = rown - 360
             End If

@@ -65,8 +65,8 @@ Partial Module InterPolation
 
       dist_alt = 200
 
-      latmin = Fix(Round(latitude - 2, 0))
-      latmax = Fix(Round(latitude + 2, 0))
+      latmin = Round(latitude - 2, 0)
+      latmax = Round(latitude + 2, 0)
 
       If Cos(latrad) > 0.01 Then
         ' The longitude half-width grows with 1 / cos(latitude) to span a similar east-west
@@ -78,8 +78,8 @@ Partial Module InterPolation
         faktor_lon = 179
       End If
 
-      lonmin = Fix(Round(longitude - faktor_lon, 0))
-      lonmax = Fix(Round(longitude + faktor_lon, 0))
+      lonmin = Round(longitude - faktor_lon, 0)
+      lonmax = Round(longitude + faktor_lon, 0)
       If lonmax > 180 Then lonmax = lonmax - 360
       If lonmin < -180 Then lonmin = lonmin + 360
 
@@ -102,8 +102,8 @@ Partial Module InterPolation
         If ADResult.Length > 10 Then GoTo dist50
         dist_alt = 300
         'Construction of a search area
-        latmin = Fix(Round(latitude - 3, 0))
-        latmax = Fix(Round(latitude + 3, 0))
+        latmin = Round(latitude - 3, 0)
+        latmax = Round(latitude + 3, 0)
 
         If Cos(latrad) > 0.01 Then
           faktor_lon = Round((3 / Cos(latrad)), 0)
@@ -112,8 +112,8 @@ Partial Module InterPolation
           faktor_lon = 179
         End If
 
-        lonmin = Fix(Round(longitude - faktor_lon, 0))
-        lonmax = Fix(Round(longitude + faktor_lon, 0))
+        lonmin = Round(longitude - faktor_lon, 0)
+        lonmax = Round(longitude + faktor_lon, 0)
         If lonmax > 180 Then lonmax = lonmax - 360
         If lonmin < -180 Then lonmin = lonmin + 360
 
@@ -133,8 +133,8 @@ Partial Module InterPolation
 adr5:
       dist_alt = 500
       'Construction of a search area
-      latmin = Fix(Round(latitude - 5, 0))
-      latmax = Fix(Round(latitude + 5, 0))
+      latmin = Round(latitude - 5, 0)
+      latmax = Round(latitude + 5, 0)
 
       If Cos(latrad) > 0.01 Then
         faktor_lon = Round((5 / Cos(latrad)), 0)
@@ -143,8 +143,8 @@ adr5:
         faktor_lon = 179
       End If
 
-      lonmin = Fix(Round(longitude - faktor_lon, 0))
-      lonmax = Fix(Round(longitude + faktor_lon, 0))
+      lonmin = Round(longitude - faktor_lon, 0)
+      lonmax = Round(longitude + faktor_lon, 0)
       If lonmax > 180 Then lonmax = lonmax - 360
       If lonmin < -180 Then lonmin = lonmin + 360
 
@@ -161,8 +161,8 @@ adr5:
 adr10:
       dist_alt = 1000
       'Construction of a search area
-      latmin = Fix(Round(latitude - 10, 0))
-      latmax = Fix(Round(latitude + 10, 0))
+      latmin = Round(latitude - 10, 0)
+      latmax = Round(latitude + 10, 0)
 
       If Cos(latrad) > 0.01 Then
         faktor_lon = Round((10 / Cos(latrad)), 0)
@@ -171,8 +171,8 @@ adr10:
         faktor_lon = 179
       End If
 
-      lonmin = Fix(Round(longitude - faktor_lon, 0))
-      lonmax = Fix(Round(longitude + faktor_lon, 0))
+      lonmin = Round(longitude - faktor_lon, 0)
+      lonmax = Round(longitude + faktor_lon, 0)
       If lonmax > 180 Then lonmax = lonmax - 360
       If lonmin < -180 Then lonmin = lonmin + 360
 
@@ -190,8 +190,8 @@ adr10:
 adr20:
       dist_alt = 2000
       'Construction of a search area
-      latmin = Fix(Round(latitude - 20, 0))
-      latmax = Fix(Round(latitude + 20, 0))
+      latmin = Round(latitude - 20, 0)
+      latmax = Round(latitude + 20, 0)
 
       If Cos(latrad) > 0.01 Then
         faktor_lon = Round((20 / Cos(latrad)), 0)
@@ -200,8 +200,8 @@ adr20:
         faktor_lon = 179
       End If
 
-      lonmin = Fix(Round(longitude - faktor_lon, 0))
-      lonmax = Fix(Round(longitude + faktor_lon, 0))
+      lonmin = Round(longitude - faktor_lon, 0)
+      lonmax = Round(longitude + faktor_lon, 0)
       If lonmax > 180 Then lonmax = lonmax - 360
       If lonmin < -180 Then lonmin = lonmin + 360
 

@@ -109,8 +109,8 @@ Partial Module InterPolation
             searchRadius = 200
             ' Each stage pairs a radius in searchRadius with a lat/lon box around the site; the box
             ' only preselects rows, and the distance test below decides.
-            lato = CShort(Fix(Round(globaldefinitions.latitude - 2, 0)))
-            latd = CShort(Fix(Round(globaldefinitions.latitude + 2, 0)))
+            lato = CShort(Round(globaldefinitions.latitude - 2, 0))
+            latd = CShort(Round(globaldefinitions.latitude + 2, 0))
             ' The longitude half-width grows with 1/cos(latitude) to cover about the same ground
             ' width, e.g. 2 / cos(60°) = 4 degrees. Near the poles it is capped at 179 degrees.
             If Cos(globaldefinitions.latrad) > 0.01 Then
@@ -121,8 +121,8 @@ Partial Module InterPolation
             Else
                 lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
+            lono = CShort(Round(globaldefinitions.longitude - lonHalfWidth, 0))
+            lond = CShort(Round(globaldefinitions.longitude + lonHalfWidth, 0))
             ' Edges past ±180 are wrapped, e.g. 178 + 4 = 182 becomes -178 and -178 - 4 = -182
             ' becomes 178.
             If lond > 180 Then
@@ -148,8 +148,8 @@ Partial Module InterPolation
                     GoTo 40
                 End If
                 searchRadius = 300
-                lato = CShort(Fix(Round(globaldefinitions.latitude - 3, 0)))
-                latd = CShort(Fix(Round(globaldefinitions.latitude + 3, 0)))
+                lato = CShort(Round(globaldefinitions.latitude - 3, 0))
+                latd = CShort(Round(globaldefinitions.latitude + 3, 0))
                 If Cos(globaldefinitions.latrad) > 0.01 Then
                     lonHalfWidth = CSng(Round(3 / Cos(globaldefinitions.latrad), 0))
                     If lonHalfWidth > 179 Then
@@ -158,8 +158,8 @@ Partial Module InterPolation
                 Else
                     lonHalfWidth = 179
                 End If
-                lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
-                lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
+                lono = CShort(Round(globaldefinitions.longitude - lonHalfWidth, 0))
+                lond = CShort(Round(globaldefinitions.longitude + lonHalfWidth, 0))
                 If lond > 180 Then
                     lond = lond - 360
                 End If
@@ -180,8 +180,8 @@ Partial Module InterPolation
             End If
 24:         searchRadius = 500
             ' 500 km stage; the 1000, 2000 and 3000 stages below follow the same pattern.
-            lato = CShort(Fix(Round(globaldefinitions.latitude - 5, 0)))
-            latd = CShort(Fix(Round(globaldefinitions.latitude + 5, 0)))
+            lato = CShort(Round(globaldefinitions.latitude - 5, 0))
+            latd = CShort(Round(globaldefinitions.latitude + 5, 0))
             If Cos(globaldefinitions.latrad) > 0.01 Then
                 lonHalfWidth = CSng(Round(5 / Cos(globaldefinitions.latrad), 0))
                 If lonHalfWidth > 179 Then
@@ -190,8 +190,8 @@ Partial Module InterPolation
             Else
                 lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
+            lono = CShort(Round(globaldefinitions.longitude - lonHalfWidth, 0))
+            lond = CShort(Round(globaldefinitions.longitude + lonHalfWidth, 0))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -210,8 +210,8 @@ Partial Module InterPolation
                 GoTo 40
             End If
 25:         searchRadius = 1000
-            lato = CShort(Fix(Round(globaldefinitions.latitude - 10, 0)))
-            latd = CShort(Fix(Round(globaldefinitions.latitude + 10, 0)))
+            lato = CShort(Round(globaldefinitions.latitude - 10, 0))
+            latd = CShort(Round(globaldefinitions.latitude + 10, 0))
             If Cos(globaldefinitions.latrad) > 0.01 Then
                 lonHalfWidth = CSng(Round(10 / Cos(globaldefinitions.latrad), 0))
                 If lonHalfWidth > 179 Then
@@ -220,8 +220,8 @@ Partial Module InterPolation
             Else
                 lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
+            lono = CShort(Round(globaldefinitions.longitude - lonHalfWidth, 0))
+            lond = CShort(Round(globaldefinitions.longitude + lonHalfWidth, 0))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -241,8 +241,8 @@ Partial Module InterPolation
                 GoTo 40
             End If
 26:         searchRadius = 2000
-            lato = CShort(Fix(Round(globaldefinitions.latitude - 20, 0)))
-            latd = CShort(Fix(Round(globaldefinitions.latitude + 20, 0)))
+            lato = CShort(Round(globaldefinitions.latitude - 20, 0))
+            latd = CShort(Round(globaldefinitions.latitude + 20, 0))
             If Cos(globaldefinitions.latrad) > 0.01 Then
                 lonHalfWidth = CSng(Round(20 / Cos(globaldefinitions.latrad), 0))
                 If lonHalfWidth > 179 Then
@@ -251,8 +251,8 @@ Partial Module InterPolation
             Else
                 lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
+            lono = CShort(Round(globaldefinitions.longitude - lonHalfWidth, 0))
+            lond = CShort(Round(globaldefinitions.longitude + lonHalfWidth, 0))
             If lond > 180 Then
                 lond = lond - 360
             End If
@@ -271,8 +271,8 @@ Partial Module InterPolation
                 GoTo 40
             End If
 27:         searchRadius = 3000
-            lato = CShort(Fix(Round(globaldefinitions.latitude - 30, 0)))
-            latd = CShort(Fix(Round(globaldefinitions.latitude + 30, 0)))
+            lato = CShort(Round(globaldefinitions.latitude - 30, 0))
+            latd = CShort(Round(globaldefinitions.latitude + 30, 0))
             If Cos(globaldefinitions.latrad) > 0.01 Then
                 lonHalfWidth = CSng(Round(30 / Cos(globaldefinitions.latrad), 0))
                 If lonHalfWidth > 179 Then
@@ -281,8 +281,8 @@ Partial Module InterPolation
             Else
                 lonHalfWidth = 179
             End If
-            lono = CShort(Fix(Round(globaldefinitions.longitude - lonHalfWidth, 0)))
-            lond = CShort(Fix(Round(globaldefinitions.longitude + lonHalfWidth, 0)))
+            lono = CShort(Round(globaldefinitions.longitude - lonHalfWidth, 0))
+            lond = CShort(Round(globaldefinitions.longitude + lonHalfWidth, 0))
             If lond > 180 Then
                 lond = lond - 360
             End If

@@ -97,8 +97,8 @@ Partial Module InterPolation
             '
             '    Find the stations within a certain radly from actual position
             '
-            bred1 = Fix(Math.Round(latitude - 2, 0))
-            bred2 = Fix(Math.Round(latitude + 2, 0))
+            bred1 = Math.Round(latitude - 2, 0)
+            bred2 = Math.Round(latitude + 2, 0)
             ' A degree of longitude shrinks with cos(latitude), so the longitude half-width is
             ' widened by 1/cos. At 60° latitude cos is 0.5, so 2° becomes 4°. Near the poles the
             ' guard avoids dividing by almost zero and the width is capped at 179°.
@@ -108,8 +108,8 @@ Partial Module InterPolation
             Else
                 rim = 179
             End If
-            lon1 = Fix(Math.Round(longitude - rim, 0))
-            lon2 = Fix(Math.Round(longitude + rim, 0))
+            lon1 = Math.Round(longitude - rim, 0)
+            lon2 = Math.Round(longitude + rim, 0)
             If lon2 > 180 Then lon2 = lon2 - 360
             If lon1 < -180 Then lon1 = lon1 + 360
 
@@ -136,16 +136,16 @@ Radius300:
             '
             '    Find the stations within a certain radly from actual position
             '
-            bred1 = Fix(Math.Round(latitude - 3, 0))
-            bred2 = Fix(Math.Round(latitude + 3, 0))
+            bred1 = Math.Round(latitude - 3, 0)
+            bred2 = Math.Round(latitude + 3, 0)
             If Math.Cos(latrad) > 0.01 Then
                 rim = Math.Round(3 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
             End If
-            lon1 = Fix(Math.Round(longitude - rim, 0))
-            lon2 = Fix(Math.Round(longitude + rim, 0))
+            lon1 = Math.Round(longitude - rim, 0)
+            lon2 = Math.Round(longitude + rim, 0)
             If lon2 > 180 Then lon2 = lon2 - 360
             If lon1 < -180 Then lon1 = lon1 + 360
 
@@ -167,16 +167,16 @@ Stage1:
             '
             '    Find the stations within a certain radly from actual position
             '
-            bred1 = Fix(Math.Round(latitude - 5, 0))
-            bred2 = Fix(Math.Round(latitude + 5, 0))
+            bred1 = Math.Round(latitude - 5, 0)
+            bred2 = Math.Round(latitude + 5, 0)
             If Math.Cos(latrad) > 0.01 Then
                 rim = Math.Round(5 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
             End If
-            lon1 = Fix(Math.Round(longitude - rim, 0))
-            lon2 = Fix(Math.Round(longitude + rim, 0))
+            lon1 = Math.Round(longitude - rim, 0)
+            lon2 = Math.Round(longitude + rim, 0)
             If lon2 > 180 Then lon2 = lon2 - 360
             If lon1 < -180 Then lon1 = lon1 + 360
 
@@ -198,16 +198,16 @@ Radius1000:
             '
             '    Find the stations within a certain radly from actual position
             '
-            bred1 = Fix(Math.Round(latitude - 10, 0))
-            bred2 = Fix(Math.Round(latitude + 10, 0))
+            bred1 = Math.Round(latitude - 10, 0)
+            bred2 = Math.Round(latitude + 10, 0)
             If Math.Cos(latrad) > 0.01 Then
                 rim = Math.Round(10 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
             End If
-            lon1 = Fix(Math.Round(longitude - rim, 0))
-            lon2 = Fix(Math.Round(longitude + rim, 0))
+            lon1 = Math.Round(longitude - rim, 0)
+            lon2 = Math.Round(longitude + rim, 0)
             If lon2 > 180 Then lon2 = lon2 - 360
             If lon1 < -180 Then lon1 = lon1 + 360
 
@@ -229,16 +229,16 @@ Radius2000:
             '
             '    Find the stations within a certain radly from actual position
             '
-            bred1 = Fix(Math.Round(latitude - 20, 0))
-            bred2 = Fix(Math.Round(latitude + 20, 0))
+            bred1 = Math.Round(latitude - 20, 0)
+            bred2 = Math.Round(latitude + 20, 0)
             If Math.Cos(latrad) > 0.01 Then
                 rim = Math.Round(20 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
             End If
-            lon1 = Fix(Math.Round(longitude - rim, 0))
-            lon2 = Fix(Math.Round(longitude + rim, 0))
+            lon1 = Math.Round(longitude - rim, 0)
+            lon2 = Math.Round(longitude + rim, 0)
             If lon2 > 180 Then lon2 = lon2 - 360
             If lon1 < -180 Then lon1 = lon1 + 360
 
@@ -259,16 +259,16 @@ Radius3000:
             '
             '    Find the stations within a certain radly from actual position
             '
-            bred1 = Fix(Math.Round(latitude - 30, 0))
-            bred2 = Fix(Math.Round(latitude + 30, 0))
+            bred1 = Math.Round(latitude - 30, 0)
+            bred2 = Math.Round(latitude + 30, 0)
             If Math.Cos(latrad) > 0.01 Then
                 rim = Math.Round(30 / Math.Cos(latrad), 0)
                 If rim > 179 Then rim = 179
             Else
                 rim = 179
             End If
-            lon1 = Fix(Math.Round(longitude - rim, 0))
-            lon2 = Fix(Math.Round(longitude + rim, 0))
+            lon1 = Math.Round(longitude - rim, 0)
+            lon2 = Math.Round(longitude + rim, 0)
             If lon2 > 180 Then lon2 = lon2 - 360
             If lon1 < -180 Then lon1 = lon1 + 360
 

@@ -84,8 +84,8 @@ Partial Module InterPolation
             ' rely on its exact values.
             rad1 = 200
 
-            latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 2, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 2, 0)))
+            latx0 = CShort(Math.Round(globaldefinitions.latitude - 2, 0))
+            latx = CShort(Math.Round(globaldefinitions.latitude + 2, 0))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
                 ' Longitude half-width grows as 1/cos(latitude), so boxes keep roughly the same
@@ -96,8 +96,8 @@ Partial Module InterPolation
             Else
                 o = 179
             End If
-            lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
-            lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
+            lonx0 = CShort(Math.Round(globaldefinitions.longitude - o, 0))
+            lonx = CShort(Math.Round(globaldefinitions.longitude + o, 0))
 
             ' When the box crosses 180 degrees, the upper or lower bound wraps and the filter needs
             ' OR instead of AND.
@@ -121,8 +121,8 @@ Partial Module InterPolation
             If rows.Length > 10 Then GoTo kundi
 l0:         rad1 = 300
 
-            latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 3, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 3, 0)))
+            latx0 = CShort(Math.Round(globaldefinitions.latitude - 3, 0))
+            latx = CShort(Math.Round(globaldefinitions.latitude + 3, 0))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
                 o = Math.Round((3 / Math.Cos(globaldefinitions.latrad)), 0)
@@ -130,8 +130,8 @@ l0:         rad1 = 300
             Else
                 o = 179
             End If
-            lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
-            lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
+            lonx0 = CShort(Math.Round(globaldefinitions.longitude - o, 0))
+            lonx = CShort(Math.Round(globaldefinitions.longitude + o, 0))
 
             If lonx > 180 Then lonx = lonx - 360
             If lonx0 < -180 Then lonx0 = lonx0 + 360
@@ -149,8 +149,8 @@ l0:         rad1 = 300
             If rows.Length > 10 Then GoTo kundi
 l1:         rad1 = 500
 
-            latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 5, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 5, 0)))
+            latx0 = CShort(Math.Round(globaldefinitions.latitude - 5, 0))
+            latx = CShort(Math.Round(globaldefinitions.latitude + 5, 0))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
                 o = Math.Round((5 / Math.Cos(globaldefinitions.latrad)), 0)
@@ -158,8 +158,8 @@ l1:         rad1 = 500
             Else
                 o = 179
             End If
-            lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
-            lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
+            lonx0 = CShort(Math.Round(globaldefinitions.longitude - o, 0))
+            lonx = CShort(Math.Round(globaldefinitions.longitude + o, 0))
 
             If lonx > 180 Then lonx = lonx - 360
             If lonx0 < -180 Then lonx0 = lonx0 + 360
@@ -176,8 +176,8 @@ l1:         rad1 = 500
             rows = mdsunshine.Select(kaand1, kaand2, DataViewRowState.CurrentRows)
             If rows.Length > 10 Then GoTo kundi
 l2:         rad1 = 1000
-            latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 10, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 10, 0)))
+            latx0 = CShort(Math.Round(globaldefinitions.latitude - 10, 0))
+            latx = CShort(Math.Round(globaldefinitions.latitude + 10, 0))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
                 o = Math.Round((10 / Math.Cos(globaldefinitions.latrad)), 0)
@@ -185,8 +185,8 @@ l2:         rad1 = 1000
             Else
                 o = 179
             End If
-            lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
-            lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
+            lonx0 = CShort(Math.Round(globaldefinitions.longitude - o, 0))
+            lonx = CShort(Math.Round(globaldefinitions.longitude + o, 0))
 
             If lonx > 180 Then lonx = lonx - 360
             If lonx0 < -180 Then lonx0 = lonx0 + 360
@@ -205,8 +205,8 @@ l2:         rad1 = 1000
 
 l3:         rad1 = 2000
 
-            latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 20, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 20, 0)))
+            latx0 = CShort(Math.Round(globaldefinitions.latitude - 20, 0))
+            latx = CShort(Math.Round(globaldefinitions.latitude + 20, 0))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
                 o = Math.Round((20 / Math.Cos(globaldefinitions.latrad)), 0)
@@ -214,8 +214,8 @@ l3:         rad1 = 2000
             Else
                 o = 179
             End If
-            lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
-            lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
+            lonx0 = CShort(Math.Round(globaldefinitions.longitude - o, 0))
+            lonx = CShort(Math.Round(globaldefinitions.longitude + o, 0))
 
             If lonx > 180 Then lonx = lonx - 360
             If lonx0 < -180 Then lonx0 = lonx0 + 360
@@ -234,8 +234,8 @@ l3:         rad1 = 2000
 
 l4:         rad1 = 3000
 
-            latx0 = CShort(Fix(Math.Round(globaldefinitions.latitude - 30, 0)))
-            latx = CShort(Fix(Math.Round(globaldefinitions.latitude + 30, 0)))
+            latx0 = CShort(Math.Round(globaldefinitions.latitude - 30, 0))
+            latx = CShort(Math.Round(globaldefinitions.latitude + 30, 0))
 
             If Math.Cos(globaldefinitions.latrad) > 0.01 Then
                 o = Math.Round((30 / Math.Cos(globaldefinitions.latrad)), 0)
@@ -243,8 +243,8 @@ l4:         rad1 = 3000
             Else
                 o = 179
             End If
-            lonx0 = CShort(Fix(Math.Round(globaldefinitions.longitude - o, 0)))
-            lonx = CShort(Fix(Math.Round(globaldefinitions.longitude + o, 0)))
+            lonx0 = CShort(Math.Round(globaldefinitions.longitude - o, 0))
+            lonx = CShort(Math.Round(globaldefinitions.longitude + o, 0))
 
             If lonx > 180 Then lonx = lonx - 360
             If lonx0 < -180 Then lonx0 = lonx0 + 360

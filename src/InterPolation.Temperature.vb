@@ -286,8 +286,8 @@ Rep1:
             ' 1/cos(latitude) to cover a similar east-west distance. At 60 degrees this gives 4
             ' degrees. It is capped at 179 so the box cannot wrap onto itself, and 179 is also
             ' used near the poles where the cosine is 0.01 or less.
-            SouthLat = CShort(Fix(Round(latitude - 2, 0)))
-            NorthLat = CShort(Fix(Round(latitude + 2, 0)))
+            SouthLat = CShort(Round(latitude - 2, 0))
+            NorthLat = CShort(Round(latitude + 2, 0))
 
             If (Cos(latrad) > 0.01) Then
                 lonHalfWidth = Round(2 / Cos(latrad), 0)
@@ -298,8 +298,8 @@ Rep1:
                 lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
-            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
+            WestLon = CShort(Round(longitude - lonHalfWidth, 0))
+            EastLon = CShort(Round(longitude + lonHalfWidth, 0))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -330,8 +330,8 @@ Rep1:
 ' (3000 km uses 30).
 ToInt:      SearchRadius = 300
 
-            SouthLat = CShort(Fix(Round(latitude - 3, 0)))
-            NorthLat = CShort(Fix(Round(latitude + 3, 0)))
+            SouthLat = CShort(Round(latitude - 3, 0))
+            NorthLat = CShort(Round(latitude + 3, 0))
 
             If (Cos(latrad) > 0.01) Then
                 lonHalfWidth = Round(3 / Cos(latrad), 0)
@@ -342,8 +342,8 @@ ToInt:      SearchRadius = 300
                 lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
-            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
+            WestLon = CShort(Round(longitude - lonHalfWidth, 0))
+            EastLon = CShort(Round(longitude + lonHalfWidth, 0))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -366,8 +366,8 @@ ToInt:      SearchRadius = 300
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
 FaktorOkay3: SearchRadius = 500
 
-            SouthLat = CShort(Fix(Round(latitude - 5, 0)))
-            NorthLat = CShort(Fix(Round(latitude + 5, 0)))
+            SouthLat = CShort(Round(latitude - 5, 0))
+            NorthLat = CShort(Round(latitude + 5, 0))
 
             If (Cos(latrad) > 0.01) Then
                 lonHalfWidth = Round(5 / Cos(latrad), 0)
@@ -378,8 +378,8 @@ FaktorOkay3: SearchRadius = 500
                 lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
-            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
+            WestLon = CShort(Round(longitude - lonHalfWidth, 0))
+            EastLon = CShort(Round(longitude + lonHalfWidth, 0))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -403,8 +403,8 @@ FaktorOkay3: SearchRadius = 500
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
 FaktorOkay5: SearchRadius = 1000
 
-            SouthLat = CShort(Fix(Round(latitude - 10, 0)))
-            NorthLat = CShort(Fix(Round(latitude + 10, 0)))
+            SouthLat = CShort(Round(latitude - 10, 0))
+            NorthLat = CShort(Round(latitude + 10, 0))
 
             If (Cos(latrad) > 0.01) Then
                 lonHalfWidth = Round(10 / Cos(latrad), 0)
@@ -415,8 +415,8 @@ FaktorOkay5: SearchRadius = 1000
                 lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
-            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
+            WestLon = CShort(Round(longitude - lonHalfWidth, 0))
+            EastLon = CShort(Round(longitude + lonHalfWidth, 0))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -440,8 +440,8 @@ FaktorOkay5: SearchRadius = 1000
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
 FaktorOkay10: SearchRadius = 2000
 
-            SouthLat = CShort(Fix(Round(latitude - 20, 0)))
-            NorthLat = CShort(Fix(Round(latitude + 20, 0)))
+            SouthLat = CShort(Round(latitude - 20, 0))
+            NorthLat = CShort(Round(latitude + 20, 0))
 
             If (Cos(latrad) > 0.01) Then
                 lonHalfWidth = Round(20 / Cos(latrad), 0)
@@ -452,8 +452,8 @@ FaktorOkay10: SearchRadius = 2000
                 lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
-            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
+            WestLon = CShort(Round(longitude - lonHalfWidth, 0))
+            EastLon = CShort(Round(longitude + lonHalfWidth, 0))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)
@@ -477,8 +477,8 @@ FaktorOkay10: SearchRadius = 2000
             If (myDataViewsvar.Length > 10) Then GoTo FaktorOK
 FaktorOkay20: SearchRadius = 3000
 
-            SouthLat = CShort(Fix(Round(latitude - 30, 0)))
-            NorthLat = CShort(Fix(Round(latitude + 30, 0)))
+            SouthLat = CShort(Round(latitude - 30, 0))
+            NorthLat = CShort(Round(latitude + 30, 0))
 
             If (Cos(latrad) > 0.01) Then
                 lonHalfWidth = Round(30 / Cos(latrad), 0)
@@ -489,8 +489,8 @@ FaktorOkay20: SearchRadius = 3000
                 lonHalfWidth = 179
             End If
 
-            WestLon = CShort(Fix(Round(longitude - lonHalfWidth, 0)))
-            EastLon = CShort(Fix(Round(longitude + lonHalfWidth, 0)))
+            WestLon = CShort(Round(longitude - lonHalfWidth, 0))
+            EastLon = CShort(Round(longitude + lonHalfWidth, 0))
 
             If (EastLon > 180) Then
                 EastLon = CShort(EastLon - 360)

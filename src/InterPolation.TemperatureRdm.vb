@@ -218,9 +218,9 @@ Partial Module InterPolation
             radius = 200
 
             ' lobh is the southern and lobl the northern bound of the box.
-            lobh = Fix(Math.Round(latitude - 2, 0))
+            lobh = Math.Round(latitude - 2, 0)
 
-            lobl = Fix(Math.Round(latitude + 2, 0))
+            lobl = Math.Round(latitude + 2, 0)
 
             ' Near the poles 1/cos would explode, so the half-width in longitude is capped at 179
             ' degrees. At 60 degrees latitude a 2 degree box becomes round(2 / 0.5) = 4 degrees of
@@ -241,9 +241,9 @@ Partial Module InterPolation
 
             End If
 
-            loel = Fix(Math.Round(longitude - CL, 0))
+            loel = Math.Round(longitude - CL, 0)
 
-            loeh = Fix(Math.Round(longitude + CL, 0))
+            loeh = Math.Round(longitude + CL, 0)
 
             ' The box is wrapped across the dateline. At longitude 178 with CL 4, loeh 182 becomes
             ' -178, and since loel 174 > -178 the filter uses "or"; at -178, loel -182 becomes 178.
@@ -294,9 +294,9 @@ Partial Module InterPolation
 
                 radius = 300
 
-                lobh = Fix(Math.Round(latitude - 3, 0))
+                lobh = Math.Round(latitude - 3, 0)
 
-                lobl = Fix(Math.Round(latitude + 3, 0))
+                lobl = Math.Round(latitude + 3, 0)
 
                 If Math.Cos(latrad) > 0.01 Then
 
@@ -314,9 +314,9 @@ Partial Module InterPolation
 
                 End If
 
-                loel = Fix(Math.Round(longitude - CL, 0))
+                loel = Math.Round(longitude - CL, 0)
 
-                loeh = Fix(Math.Round(longitude + CL, 0))
+                loeh = Math.Round(longitude + CL, 0)
 
                 If loeh > 180 Then
 
@@ -362,9 +362,9 @@ Partial Module InterPolation
 1:
             radius = 500
 
-            lobh = Fix(Math.Round(latitude - 5, 0))
+            lobh = Math.Round(latitude - 5, 0)
 
-            lobl = Fix(Math.Round(latitude + 5, 0))
+            lobl = Math.Round(latitude + 5, 0)
 
             If Math.Cos(latrad) > 0.01 Then
 
@@ -382,9 +382,9 @@ Partial Module InterPolation
 
             End If
 
-            loel = Fix(Math.Round(longitude - CL, 0))
+            loel = Math.Round(longitude - CL, 0)
 
-            loeh = Fix(Math.Round(longitude + CL, 0))
+            loeh = Math.Round(longitude + CL, 0)
 
             If loeh > 180 Then
 
@@ -430,9 +430,9 @@ Partial Module InterPolation
 2:
             radius = 1000
 
-            lobh = Fix(Math.Round(latitude - 10, 0))
+            lobh = Math.Round(latitude - 10, 0)
 
-            lobl = Fix(Math.Round(latitude + 10, 0))
+            lobl = Math.Round(latitude + 10, 0)
 
             If Math.Cos(latrad) > 0.01 Then
 
@@ -450,9 +450,9 @@ Partial Module InterPolation
 
             End If
 
-            loel = Fix(Math.Round(longitude - CL, 0))
+            loel = Math.Round(longitude - CL, 0)
 
-            loeh = Fix(Math.Round(longitude + CL, 0))
+            loeh = Math.Round(longitude + CL, 0)
 
             If loeh > 180 Then
 
@@ -496,9 +496,9 @@ Partial Module InterPolation
 3:
             radius = 2000
 
-            lobh = Fix(Math.Round(latitude - 20, 0))
+            lobh = Math.Round(latitude - 20, 0)
 
-            lobl = Fix(Math.Round(latitude + 20, 0))
+            lobl = Math.Round(latitude + 20, 0)
 
             If Math.Cos(latrad) > 0.01 Then
 
@@ -516,9 +516,9 @@ Partial Module InterPolation
 
             End If
 
-            loel = Fix(Math.Round(longitude - CL, 0))
+            loel = Math.Round(longitude - CL, 0)
 
-            loeh = Fix(Math.Round(longitude + CL, 0))
+            loeh = Math.Round(longitude + CL, 0)
 
             If loeh > 180 Then
 
@@ -562,9 +562,9 @@ Partial Module InterPolation
 4:
             radius = 3000
 
-            lobh = Fix(Math.Round(latitude - 30, 0))
+            lobh = Math.Round(latitude - 30, 0)
 
-            lobl = Fix(Math.Round(latitude + 30, 0))
+            lobl = Math.Round(latitude + 30, 0)
 
             If Math.Cos(latrad) > 0.01 Then
 
@@ -582,9 +582,9 @@ Partial Module InterPolation
 
             End If
 
-            loel = Fix(Math.Round(longitude - CL, 0))
+            loel = Math.Round(longitude - CL, 0)
 
-            loeh = Fix(Math.Round(longitude + CL, 0))
+            loeh = Math.Round(longitude + CL, 0)
 
             If loeh > 180 Then
 

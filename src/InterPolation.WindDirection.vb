@@ -75,8 +75,8 @@ Partial Module InterPolation
             ' ±4° of longitude.
             ddi(12) = 0
             vrad = 200
-            latSouth = Fix(Round(latitude - 2, 0))
-            latNorth = Fix(Round(latitude + 2, 0))
+            latSouth = Round(latitude - 2, 0)
+            latNorth = Round(latitude + 2, 0)
             ' Near the poles cos(latitude) tends to zero; the 179 cap keeps the longitude span
             ' within one turn.
             If Cos(latrad) > 0.01 Then
@@ -88,8 +88,8 @@ Partial Module InterPolation
                 vinc = 179
             End If
 
-            dvxc0 = Fix(Round(longitude - vinc, 0))
-            dvxc1 = Fix(Round(longitude + vinc, 0))
+            dvxc0 = Round(longitude - vinc, 0)
+            dvxc1 = Round(longitude + vinc, 0)
 
             ' An east edge past 180 is wrapped negative (a west edge past -180 positive), which
             ' makes dvxc0 exceed dvxc1; the OR filter then matches both sides of the date line.
@@ -122,8 +122,8 @@ Partial Module InterPolation
                 '   of stations
 1:
                 vrad = 300
-                latSouth = Fix(Round(latitude - 3, 0))
-                latNorth = Fix(Round(latitude + 3, 0))
+                latSouth = Round(latitude - 3, 0)
+                latNorth = Round(latitude + 3, 0)
                 If Cos(latrad) > 0.01 Then
                     vinc = Round(3 / Cos(latrad), 0)
                     If vinc > 179 Then
@@ -132,8 +132,8 @@ Partial Module InterPolation
                 Else
                     vinc = 179
                 End If
-                dvxc0 = Fix(Round(longitude - vinc, 0))
-                dvxc1 = Fix(Round(longitude + vinc, 0))
+                dvxc0 = Round(longitude - vinc, 0)
+                dvxc1 = Round(longitude + vinc, 0)
                 If dvxc1 > 180 Then
                     dvxc1 = dvxc1 - 360
                 End If
@@ -159,8 +159,8 @@ Partial Module InterPolation
             ' third trial, after second trial failed to find sufficient number
             '   of stations
             vrad = 500
-            latSouth = Fix(Round(latitude - 5, 0))
-            latNorth = Fix(Round(latitude + 5, 0))
+            latSouth = Round(latitude - 5, 0)
+            latNorth = Round(latitude + 5, 0)
             If Cos(latrad) > 0.01 Then
                 vinc = Round(5 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -169,8 +169,8 @@ Partial Module InterPolation
             Else
                 vinc = 179
             End If
-            dvxc0 = Fix(Round(longitude - vinc, 0))
-            dvxc1 = Fix(Round(longitude + vinc, 0))
+            dvxc0 = Round(longitude - vinc, 0)
+            dvxc1 = Round(longitude + vinc, 0)
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
             End If
@@ -194,8 +194,8 @@ Partial Module InterPolation
 3:
             'fourth trial, after third trial failed to find sufficient stations.
             vrad = 1000
-            latSouth = Fix(Round(latitude - 10, 0))
-            latNorth = Fix(Round(latitude + 10, 0))
+            latSouth = Round(latitude - 10, 0)
+            latNorth = Round(latitude + 10, 0)
             If Cos(latrad) > 0.01 Then
                 vinc = Round(10 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -204,8 +204,8 @@ Partial Module InterPolation
             Else
                 vinc = 179
             End If
-            dvxc0 = Fix(Round(longitude - vinc, 0))
-            dvxc1 = Fix(Round(longitude + vinc, 0))
+            dvxc0 = Round(longitude - vinc, 0)
+            dvxc1 = Round(longitude + vinc, 0)
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
             End If
@@ -229,8 +229,8 @@ Partial Module InterPolation
 4:
             ' Fifth trial, after fourth trial failed to find sufficient stations.
             vrad = 2000
-            latSouth = Fix(Round(latitude - 20, 0))
-            latNorth = Fix(Round(latitude + 20, 0))
+            latSouth = Round(latitude - 20, 0)
+            latNorth = Round(latitude + 20, 0)
             If Cos(latrad) > 0.01 Then
                 vinc = Round(20 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -239,8 +239,8 @@ Partial Module InterPolation
             Else
                 vinc = 179
             End If
-            dvxc0 = Fix(Round(longitude - vinc, 0))
-            dvxc1 = Fix(Round(longitude + vinc, 0))
+            dvxc0 = Round(longitude - vinc, 0)
+            dvxc1 = Round(longitude + vinc, 0)
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
             End If
@@ -261,8 +261,8 @@ Partial Module InterPolation
 
 klar1:      'Sixth trial, after fifth trial failed to find sufficient stations.
             vrad = 3000
-            latSouth = Fix(Round(latitude - 30, 0))
-            latNorth = Fix(Round(latitude + 30, 0))
+            latSouth = Round(latitude - 30, 0)
+            latNorth = Round(latitude + 30, 0)
             If Cos(latrad) > 0.01 Then
                 vinc = Round(30 / Cos(latrad), 0)
                 If vinc > 179 Then
@@ -271,8 +271,8 @@ klar1:      'Sixth trial, after fifth trial failed to find sufficient stations.
             Else
                 vinc = 179
             End If
-            dvxc0 = Fix(Round(longitude - vinc, 0))
-            dvxc1 = Fix(Round(longitude + vinc, 0))
+            dvxc0 = Round(longitude - vinc, 0)
+            dvxc1 = Round(longitude + vinc, 0)
             If dvxc1 > 180 Then
                 dvxc1 = dvxc1 - 360
             End If

@@ -93,8 +93,8 @@ CENTER:
             searchRadius = 200
             '------------------------------------------------------------------------------------------
             '                               Ausfiltern der gewünschten Stationen 
-            iLa1 = CShort(Fix(System.Math.Round(Latitude - 2, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 2, 0)))
+            iLa1 = CShort(System.Math.Round(Latitude - 2, 0))
+            iLa2 = CShort(System.Math.Round(Latitude + 2, 0))
 
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
             If Cos(latrad) > 0.01 Then
@@ -108,8 +108,8 @@ CENTER:
                 sLimit2 = 179
             End If
 
-            iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
-            iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
+            iLo1 = CShort(System.Math.Round(longitude - sLimit2, 0))
+            iLo2 = CShort(System.Math.Round(longitude + sLimit2, 0))
             ' Wraps past 180 and -180. If the start then exceeds the end, the box crosses the date
             ' line, so the longitude test needs OR.
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
@@ -137,8 +137,8 @@ CENTER:
             '---------------Wiederholung der Selektion bei größerem Stationsdreieck--------------------
 
             searchRadius = 300
-            iLa1 = CShort(Fix(System.Math.Round(Latitude - 3, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 3, 0)))
+            iLa1 = CShort(System.Math.Round(Latitude - 3, 0))
+            iLa2 = CShort(System.Math.Round(Latitude + 3, 0))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
@@ -148,8 +148,8 @@ CENTER:
                 sLimit2 = 179
             End If
 
-            iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
-            iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
+            iLo1 = CShort(System.Math.Round(longitude - sLimit2, 0))
+            iLo2 = CShort(System.Math.Round(longitude + sLimit2, 0))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
@@ -169,8 +169,8 @@ CENTER:
 
 weiterrechnen1:
             searchRadius = 500
-            iLa1 = CShort(Fix(System.Math.Round(Latitude - 5, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 5, 0)))
+            iLa1 = CShort(System.Math.Round(Latitude - 5, 0))
+            iLa2 = CShort(System.Math.Round(Latitude + 5, 0))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
@@ -180,8 +180,8 @@ weiterrechnen1:
                 sLimit2 = 179
             End If
 
-            iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
-            iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
+            iLo1 = CShort(System.Math.Round(longitude - sLimit2, 0))
+            iLo2 = CShort(System.Math.Round(longitude + sLimit2, 0))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
@@ -202,8 +202,8 @@ jumpmehr1:
             '--------------------------------1000 km -----------------------------------------------------
             '-------------------------------------------------------------------------------------------
             searchRadius = 1000
-            iLa1 = CShort(Fix(System.Math.Round(Latitude - 10, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 10, 0)))
+            iLa1 = CShort(System.Math.Round(Latitude - 10, 0))
+            iLa2 = CShort(System.Math.Round(Latitude + 10, 0))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
@@ -213,8 +213,8 @@ jumpmehr1:
                 sLimit2 = 179
             End If
 
-            iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
-            iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
+            iLo1 = CShort(System.Math.Round(longitude - sLimit2, 0))
+            iLo2 = CShort(System.Math.Round(longitude + sLimit2, 0))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
@@ -237,8 +237,8 @@ jumpmehr1:
 dritte:
             searchRadius = 2000
 
-            iLa1 = CShort(Fix(System.Math.Round(Latitude - 20, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 20, 0)))
+            iLa1 = CShort(System.Math.Round(Latitude - 20, 0))
+            iLa2 = CShort(System.Math.Round(Latitude + 20, 0))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
@@ -248,8 +248,8 @@ dritte:
                 sLimit2 = 179
             End If
 
-            iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
-            iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
+            iLo1 = CShort(System.Math.Round(longitude - sLimit2, 0))
+            iLo2 = CShort(System.Math.Round(longitude + sLimit2, 0))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
@@ -272,8 +272,8 @@ dritte:
             '----------------------------------------------------------------------------------------
 vierte:
             searchRadius = 3000
-            iLa1 = CShort(Fix(System.Math.Round(Latitude - 30, 0)))
-            iLa2 = CShort(Fix(System.Math.Round(Latitude + 30, 0)))
+            iLa1 = CShort(System.Math.Round(Latitude - 30, 0))
+            iLa2 = CShort(System.Math.Round(Latitude + 30, 0))
             '----------- Kartenprojektionstechnische berücksichtigung in Nord Süd Richtung-------------
 
             If Cos(latrad) > 0.01 Then
@@ -283,8 +283,8 @@ vierte:
                 sLimit2 = 179
             End If
 
-            iLo1 = CShort(Fix(System.Math.Round(longitude - sLimit2, 0)))
-            iLo2 = CShort(Fix(System.Math.Round(longitude + sLimit2, 0)))
+            iLo1 = CShort(System.Math.Round(longitude - sLimit2, 0))
+            iLo2 = CShort(System.Math.Round(longitude + sLimit2, 0))
             If iLo2 > 180 Then iLo2 = CShort(iLo2 - 360)
             If iLo1 < -180 Then iLo1 = CShort(iLo1 + 360)
             If iLo1 > iLo2 Then
