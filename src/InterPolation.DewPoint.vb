@@ -85,7 +85,7 @@ Partial Module InterPolation
 		Dim taraob2(120) As Single
 		Dim relarr(120) As Single
 		Dim dGCPoint As Single
-		Dim tacomp(5) As Single
+		Dim stationTd(5) As Single
 		Dim dbfileandpath As String
 		Dim connectstring As String
 		Dim selectstring As String
@@ -463,20 +463,20 @@ block3030:
 			'------------------------------------------------------------------------------------------
 			M = 0 : Wtot = 0
 			For I = 0 To NStatDFlag - 1
-				tacomp(I) = -999
+				stationTd(I) = -999
 				selectstring = "wmonr = " & nameN2(I)
 				sortorder = "wmonr DESC"
 				resultrows = dewpointdataset.Select(selectstring, sortorder, DataViewRowState.CurrentRows)
 				' A station with no dewpoint row gets -999 and is left out of both sums.
 				If resultrows.Length > 0 Then
-					tacomp(I) = resultrows(0).Item("td" & (currentMonth + 1))
+					stationTd(I) = resultrows(0).Item("td" & (currentMonth + 1))
 				Else
-					tacomp(I) = -999
+					stationTd(I) = -999
 				End If
 
 				Wstation = dN2(I) / searchleveldist
 
-				If tacomp(I) > -100 And Wstation > 0.0 Then
+				If stationTd(I) > -100 And Wstation > 0.0 Then
 					' Inverse-distance weight (1 - w)^2 / w^2 with w = d / search radius. At a
 					' radius of 200, a station 50 away has w = 0.25 and weight 9, and one 100 away
 					' has weight 1. Zero distance is excluded to avoid dividing by zero, and
@@ -509,20 +509,20 @@ block3030:
 			WSUM = 0 : d = 0
 			For KK = 0 To NStatDFlag - 1
 				Wstation = dN2(KK) / searchleveldist
-				If tacomp(KK) > -100 And Wstation > 0.0 Then
+				If stationTd(KK) > -100 And Wstation > 0.0 Then
 					'weighted td, corrected for the height difference to the site
 					If dminstat > 200 Then
-						WSUM = WSUM + (tacomp(KK) + (ClimAlti(KK) - altitude) * 0.005) * ((1 - Wstation) ^ 2 / Wstation ^ 2)
+						WSUM = WSUM + (stationTd(KK) + (ClimAlti(KK) - altitude) * 0.005) * ((1 - Wstation) ^ 2 / Wstation ^ 2)
 					Else
-						WSUM = WSUM + (tacomp(KK) + (ClimAlti(KK) - altitude) * 0.002) * ((1 - Wstation) ^ 2 / Wstation ^ 2)
+						WSUM = WSUM + (stationTd(KK) + (ClimAlti(KK) - altitude) * 0.002) * ((1 - Wstation) ^ 2 / Wstation ^ 2)
 					End If
 				End If
 			Next KK
 
 			' A station closer than 1 km with a value above -80 overrides the weighted mean for
 			' that month.
-			If dN2(0) < 1 And tacomp(0) > -80 Then
-				currentdF = tacomp(0)
+			If dN2(0) < 1 And stationTd(0) > -80 Then
+				currentdF = stationTd(0)
 			ElseIf Wtot > 0 Then
 				currentdF = WSUM / Wtot
 			Else

@@ -12,7 +12,7 @@ Partial Module InterPolation
 
         Dim dist As Single, i As Short
         Dim stationLatRad As Single
-        Dim t_pot_interpol As Single
+        Dim tdValue As Single
         Dim j, k, z As Short
         Dim y1, y2, y3, xud As Single
         Dim chord As Single
@@ -318,9 +318,9 @@ l_110:
                 Do While ii <> drstn.Length - 1
                     ii = ii + 1
 
-                    ' Rows with a null in column 4 get no new distance and keep t_pot_interpol at
+                    ' Rows with a null in column 4 get no new distance and keep tdValue at
                     ' -999, so neither test below takes them.
-                    t_pot_interpol = -999
+                    tdValue = -999
                     If Not IsDBNull(drstn(ii)(4)) Then
 
                         stationLatRad = DGTORD * CSng(drstn(ii)("lat"))
@@ -359,14 +359,14 @@ l_110:
                         d_ts = CSng(latFactor * System.Math.Sqrt(System.Math.Pow(dist * 6378, 2) + (0.4 * (drstn(ii)("alt") - altitude)) ^ 2))
 
                         If d_ts < d_max Then
-                            t_pot_interpol = 1
+                            tdValue = 1
                         End If
 
                     End If
 
                     ' A station within 1 of the site is taken alone, and its values are used
                     ' without weighting.
-                    If d_ts <= 1 And t_pot_interpol > -990 Then
+                    If d_ts <= 1 And tdValue > -990 Then
                         NamStnArt(0) = drstn(ii)("wmonr")
                         DistStnarea(0) = d_ts
                         LatStnArea(0) = drstn(ii)("lat")
@@ -377,7 +377,7 @@ l_110:
                         GoTo l_100
                     End If
 
-                    If d_ts < d_max And t_pot_interpol > -990 Then
+                    If d_ts < d_max And tdValue > -990 Then
                         nsta = nsta + 1
                         NamStn(nsta - 1) = drstn(ii)("wmonr")
                         DistStn(nsta - 1) = d_ts
@@ -496,16 +496,16 @@ l_110:
                 ' happens with more than five stations. Otherwise it is the first station in wmonr
                 ' order.
                 If DistStnarea(0) < 1 And stationTd(0) > -80 Then
-                    t_pot_interpol = stationTd(0)
+                    tdValue = stationTd(0)
                 ElseIf y2 > 0 Then
-                    t_pot_interpol = y1 / y2
+                    tdValue = y1 / y2
                 Else
                     ' -999 when no station contributed a weight.
-                    t_pot_interpol = -999
+                    tdValue = -999
                 End If
 
                 ' Rounded to one decimal before being stored and summed.
-                tdi(i) = CSng(System.Math.Round(t_pot_interpol, 1))
+                tdi(i) = CSng(System.Math.Round(tdValue, 1))
 
                 'End Calc.Interpolation Geo
 
@@ -532,12 +532,12 @@ l_100:
             For i = 0 To 11
 
                 If Tdi2(i, j) > -100 Then
-                    t_pot_interpol = Tdi2(i, j)
+                    tdValue = Tdi2(i, j)
                 Else
-                    t_pot_interpol = -999
+                    tdValue = -999
                 End If
 
-                tdi(i) = CSng(System.Math.Round(t_pot_interpol, 1))
+                tdi(i) = CSng(System.Math.Round(tdValue, 1))
 
                 tdi(12) = CSng(tdi(12) + tdi(i))
                 rhi(i) = rhcalc(tdi(i), tti(i))

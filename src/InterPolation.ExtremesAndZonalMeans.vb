@@ -342,7 +342,7 @@ AllDone:    'Read extreme for meteorological regions
     Public Sub zonalmean_ff()
         'Read zonal average  wind speed
         Dim i As Short, filenum As Short, j As Short, k As Short, STATION As Short, REGION As Short
-        Dim DATEREG As Single
+        Dim zonalValue As Single
         filenum = FreeFile()
         ffi(12) = 0.0
         Try
@@ -351,16 +351,16 @@ AllDone:    'Read extreme for meteorological regions
             FileOpen(filenum, datadir & "zonalmean_ff.txt", OpenMode.Input)     'Read the script with cluster numbers
             For i = 0 To 11
                 For j = 0 To 30                             'Read requested date
-                    Input(filenum, STATION) : Input(filenum, REGION) : Input(filenum, DATEREG)
+                    Input(filenum, STATION) : Input(filenum, REGION) : Input(filenum, zonalValue)
                     If REGION = MNReg Then
                         If latitude > 0.0 Then
-                            ffi(i) = DATEREG : ffi(12) += ffi(i)                   'Sum to create annual values
+                            ffi(i) = zonalValue : ffi(12) += ffi(i)                   'Sum to create annual values
                         Else
                             ' Southern sites move the value six months, so i = 0 is stored at 6
                             ' and i = 8 at 2.
                             k = i + 6
                             If k > 11 Then k = k - 12
-                            ffi(k) = DATEREG : ffi(12) += ffi(k)                   'Sum to create annual values
+                            ffi(k) = zonalValue : ffi(12) += ffi(k)                   'Sum to create annual values
                         End If
                     End If
                 Next j
@@ -389,24 +389,24 @@ AllDone:    'Read extreme for meteorological regions
     Public Sub zonalmean_rr()
         'Read zonal average precipitation
         Dim i As Short, filenum As Short, j As Short, k As Short, STATION As Short, REGION As Short
-        Dim DATEREG As Single
+        Dim zonalValue As Single
         filenum = FreeFile()
         rri(12) = 0
         Try
             FileOpen(filenum, datadir & "zonalmean_rr.txt", OpenMode.Input)     'Read the script with cluster numbers
             For i = 0 To 11
                 For j = 0 To 30                             'Read requested date
-                    Input(filenum, STATION) : Input(filenum, REGION) : Input(filenum, DATEREG)
+                    Input(filenum, STATION) : Input(filenum, REGION) : Input(filenum, zonalValue)
                     If REGION = MNReg Then
                         If latitude > 0.0 Then
                             ' CShort rounds to the nearest whole number, with halves going to
                             ' even. A value outside the Short range throws and ends in the catch
                             ' below.
-                            rri(i) = CShort(DATEREG) : rri(12) += rri(i)                   'Sum to create annual values
+                            rri(i) = CShort(zonalValue) : rri(12) += rri(i)                   'Sum to create annual values
                         Else
                             k = i + 6
                             If k > 11 Then k = k - 12
-                            rri(k) = CShort(DATEREG) : rri(12) += rri(k)                   'Sum to create annual values
+                            rri(k) = CShort(zonalValue) : rri(12) += rri(k)                   'Sum to create annual values
                         End If
                     End If
                 Next j
@@ -430,32 +430,32 @@ AllDone:    'Read extreme for meteorological regions
     Public Sub zonalmean_rd()
         'Read zonal average number of rain days
         Dim i As Short, filenum As Short, j As Short, k As Short, STATION As Short, REGION As Short
-        Dim DATEREG As Single
+        Dim zonalValue As Single
         filenum = FreeFile()
         rdi(12) = 0
         Try
             FileOpen(filenum, datadir & "zonalmean_rd.txt", OpenMode.Input)     'Read the script with cluster numbers
             For i = 0 To 11
                 For j = 0 To 30                             'Read requested date
-                    Input(filenum, STATION) : Input(filenum, REGION) : Input(filenum, DATEREG)
+                    Input(filenum, STATION) : Input(filenum, REGION) : Input(filenum, zonalValue)
                     ' Region 102 takes its rain days from region 101.
                     If MNReg = 102 Then
                         If REGION = 101 Then                       'Use neighbouring region
                             If latitude > 0.0 Then
-                                rdi(i) = DATEREG : rdi(12) += rdi(i)                   'Sum to create annual values
+                                rdi(i) = zonalValue : rdi(12) += rdi(i)                   'Sum to create annual values
                             Else
                                 k = i + 6
                                 If k > 11 Then k = k - 12
-                                rdi(k) = DATEREG : rdi(12) += rdi(k)                   'Sum to create annual values
+                                rdi(k) = zonalValue : rdi(12) += rdi(k)                   'Sum to create annual values
                             End If
                         End If
                     ElseIf REGION = MNReg Then
                         If latitude > 0.0 Then
-                            rdi(i) = DATEREG : rdi(12) += rdi(i)                   'Sum to create annual values
+                            rdi(i) = zonalValue : rdi(12) += rdi(i)                   'Sum to create annual values
                         Else
                             k = i + 6
                             If k > 11 Then k = k - 12
-                            rdi(k) = DATEREG : rdi(12) += rdi(k)                   'Sum to create annual values
+                            rdi(k) = zonalValue : rdi(12) += rdi(k)                   'Sum to create annual values
                         End If
                     End If
                 Next j

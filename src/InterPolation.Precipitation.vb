@@ -33,7 +33,7 @@ Partial Module InterPolation
         Dim m As Int16
         Dim lonHalfWidth, axdist, bval, statweight, latFactor As Single
         Dim recs As DataRow()
-        Dim diplma As DataRow()
+        Dim boxRows As DataRow()
         '//         Longitude range
         Dim lond, lono As Int16
         Dim xlon As Single
@@ -140,11 +140,11 @@ Partial Module InterPolation
             End If
             rstr = dbsel
             sortstr = "wmonr DESC"
-            diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
+            boxRows = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
             ' More than 10 rows go straight to the distance test. With 2 to 10 rows the 300 km box
             ' is tried. With 0 or 1 rows the search goes on at the 500 km stage.
-            If diplma.Length > 1 Then
-                If diplma.Length > 10 Then
+            If boxRows.Length > 1 Then
+                If boxRows.Length > 10 Then
                     GoTo 40
                 End If
                 searchRadius = 300
@@ -173,8 +173,8 @@ Partial Module InterPolation
                 End If
                 rstr = dbsel
                 sortstr = "wmonr DESC"
-                diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
-                If diplma.Length > 10 Then
+                boxRows = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
+                If boxRows.Length > 10 Then
                     GoTo 40
                 End If
             End If
@@ -205,8 +205,8 @@ Partial Module InterPolation
             End If
             rstr = dbsel
             sortstr = "wmonr DESC"
-            diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
-            If diplma.Length > 10 Then
+            boxRows = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
+            If boxRows.Length > 10 Then
                 GoTo 40
             End If
 25:         searchRadius = 1000
@@ -235,9 +235,9 @@ Partial Module InterPolation
             End If
             rstr = dbsel
             sortstr = "wmonr DESC"
-            diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
+            boxRows = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
 
-            If diplma.Length > 10 Then
+            If boxRows.Length > 10 Then
                 GoTo 40
             End If
 26:         searchRadius = 2000
@@ -266,8 +266,8 @@ Partial Module InterPolation
             End If
             rstr = dbsel
             sortstr = "wmonr DESC"
-            diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
-            If diplma.Length > 10 Then
+            boxRows = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
+            If boxRows.Length > 10 Then
                 GoTo 40
             End If
 27:         searchRadius = 3000
@@ -296,21 +296,21 @@ Partial Module InterPolation
             End If
             rstr = dbsel
             sortstr = "wmonr DESC"
-            diplma = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
+            boxRows = dts.Select(rstr, sortstr, DataViewRowState.CurrentRows)
 
 40:         ny = 0
             ' Measures every preselected station and keeps those closer than searchRadius whose rr3
             ' value is not the -999 missing marker.
-            If diplma.Length > 0 Then
+            If boxRows.Length > 0 Then
                 lout = -1
-                Do While lout <> (diplma.Length - 1)
+                Do While lout <> (boxRows.Length - 1)
                     lout = lout + 1
                     ' A row with a null in column 4 keeps pvalint at -999, so neither test below
                     ' takes it.
                     pvalint = -999
-                    If Not IsDBNull(diplma(lout).Item(4)) Then
-                        xlat = DGTORD * CSng(diplma(lout).Item("lat"))
-                        xlon = DGTORD * CSng(diplma(lout).Item("lon"))
+                    If Not IsDBNull(boxRows(lout).Item(4)) Then
+                        xlat = DGTORD * CSng(boxRows(lout).Item("lat"))
+                        xlon = DGTORD * CSng(boxRows(lout).Item("lon"))
                         slon = CSng(Sin(xlon))
                         clon = CSng(Cos(xlon))
                         slonr = CSng(Sin(globaldefinitions.lonrad))
@@ -335,29 +335,29 @@ Partial Module InterPolation
                         latFactor = 1 + 0.3 * Abs(globaldefinitions.latrad - xlat) * RDTODG * (1 + (slat + slatr) / 2)
                         ' The altitude difference enters scaled by 0.2, so a higher or lower
                         ' station counts as farther away.
-                        distance = CSng(latFactor * Sqrt((winkel * 6378) ^ 2 + (0.2 * (diplma(lout).Item("alt") - globaldefinitions.altitude)) ^ 2))
+                        distance = CSng(latFactor * Sqrt((winkel * 6378) ^ 2 + (0.2 * (boxRows(lout).Item("alt") - globaldefinitions.altitude)) ^ 2))
                         If distance < searchRadius Then
-                            pvalint = CSng(diplma(lout).Item("rr3"))
+                            pvalint = CSng(boxRows(lout).Item("rr3"))
                         End If
                     End If
                     ' A station within 1 unit is taken as located at the site, and its monthly
                     ' values are copied without weighting.
                     If distance <= 1 And pvalint > -990 Then
-                        wmolist(0) = diplma(lout).Item("wmonr")
+                        wmolist(0) = boxRows(lout).Item("wmonr")
                         distsort(0) = distance
-                        alatsort(0) = diplma(lout).Item("lat")
-                        altsort(0) = diplma(lout).Item("alt")
-                        alonsort(0) = diplma(lout).Item("lon")
+                        alatsort(0) = boxRows(lout).Item("lat")
+                        altsort(0) = boxRows(lout).Item("alt")
+                        alonsort(0) = boxRows(lout).Item("lon")
                         ny = 1
                         GoTo 56
                     End If
                     If distance < searchRadius And pvalint > -990 Then
                         ny = ny + 1
-                        wmoarr(ny - 1) = diplma(lout).Item("wmonr")
+                        wmoarr(ny - 1) = boxRows(lout).Item("wmonr")
                         distarr(ny - 1) = distance
-                        latarr(ny - 1) = diplma(lout).Item("lat")
-                        altarr(ny - 1) = diplma(lout).Item("alt")
-                        lonarr(ny - 1) = diplma(lout).Item("lon")
+                        latarr(ny - 1) = boxRows(lout).Item("lat")
+                        altarr(ny - 1) = boxRows(lout).Item("alt")
+                        lonarr(ny - 1) = boxRows(lout).Item("lon")
                     End If
                 Loop
             End If

@@ -39,7 +39,7 @@ Partial Module InterPolation
 
         Dim DKLR(6) As Short
 
-        Dim tauwahr, SumOfTerms As Single
+        Dim taValue, SumOfTerms As Single
 
         Dim wmonrtest As Short
 
@@ -524,9 +524,9 @@ FaktorOK:
 
                     NrStatFound = NrStatFound + 1
 
-                    ' A row with a null in column 4 keeps tauwahr at -999, so neither test below
+                    ' A row with a null in column 4 keeps taValue at -999, so neither test below
                     ' takes it.
-                    tauwahr = -999
+                    taValue = -999
                     If Not IsDBNull(myDataViewsvar(NrStatFound).Item(4)) Then
 
                         ''''rechnet den Abstand vom Bodenpunkt zur jeweiligen Station
@@ -571,7 +571,7 @@ FaktorOK:
 
 
                         If (dist_temp < SearchRadius) Then
-                            tauwahr = CSng(myDataViewsvar(NrStatFound).Item("tt3"))
+                            taValue = CSng(myDataViewsvar(NrStatFound).Item("tt3"))
 
                         End If
 
@@ -583,7 +583,7 @@ FaktorOK:
 
 
 
-                    If (dist_temp <= 1 And tauwahr > -990) Then
+                    If (dist_temp <= 1 And taValue > -990) Then
 
                         'Richtig, aktueller Distanzwert im Bereich excact aber gleich zu Setzen, weil extra behandelt
 
@@ -606,7 +606,7 @@ FaktorOK:
 
                         ' The cap keeps the highest index at 120, the last slot of the 121-element
                         ' arrays.
-                        If (dist_temp < SearchRadius And tauwahr > -990 And nrStationsHU < 121) Then
+                        If (dist_temp < SearchRadius And taValue > -990 And nrStationsHU < 121) Then
 
                             nrStationsHU = nrStationsHU + 1
 
@@ -934,7 +934,7 @@ FaktorOK:
                     'Falls Punkt im Bereich LOKALER Einfluss liegt
 
                     'Dann nimm den aktuellen Stationswert
-                    tauwahr = TaSmallest(0)
+                    taValue = TaSmallest(0)
 
                 Else
 
@@ -944,13 +944,13 @@ FaktorOK:
                         ' This is the weighted mean of terrain-neutral station values plus the
                         ' site's own terrain correction. For example, weights 9 and 1 with
                         ' corrected values 10 and 12 give (90 + 12) / 10 = 10.2.
-                        tauwahr = (SumOfTerms / SumWeightNear) + NotPossTa(iTimePoint, KaTi)
+                        taValue = (SumOfTerms / SumWeightNear) + NotPossTa(iTimePoint, KaTi)
 
                     Else
 
                         'No gates stations available
 
-                        tauwahr = -999.0
+                        taValue = -999.0
 
                     End If
 
@@ -958,7 +958,7 @@ FaktorOK:
 
                 ' Monthly values are rounded to 0.1. A missing month makes the annual value -999
                 ' below.
-                tti(iTimePoint) = Round(tauwahr, 1)
+                tti(iTimePoint) = Round(taValue, 1)
 
                 NrStatTa = nrStationsHU
 
@@ -989,12 +989,12 @@ Ende:
 
                 If (myDataViewsvar1.Length > 0) Then
                     ' + binds tighter than &, so this also builds tt1 to tt12.
-                    tauwahr = CSng(myDataViewsvar1(0).Item("tt" & iTimePoint + 1))
+                    taValue = CSng(myDataViewsvar1(0).Item("tt" & iTimePoint + 1))
                 Else
-                    tauwahr = (-999.0)
+                    taValue = (-999.0)
                 End If
 
-                tti(iTimePoint) = Round(tauwahr, 1)
+                tti(iTimePoint) = Round(taValue, 1)
                 tti(12) = tti(12) + tti(iTimePoint)
                 iTimePoint = iTimePoint + 1
             Loop Until iTimePoint > 11
