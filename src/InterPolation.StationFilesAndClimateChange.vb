@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Math
-Imports MrDoc = telravik.mngen
 Partial Module InterPolation
 
     Sub readsta_gh(ByVal nsta As Short, ByVal sta1 As String, ByVal sta2 As String, ByVal sta3 As String, ByVal sta4 As String, ByVal sta5 As String, ByVal sta6 As String)
