@@ -109,9 +109,8 @@ Module OutPut
             FileClose(handle)
         Catch ex As Exception
             ' The handle is closed before rethrowing; only the message is passed on.
-            Dim myerror As String = ex.Message
             FileClose(handle)
-            Throw New Exception(myerror)
+            Throw New Exception(ex.Message)
         End Try
 
     End Sub
@@ -275,9 +274,8 @@ Module OutPut
             Next
             FileClose(handle)
         Catch ex As Exception
-            Dim myerror As String = ex.Message
             FileClose(handle)
-            Throw New Exception(myerror)
+            Throw New Exception(ex.Message)
         End Try
     End Sub
 
@@ -322,9 +320,8 @@ Module OutPut
             End If
             FileClose(handle)
         Catch ex As Exception
-            Dim myerror As String = ex.Message
             FileClose(handle)
-            Throw New Exception(myerror)
+            Throw New Exception(ex.Message)
         End Try
     End Sub
 
@@ -450,7 +447,6 @@ Module OutPut
             sw.Flush()
             sw.Close()
         Catch ex As Exception
-            Dim myerror As String = ex.Message
             ' Marks the run as failed before the message is passed on; the stack trace is not
             ' kept.
             NotPossFlag = -1
@@ -459,7 +455,7 @@ Module OutPut
                 If fs IsNot Nothing Then fs.Close()
             Catch
             End Try
-            Throw New Exception(myerror)
+            Throw New Exception(ex.Message)
         End Try
     End Sub
 

@@ -6,7 +6,7 @@ Module Turbidity
     ''' because the grid is scaled from cell height to site height.
     ''' </summary>
     Function TLxx(ByVal month, ByVal Lat, ByVal Lon) As Single
-        Dim z, z0, zi, tl_file, i, terrainRow(), tldata9() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, terrainRow(), tldata9() As Short, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(4319) 'the number of points, from -90 to 90 with 1/12 degrees = 2160, from -180 to 180 with 1/12 degrees = 4320
@@ -44,11 +44,10 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
             ' Callers get a plain Exception that carries only the message text. The original
             ' exception type is not passed on.
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -110,9 +109,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -122,7 +120,7 @@ Module Turbidity
 
     Function O3X(ByVal month, ByVal Lat, ByVal Lon) As Integer
 
-        Dim z0, i, o3data_file As Short, ERRMSG As String, o3data(359) As Short, O3 As Integer, zi As Short
+        Dim z0, i, o3data_file As Short, o3data(359) As Short, O3 As Integer, zi As Short
         o3data_file = FreeFile()
         Try
             FileOpen(o3data_file, datadir & "o3data.rdm", OpenMode.Random, OpenAccess.Read, , 720)
@@ -160,9 +158,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(o3data_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -172,7 +169,7 @@ Module Turbidity
 
     Function WvX(ByVal month, ByVal Lat, ByVal Lon) As Integer
 
-        Dim Wv As Integer, z, z0, zi, i, h As Short, ERRMSG As String
+        Dim Wv As Integer, z, z0, zi, i, h As Short
         Dim Wvdata(359) As Short, wvc As Object
         'Adjust altitude map if you want to use WV turbidity model
 
@@ -202,9 +199,8 @@ Module Turbidity
             wvc = System.Math.Exp((z - h) / 4000)
             FileClose(topo_100_file)
         Catch ex As Exception
-            ERRMSG = ex.Message
             FileClose(topo_100_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
         End Try
 
         Dim wvdata_file As Int16
@@ -255,9 +251,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(wvdata_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -321,7 +316,7 @@ Module Turbidity
 
     Function TLxx_mr(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, terrainRow() As Short, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(719)
@@ -354,9 +349,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
 
         End Try
@@ -414,9 +408,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
 
         End Try
@@ -427,7 +420,7 @@ Module Turbidity
 
     Function TLxx_lr(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single, TLm As Single
+        Dim z, z0, zi, tl_file, i, terrainRow() As Short, TL As Single, TLa As Single, TLm As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(360 - 1)
@@ -452,9 +445,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -521,9 +513,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -533,7 +524,7 @@ Module Turbidity
 
     Function Get_Altitude(ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, Terrain_file, terr_zone() As Short, ERRMSG As String, Altitude As Single
+        Dim z, z0, zi, Terrain_file, terr_zone() As Short, Altitude As Single
 
         'reads the terrain data from a random access file and selects the corresponding
         'zone buffer for the longitude-latitude pair
@@ -570,9 +561,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(Terrain_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -604,7 +594,7 @@ Module Turbidity
 
     Function aotxx(ByVal month, ByVal Lat, ByVal Lon) As Single
 
-        Dim z, z0, zi, tl_file, i, terrainRow() As Short, ERRMSG As String, TL As Single, TLa As Single
+        Dim z, z0, zi, tl_file, i, terrainRow() As Short, TL As Single, TLa As Single
 
         'reads turbidity data from a random access file and selects the corresponding ones to the lat-lon pair
         ReDim terrainRow(360 - 1)
@@ -627,9 +617,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -684,9 +673,8 @@ Module Turbidity
 
         Catch ex As Exception
 
-            ERRMSG = ex.Message
             FileClose(tl_file)
-            Throw New Exception(ERRMSG)
+            Throw New Exception(ex.Message)
 
         End Try
 
